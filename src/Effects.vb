@@ -345,7 +345,7 @@ Public Class Effects
             ' While paused, each sprite's index is drawn on it so sprites can be identified.
             For i As Integer = 0 To nGraphics
                 Grafix.DrawintTexturedBox(Camera.TranslateScaleVectorScreen(Graphics(i).Pos, Graphics(i).Scaling), Graphics(i).Angle, Textures(Graphics(i).Frames(0)).Width, Textures(Graphics(i).Frames(0)).Height, Textures(Graphics(i).Frames(0)).Tex, True)
-                Grafix.DrawText(i, DX_Grafix.FontSize_Enum.fntMedium, Camera.TranslateScaleVectorScreen(Graphics(i).Pos, Graphics(i).Scaling), System.Drawing.Color.DarkBlue)
+                Grafix.DrawText(i, DX_Grafix.FontSize_Enum.Medium, Camera.TranslateScaleVectorScreen(Graphics(i).Pos, Graphics(i).Scaling), System.Drawing.Color.DarkBlue)
             Next
         End If
     End Sub
@@ -355,7 +355,7 @@ Public Class Effects
             Grafix.DrawintTexturedBox(Camera.TranslateScaleVectorScreen(Graphics(n).Pos, Graphics(n).Scaling), Graphics(n).Angle, Textures(Graphics(n).Frames(0)).Width, Textures(Graphics(n).Frames(0)).Height, Textures(Graphics(n).Frames(0)).Tex, True)
         Else
             Grafix.DrawintTexturedBox(Camera.TranslateScaleVectorScreen(Graphics(n).Pos, Graphics(n).Scaling), Graphics(n).Angle, Textures(Graphics(n).Frames(0)).Width, Textures(Graphics(n).Frames(0)).Height, Textures(Graphics(n).Frames(0)).Tex, True)
-            Grafix.DrawText(n, DX_Grafix.FontSize_Enum.fntMedium, Camera.TranslateScaleVectorScreen(Graphics(n).Pos, Graphics(n).Scaling), System.Drawing.Color.DarkBlue)
+            Grafix.DrawText(n, DX_Grafix.FontSize_Enum.Medium, Camera.TranslateScaleVectorScreen(Graphics(n).Pos, Graphics(n).Scaling), System.Drawing.Color.DarkBlue)
         End If
     End Sub
 

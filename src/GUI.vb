@@ -42,6 +42,23 @@ Public Class GUI
     Public Event OnNewGame(ByVal coop As Boolean, ByVal level As Integer)
     Public Event OnExitGame()
     Public Event OnRestartGame()
+
+    ''' <summary>
+    ''' The GUI opens on the main menu with no fade. The fade shows have no slides, so they
+    ''' complete at once and screens switch instantly.
+    ''' </summary>
+    Public Sub New(ByRef graf As DX_Grafix, ByRef tex As TextureManager, ByRef FontMan As FontRenderer)
+        Grafix = graf
+        TMan = tex
+        FMan = FontMan
+        ReDim MouseP(5)
+        MouseTex = TMan.AddTexture(Grafix.Device, "Graphics\cursor.png")
+        FadeInShow = New SlideShow(Grafix, TMan, FMan)
+        FadeOutShow = New SlideShow(Grafix, TMan, FMan)
+        FadingState = Enum_Fading_State.None
+        GUIState = GUI_State.FullMenu
+        CurrentMenu = Menu_Enum.MainMenu
+    End Sub
     
     Public Sub AddMainMenu(ByVal path As String)
         Console.WriteLine("GUI.AddMainMenu : {0}", path)

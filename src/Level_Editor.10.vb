@@ -82,6 +82,14 @@ Partial Public Class Level_Editor
         Dim Logic As PhysicsLogics.WaveFluidLogic
         Dim IsExpired As Boolean
         Dim col As Color
+        ''' <summary>
+        ''' A water corner must be a real point: NaN or infinite coordinates are refused.
+        ''' </summary>
+        Shared Sub Check(ByVal p As Vector2D)
+            If Single.IsNaN(p.X) Or Single.IsNaN(p.Y) Or Single.IsInfinity(p.X) Or Single.IsInfinity(p.Y) Then
+                Throw New ArgumentException("Water corner is not a valid point")
+            End If
+        End Sub
     End Structure
 #End Region
 End Class

@@ -406,6 +406,30 @@ Partial Public Class Level_Editor
             PEngine.AddParticle(pos, Vel, 0.2F, "spark", CollisionInfo.GetIgnorer(CollisionInfo.CollisionGroup_Enum.FixedStruc), 1.0F, False)
         Next
     End Sub
+    ''' <summary>
+    ''' Fire is drawn sprites, not physics particles: five flames from the two fire textures leave
+    ''' pos with vel plus a random upward drift, swaying, shrinking and fading over one second.
+    ''' </summary>
+    Private Sub ParticleFire(ByVal pos As Vector2D, ByVal vel As Vector2D)
+        Dim Part As ParticleGraphicsEffects.Particle_Graphics_Structure
+        Call Randomize()
+        For i As Integer = 0 To 4
+            Part = New ParticleGraphicsEffects.Particle_Graphics_Structure
+            Part.Pos = pos
+            Part.Width = 16 : Part.Height = 16
+            Part.Velocity.Linear = vel + New Vector2D(Rnd() * 40 - 20, -60 - Rnd() * 40)
+            Part.Velocity.Angular = Rnd() * 90 - 45
+            Part.VWave.Linear = New Vector2D(1, 0)
+            Part.WaveScale = 2 : Part.WaveSpeed = 1
+            If Rnd() < 0.5 Then Part.Frames = New Integer() {FireTex1} Else Part.Frames = New Integer() {FireTex2}
+            Part.Lifetime = 1
+            Part.Visible = True
+            Part.Scale1 = 1 : Part.Scale2 = 0.3
+            Part.Fade1 = 1 : Part.Fade2 = 0
+            Part.Level = 1
+            ParticleGraphics.AddGraphic(Part)
+        Next
+    End Sub
     Private SplashSound As Integer
     Private Sub ParticleSplash(ByVal p As Vector2D, ByVal v As Vector2D)
         Dim tmp As Integer

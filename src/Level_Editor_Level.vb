@@ -209,7 +209,7 @@ Partial Public Class Level_Editor
     Public ReadOnly Property Crystal_Expired(ByVal index As Integer) As Boolean
         Get
             If index < 0 Or index > nCrystals Then Throw New OverflowException
-            Return PEngine.Expired(Crystals(index).PhysicsRef)
+            Return PEngine.IsExpired(Crystals(index).PhysicsRef)
         End Get
     End Property
 

@@ -40,7 +40,7 @@ Partial Public Class Level_Editor
         ReDim Preserve Sounds(nSounds)
         Sounds(nSounds).ref = SoundMan.AddSound(p.path, False, p.bLoop)
         If p.bLoop Then
-            SoundMan.Loop(Sounds(nSounds).ref) = True
+            SoundMan.LoopSound(Sounds(nSounds).ref) = True
         End If
         Sounds(nSounds).Pos = p.Pos
        

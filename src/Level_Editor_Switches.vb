@@ -207,13 +207,4 @@ Partial Public Class Level_Editor
         End Set
     End Property
 
-    Public ReadOnly Property Motor_Force(ByVal index As Integer) As Physics2DDotNet.ALVector2D
-        Get
-            If index < 0 Or index > nMotors Then
-                Throw New Exception("Index out of Range")
-            End If
-            Return Motors(index).Force
-        End Get
-    End Property
-
 End Class

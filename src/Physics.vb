@@ -669,6 +669,25 @@ Public Class Physics : Implements IDisposable
     Public Sub ApplyPosition(ByVal b As Integer, ByVal p As Physics2DDotNet.ALVector2D)
         Bodies(b).State.Position = p
     End Sub
+    ''' <summary>Moves the body to p and keeps its angle.</summary>
+    Public Sub ApplyPosition(ByVal b As Integer, ByVal p As AdvanceMath.Vector2D)
+        Bodies(b).State.Position.Linear = p
+        Bodies(b).ApplyPosition()
+    End Sub
+    Public Sub ApplyPosition(ByVal b As Integer, ByVal x As Single, ByVal y As Single)
+        ApplyPosition(b, New AdvanceMath.Vector2D(x, y))
+    End Sub
+    Public Sub ClearForces(ByVal b As Integer)
+        Bodies(b).State.ForceAccumulator = New Physics2DDotNet.ALVector2D(0, 0, 0)
+    End Sub
+    ''' <summary>
+    ''' While True the body is neither pushed by collisions nor moved by gravity or water; joints
+    ''' still move it.
+    ''' </summary>
+    Public Sub IgnoresPhysics(ByVal b As Integer, ByVal value As Boolean)
+        Bodies(b).IgnoresCollisionResponse = value
+        Bodies(b).IgnoresPhysicsLogics = value
+    End Sub
 
     Public Function CreateRay(ByVal b As Integer) As Integer
         Dim Pos As AdvanceMath.Vector2D
@@ -902,6 +921,15 @@ Public Class Physics : Implements IDisposable
         End Set
     End Property
 
+    ''' <summary>
+    ''' Infinite mass and inertia fix the body in place; only a velocity set on it moves it.
+    ''' </summary>
+    Public Sub Body_LockPosition(ByVal b As Integer)
+        If b > -1 And b <= nBodies Then
+            Bodies(b).Mass = New Physics2DDotNet.MassInfo(Single.PositiveInfinity, Single.PositiveInfinity)
+            Bodies(b).IgnoresGravity = True
+        End If
+    End Sub
     Public Sub Body_UnlockPosition(ByVal b As Integer, ByVal m As Single)
         If b > -1 And b <= nBodies Then
             Bodies(b).Mass = New Physics2DDotNet.MassInfo(m, Bodies(b).Shape.Inertia * m)

@@ -116,6 +116,25 @@ Partial Public Class Player
     End Enum
 
 #Region "Initialisation and Resetting"
+    Public Sub New(ByRef graf As DX_Grafix, ByRef tex As TextureManager, ByRef phys As Physics, ByRef cam As Camera, ByRef lvl As Level_Editor, ByRef Sound As SoundFMOD)
+        Grafix = graf
+        TMan = tex
+        PEngine = phys
+        Camera = cam
+        Level = lvl
+        SM = Sound
+        ' Three ground rays (left, centre, right); CreateBodies adds them.
+        nRays = 2
+        ReDim Ray(nRays)
+        ReDim RayLogic(nRays)
+        StandingPick = New List(Of Level_Editor.Pick_Structure)
+        ' Degrees of slope the player can still jump from and stand upright on.
+        MinGroundAngle = 45
+        ' How fast the body tilts toward the ground angle, per second.
+        IntAngleSpeed = 10
+        PLayerJumpDelay = 0.1
+        GrappleMaxDist = 300
+    End Sub
     Public Sub SetOtherPlayer(ByRef OP As Player)
         ' Only valid in two-player mode. Grab and UpdatePlayer use OtherPlayer only in that mode.
         If Not GlobalMod.b2PLayer Then Throw New Exception("Cannot set other player when not in 2 player mode")
@@ -285,6 +304,17 @@ Partial Public Class Player
         AddHandler PEngine.GetBody(Ballref).Collided, AddressOf OnBallCollide
         AddHandler PEngine.GetBody(Boxref).Collided, AddressOf OnBoxCollide
         If wasrunning Then PEngine.Unpause()
+    End Sub
+    ''' <summary>
+    ''' The head sits on top of the box and leans HeadR toward where the player looks, further
+    ''' while jumping.
+    ''' </summary>
+    Sub SetupHead()
+        TMan.GetDimensions(HeadTex, HeadWidth, HeadHeight)
+        HeadAnchor.X = 0
+        HeadAnchor.Y = CSng(-(BoxHeight * 0.5) - (HeadHeight * 0.5))
+        HeadR = 3
+        JumpHeadR = 6
     End Sub
     Sub SetupHands()
         HandAnchor1.X = CSng(-(BoxWidth * 0.5)) : HandAnchor1.Y = CSng(-(BoxHeight * 0.5))

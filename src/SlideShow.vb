@@ -6,6 +6,18 @@ Public Class SlideShow
         Graphic = 0
         Text = 1
     End Enum
+    ''' <summary>
+    ''' Indices of the graphics in the level-complete show ("effects\level complete new 2") that
+    ''' GameEngine.OnLevelComplete fills with the time and the crystal counts.
+    ''' </summary>
+    Public Enum Graphics_Enum
+        FirstTime = 0
+        SecondTimeText = 1
+        FirstCrystalCount = 2
+        FirstCrystalCountText = 3
+        SecondCrystalCount = 4
+        SecondCrystalCountText = 5
+    End Enum
     Public Enum Object_Category
         none = 0
         Graphic = 1
