@@ -160,6 +160,21 @@ Public Class SlideShow
     '=====================================================================================
     '================================ Overload Constructors ==============================
     '=====================================================================================
+    ''' <summary>
+    ''' A new one-frame picture centred on p, unscaled and visible. Graphics_Type and
+    ''' Graphics_Text turn it into a text item.
+    ''' </summary>
+    Public Function AddGraphic(ByVal p As AdvanceMath.Vector2D, ByVal Tex As Integer, ByVal Width As Integer, ByVal Height As Integer) As Integer
+        nGraphics += 1
+        ReDim Preserve Graphics(nGraphics)
+        Graphics(nGraphics).Pos = p
+        Graphics(nGraphics).Scaling = New AdvanceMath.Vector2D(1, 1)
+        Graphics(nGraphics).Width = Width
+        Graphics(nGraphics).Height = Height
+        Graphics(nGraphics).Frames = New Integer() {Tex}
+        Graphics(nGraphics).Visible = True
+        Return nGraphics
+    End Function
     Public Function AddGraphicCopy(ByVal iGraphicToCopy As Integer) As Integer
         nGraphics += 1
         ReDim Preserve Graphics(nGraphics)

@@ -3,12 +3,12 @@
 ' SetCooperativeLevel (the game's form), in DirectInput's immediate mode:
 ' * Keyboard: held keys from the form's KeyDown/KeyUp. A key pressed and released between two
 '   reads still shows as down once. Only the Key values the game tests are defined.
-' * Mouse: X/Y are the pointer's motion since the previous read, measured from Cursor.Position
-'   (under Mono it queries the X server, while MouseMove events are merged and only arrive when
-'   the message loop runs). After any motion the pointer is put back at the centre of the
-'   full-screen Direct3D back buffer: the same point the game warps it to, so that warp moves
-'   nothing, the next delta starts from the centre, and motion never stops at a screen edge.
-'   Z is the wheel. Buttons come from MouseDown/MouseUp (index 0 = left), latched like keys.
+' * Mouse: X/Y are the pointer's motion since the previous read, summed from the form's MouseMove
+'   events (never by asking the X server during a frame, which would take the window's pending
+'   events off the connection the frame loop watches; see stubs/user32). After reporting motion
+'   in full screen, the first move onto the screen centre is the game's own re-centring of the
+'   pointer (GameEngine.CheckForInput) and is not motion. Z is the wheel. Buttons come from
+'   MouseDown/MouseUp (index 0 = left), latched like keys.
 ' Held keys and buttons are cleared when the form loses focus. No buffered data, joysticks or
 ' exclusive mode.
 Option Strict On
@@ -150,8 +150,11 @@ Namespace Global.Microsoft.DirectX.DirectInput
         Private ReadOnly _keyHeld(255) As Boolean
         Private ReadOnly _keyPressed(255) As Boolean
 
-        ' Mouse: pointer position at the last read (screen coordinates), wheel, buttons.
-        Private _lastPos As Point
+        ' Mouse: position of the last MouseMove (screen coordinates), motion since the last read,
+        ' whether the game's re-centring is still to come, wheel, buttons.
+        Private _lastPos As Nullable(Of Point)
+        Private _dx, _dy As Integer
+        Private _expectCentre As Boolean
         Private _wheel As Integer
         Private ReadOnly _buttonHeld(7) As Boolean
         Private ReadOnly _buttonPressed(7) As Boolean
@@ -184,6 +187,7 @@ Namespace Global.Microsoft.DirectX.DirectInput
                 AddHandler parent.KeyDown, AddressOf OnKeyDown
                 AddHandler parent.KeyUp, AddressOf OnKeyUp
             Else
+                AddHandler parent.MouseMove, AddressOf OnMouseMove
                 AddHandler parent.MouseDown, AddressOf OnMouseDown
                 AddHandler parent.MouseUp, AddressOf OnMouseUp
                 AddHandler parent.MouseWheel, AddressOf OnMouseWheel
@@ -198,7 +202,6 @@ Namespace Global.Microsoft.DirectX.DirectInput
 
         Public Sub Acquire()
             SyncLock _sync
-                If Not _acquired AndAlso Not _isKeyboard Then _lastPos = Cursor.Position
                 _acquired = True
             End SyncLock
         End Sub
@@ -234,22 +237,15 @@ Namespace Global.Microsoft.DirectX.DirectInput
         End Function
 
         ''' <summary>
-        ''' Motion since the previous read, then the pointer goes back to the centre (see the
-        ''' file header).
+        ''' Motion since the previous read (see the file header).
         ''' </summary>
         Public ReadOnly Property CurrentMouseState As MouseState
             Get
                 SyncLock _sync
                     If Not _acquired Then Throw New NotAcquiredException()
-                    Dim pos As Point = Cursor.Position
-                    Dim dx As Integer = pos.X - _lastPos.X
-                    Dim dy As Integer = pos.Y - _lastPos.Y
-                    _lastPos = pos
-                    Dim centre As Nullable(Of Point) = Direct3D.Device.FullScreenCentre
-                    If (dx <> 0 OrElse dy <> 0) AndAlso centre.HasValue AndAlso pos <> centre.Value Then
-                        Cursor.Position = centre.Value
-                        _lastPos = centre.Value
-                    End If
+                    Dim dx As Integer = _dx, dy As Integer = _dy
+                    _dx = 0 : _dy = 0
+                    If (dx <> 0 OrElse dy <> 0) AndAlso Direct3D.Device.FullScreenCentre.HasValue Then _expectCentre = True
                     Dim buttons(7) As Byte
                     For i As Integer = 0 To 7
                         If _buttonHeld(i) OrElse _buttonPressed(i) Then buttons(i) = &H80
@@ -313,6 +309,19 @@ Namespace Global.Microsoft.DirectX.DirectInput
             If k < 0 Then Return
             SyncLock _sync
                 _keyHeld(k) = False
+            End SyncLock
+        End Sub
+
+        Private Sub OnMouseMove(ByVal sender As Object, ByVal e As MouseEventArgs)
+            Dim pos As Point = _parent.PointToScreen(e.Location)
+            SyncLock _sync
+                If _expectCentre AndAlso pos = Direct3D.Device.FullScreenCentre.Value Then
+                    _expectCentre = False
+                ElseIf _lastPos.HasValue Then
+                    _dx += pos.X - _lastPos.Value.X
+                    _dy += pos.Y - _lastPos.Value.Y
+                End If
+                _lastPos = pos
             End SyncLock
         End Sub
 

@@ -1,0 +1,172 @@
+''' <summary>
+''' The README's example: how a caller authors Boxycraft's menus, slideshows and levels through the
+''' game's own editing calls (GraphicsMenu, LevelMenu, MessageBoxMenu, SlideShow and Level_Editor),
+''' each ending in SaveMenu or SaveLevel. It reads the game's data beside its exe, as the game does,
+''' and writes the binary files into the folder given as its argument (src/Resources, where they
+''' ship); running it again reproduces them.
+''' </summary>
+Module Authoring
+
+    Private TMan As New TextureManager()
+    Private Grafix As DX_Grafix
+    Private Fonts As FontRenderer
+    Private OutputDir As String
+
+    Sub Main(ByVal args() As String)
+        OutputDir = IO.Path.GetFullPath(args(0))
+        IO.Directory.SetCurrentDirectory(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Resources"))
+        ' Every saved layout records the screen size it was made for.
+        LoadSettings("Settings.txt")
+        Grafix = New DX_Grafix(TMan)
+        Grafix.Initialize(IntPtr.Zero, False)
+        Fonts = New FontRenderer(Grafix, TMan)
+        Fonts.LoadFont("fonts\font.fnt")
+
+        WriteMainMenu("Menus\MainMenu.mnu")
+        WriteLevelSelect("Menus\newLevelSelect", 1)
+        WriteLevelSelect("Menus\newLevelSelect2", 1)
+        WriteMessageMenu("Menus\PauseMenu.mnu")
+        WriteMessageMenu("Menus\LevelComplete.mnu")
+        WriteMessageMenu("Menus\gameover.mnu")
+
+        WriteIntro("effects\box boy2")
+        WriteTextShow("effects\count", New Vector2D(0, 0))
+        WriteTextShow("effects\flip 2", New Vector2D(0, -70))
+        WriteLevelCompleteShow("effects\level complete new 2")
+
+        Dim physics As New Physics()
+        Dim sounds As New SoundFMOD()
+        WriteFirstLevel("levels\level1.lvl", "First Steps", physics, sounds)
+        WriteFirstLevel("levels\coop1.lvl", "Side by Side", physics, sounds)
+        sounds.Exit_FMOD()
+        Console.WriteLine("Done.")
+    End Sub
+
+    Private Function Tex(ByVal path As String) As Integer
+        Return TMan.AddTexture(Grafix.Device, path)
+    End Function
+
+    ''' <summary>
+    ''' Where a file the game reads as path goes. Saving opens the file in place, so an older,
+    ''' longer file is removed first.
+    ''' </summary>
+    Private Function Target(ByVal path As String) As String
+        Target = IO.Path.Combine(OutputDir, path.Replace("\"c, IO.Path.DirectorySeparatorChar))
+        IO.File.Delete(Target)
+        Console.WriteLine("Writing {0}", path)
+    End Function
+
+#Region " Menus "
+
+    Private Sub WriteMainMenu(ByVal path As String)
+        Dim menu As New GraphicsMenu(Grafix, TMan)
+        menu.ButtonAction(menu.AddButton(New Vector2D(412, 250), Tex("Graphics\solo.png"), 200, 50)) = GUI.ButtonEnum.LevelSelectSolo
+        menu.ButtonAction(menu.AddButton(New Vector2D(412, 350), Tex("Graphics\coop.png"), 200, 50)) = GUI.ButtonEnum.LevelSelectCoop
+        menu.ButtonAction(menu.AddButton(New Vector2D(412, 450), Tex("Graphics\exit.png"), 200, 50)) = GUI.ButtonEnum.ExitGame
+        menu.SaveMenu(Target(path))
+    End Sub
+
+    ''' <summary>A Back button and one level button per level of the list, in a row.</summary>
+    Private Sub WriteLevelSelect(ByVal path As String, ByVal nLevels As Integer)
+        Dim menu As New LevelMenu(Grafix, TMan)
+        menu.ButtonAction(menu.AddButton(New Vector2D(40, 680), Tex("Graphics\back.png"), 200, 50)) = GUI.ButtonEnum.Back
+        For level As Integer = 1 To nLevels
+            menu.LevelButton_Level(menu.AddLevelButton(New Vector2D(100 + 200 * level, 350), Tex("Graphics\level.png"), 64, 64)) = level
+        Next
+        menu.SaveMenu(Target(path))
+    End Sub
+
+    ''' <summary>The pause, level-complete and game-over menus share one layout.</summary>
+    Private Sub WriteMessageMenu(ByVal path As String)
+        Dim menu As New MessageBoxMenu(Grafix, TMan)
+        menu.ButtonAction(menu.AddButton(New Vector2D(412, 250), Tex("Graphics\ok.png"), 200, 50)) = GUI.ButtonEnum.OK
+        menu.ButtonAction(menu.AddButton(New Vector2D(412, 350), Tex("Graphics\restart.png"), 200, 50)) = GUI.ButtonEnum.RestartGame
+        menu.ButtonAction(menu.AddButton(New Vector2D(412, 450), Tex("Graphics\levelselect.png"), 200, 50)) = GUI.ButtonEnum.LevelSelect
+        menu.SaveMenu(Target(path))
+    End Sub
+
+#End Region
+
+#Region " Slideshows "
+
+    ''' <summary>
+    ''' A show scales its slides by the screen size it was loaded with, so a new show is saved empty
+    ''' and loaded back once before slides are added.
+    ''' </summary>
+    Private Function NewShow(ByVal path As String) As SlideShow
+        Dim show As New SlideShow(Grafix, TMan, Fonts)
+        Dim file As String = Target(path)
+        show.SaveMenu(file)
+        show.LoadMenu(file)
+        Return show
+    End Function
+
+    ''' <summary>The intro: the box boy drops in from above the screen, turning once, in two seconds.</summary>
+    Private Sub WriteIntro(ByVal path As String)
+        Dim show As SlideShow = NewShow(path)
+        Dim slide As SlideShow.Reduced_Animation
+        slide.Graphic = show.AddGraphic(New Vector2D(512, 384), Tex("effects\box boy.png"), 128, 128)
+        slide.nFrames = 0
+        ReDim slide.Frames(0)
+        slide.Frames(0).Points = New Physics2DDotNet.ALVector2D() {New Physics2DDotNet.ALVector2D(0, 512, -100), New Physics2DDotNet.ALVector2D(360, 512, 384)}
+        slide.Frames(0).Scaling = New Vector2D() {New Vector2D(1, 1), New Vector2D(1, 1)}
+        slide.Frames(0).Time = 2
+        slide.Frames(0).Visible = True
+        show.AddReducedFrame(slide)
+        show.SaveMenu(Target(path))
+    End Sub
+
+    ''' <summary>One text item whose position, angle and scaling place text drawn by the game.</summary>
+    Private Sub WriteTextShow(ByVal path As String, ByVal offset As Vector2D)
+        Dim show As SlideShow = NewShow(path)
+        show.Graphics_Type(show.AddGraphic(offset, Tex("effects\text.png"), 16, 16)) = SlideShow.Graphic_Type.Text
+        show.SaveMenu(Target(path))
+    End Sub
+
+    ''' <summary>
+    ''' Six pictures, in the order of SlideShow.Graphics_Enum, whose textures the game replaces with
+    ''' the time and crystal counts: a label on the left of each row, its value on the right.
+    ''' </summary>
+    Private Sub WriteLevelCompleteShow(ByVal path As String)
+        Dim show As SlideShow = NewShow(path)
+        Dim placeholder As Integer = Tex("effects\text.png")
+        show.AddGraphic(New Vector2D(620, 200), placeholder, 16, 16)    ' FirstTime
+        show.AddGraphic(New Vector2D(400, 200), placeholder, 16, 16)    ' SecondTimeText
+        show.AddGraphic(New Vector2D(620, 300), placeholder, 16, 16)    ' FirstCrystalCount
+        show.AddGraphic(New Vector2D(400, 300), placeholder, 16, 16)    ' FirstCrystalCountText
+        show.AddGraphic(New Vector2D(620, 400), placeholder, 16, 16)    ' SecondCrystalCount
+        show.AddGraphic(New Vector2D(400, 400), placeholder, 16, 16)    ' SecondCrystalCountText
+        show.SaveMenu(Target(path))
+    End Sub
+
+#End Region
+
+#Region " Levels "
+
+    ''' <summary>
+    ''' Each level is built in an emptied editor: the physics is reset and the level cleared.
+    ''' </summary>
+    Private Function NewLevel(ByVal name As String, ByVal physics As Physics, ByVal sounds As SoundFMOD) As Level_Editor
+        physics.Reset()
+        Dim camera As New Camera()
+        camera.SetBounds(New Vector2D(0, 0), New Vector2D(2000, 1500))
+        Dim level As New Level_Editor(Grafix, TMan, physics, camera, sounds)
+        level.Initialise(True)
+        level.Level_Name = name
+        Return level
+    End Function
+
+    ''' <summary>The plainest level: a metal floor, one crystal, the start on the left and the finish on the right.</summary>
+    Private Sub WriteFirstLevel(ByVal path As String, ByVal name As String, ByVal physics As Physics, ByVal sounds As SoundFMOD)
+        Dim level As Level_Editor = NewLevel(name, physics, sounds)
+        level.Level_Start1 = New Vector2D(200, 500)
+        level.Level_Start2 = New Vector2D(260, 500)
+        level.Level_Finish1 = New Vector2D(900, 540)
+        level.AddFloor(New Vector2D(0, 580), New Vector2D(1000, 580), 40, Material.enumMaterial.Metal, Tex("objects\floor.png"))
+        level.AddCrystal_Ordinary(New Vector2D(700, 540))
+        level.SaveLevel(Target(path))
+    End Sub
+
+#End Region
+
+End Module
