@@ -16,7 +16,7 @@ Namespace Physics2DDotNet
     ''' Holds the bodies, joints and logics and steps them. AddBody/AddJoint/AddLogic may be called
     ''' from any thread at any time: they are queued and merged at the start of the next Update.
     ''' </summary>
-    Public Class PhysicsEngine
+    Partial Public Class PhysicsEngine
         Private ReadOnly m_Bodies As New List(Of Body)
         Private ReadOnly m_Joints As New List(Of Joint)
         Private ReadOnly m_Logics As New List(Of PhysicsLogic)
@@ -69,6 +69,7 @@ Namespace Physics2DDotNet
                 m_Bodies.Clear()
                 m_Joints.Clear()
                 m_Logics.Clear()
+                ResetWorld()
             End SyncLock
         End Sub
 #End Region
@@ -80,12 +81,7 @@ Namespace Physics2DDotNet
                 MergePending()
                 RemoveExpired()
                 AgeLifespans(dt)
-                ' Stage 2: sync State/Mass/Shape/Coefficients into Aether, apply the logics and
-                ' State.ForceAccumulator (then zero it), step, copy the results back, check
-                ' joint DistanceTolerance and refresh the ray logics' Collisions here.
-                For Each b As Body In m_Bodies
-                    b.ApplyPosition()
-                Next
+                StepSimulation(dt)
             End SyncLock
         End Sub
 
@@ -112,11 +108,15 @@ Namespace Physics2DDotNet
         ''' body, then drops the other expired joints and logics.
         ''' </summary>
         Private Sub RemoveExpired()
+            For Each b As Body In m_Bodies
+                If b.Lifetime.IsExpired Then RemoveSim(b)
+            Next
             m_Bodies.RemoveAll(Function(b) b.Lifetime.IsExpired)
             For Each j As Joint In m_Joints
                 For Each b As Body In j.Bodies
                     If b IsNot Nothing AndAlso b.Lifetime.IsExpired Then j.Lifetime.IsExpired = True
                 Next
+                If j.Lifetime.IsExpired Then RemoveSim(j)
             Next
             m_Joints.RemoveAll(Function(j) j.Lifetime.IsExpired)
             For Each l As PhysicsLogic In m_Logics
