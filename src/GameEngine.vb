@@ -919,7 +919,7 @@ Public Class GameEngine
             End If
         End If
 
-        SaveProfile("profile.txt")
+        SaveProfile("Profile.txt")
 
         TimeTakenTex = TMan.AddTexture(Grafix.DrawFontToTexture("time", DX_Grafix.FontSize_Enum.Medium, Fontman, Timetakentexwidth, Timetakentexheight))
         TimeTex = TMan.AddTexture(Grafix.DrawFontToTexture(FormatTimeSpan(ts), DX_Grafix.FontSize_Enum.Large, Fontman, TimetexWidth, Timetexheight))
@@ -1414,7 +1414,7 @@ Public Class GameEngine
         End If
 
         If m_keyboard.State(Key.P) Then
-            If (CTime - LTime > 0.2) Then 'Check key delay
+            If (CTime - KeyDownTime > 0.2) Then 'Check key delay
                 'Toggle pause
                 If PEngine.Running Then
                     'pause
@@ -1422,6 +1422,7 @@ Public Class GameEngine
                 ElseIf Not PEngine.Running Then
                     PEngine.Unpause()
                 End If
+                KeyDownTime = CTime
             End If
 
 

@@ -23,7 +23,7 @@ Module Authoring
         Fonts.LoadFont("fonts\font.fnt")
 
         WriteMainMenu("Menus\MainMenu.mnu")
-        WriteLevelSelect("Menus\newLevelSelect", 1)
+        WriteLevelSelect("Menus\newLevelSelect", 2)
         WriteLevelSelect("Menus\newLevelSelect2", 1)
         WriteMessageMenu("Menus\PauseMenu.mnu")
         WriteMessageMenu("Menus\LevelComplete.mnu")
@@ -34,9 +34,12 @@ Module Authoring
         WriteTextShow("effects\flip 2", New Vector2D(0, -70))
         WriteLevelCompleteShow("effects\level complete new 2")
 
+        ' Outlines are stored subdivided, at the game's default spacing.
+        SubDivideSize = 12.0F
         Dim physics As New Physics()
         Dim sounds As New SoundFMOD()
-        WriteFirstLevel("levels\level1.lvl", "First Steps", physics, sounds)
+        WriteSoloLevel1("levels\level1.lvl", physics, sounds)
+        WriteSoloLevel2("levels\level2.lvl", physics, sounds)
         WriteFirstLevel("levels\coop1.lvl", "Side by Side", physics, sounds)
         sounds.Exit_FMOD()
         Console.WriteLine("Done.")
@@ -155,6 +158,38 @@ Module Authoring
         level.Level_Name = name
         Return level
     End Function
+
+    ''' <summary>
+    ''' Solo level 1: a long metal floor with a deadly block behind the start, a grabbable crate on a
+    ''' shelf, a crystal, a checkpoint halfway (respawning there puts the crate back) and the finish.
+    ''' </summary>
+    Private Sub WriteSoloLevel1(ByVal path As String, ByVal physics As Physics, ByVal sounds As SoundFMOD)
+        Dim level As Level_Editor = NewLevel("First Steps", physics, sounds)
+        level.Level_Start1 = New Vector2D(250, 500)
+        level.Level_Start2 = New Vector2D(310, 500)
+        level.Level_Finish1 = New Vector2D(1800, 540)
+        level.AddFloor(New Vector2D(0, 580), New Vector2D(2000, 580), 40, Material.enumMaterial.Metal, Tex("objects\floor.png"))
+        Dim spikes As Integer = level.AddBox(40, 540, 40, 40, 100, Material.enumMaterial.Death, Tex("objects\death.png"))
+        level.LockObjectPosition(spikes)
+        level.Grabbable(New Level_Editor.Pick_Structure(Level_Editor.Object_Category.PhysicsObject, spikes, 0)) = False
+        level.AddFloor(New Vector2D(400, 450), New Vector2D(500, 450), 20, Material.enumMaterial.Metal, Tex("objects\floor.png"))
+        Dim crate As Integer = level.AddBox(450, 434, 30, 30, 10, Material.enumMaterial.Wood, Tex("objects\box.png"))
+        level.AddCrystal_Ordinary(New Vector2D(600, 540))
+        level.AddPartition(New Vector2D(1000, 0), 400, 1000, New Vector2D(1100, 500))
+        level.Partition_SmartAddBodyToReset(0, New Level_Editor.Pick_Structure(Level_Editor.Object_Category.PhysicsObject, crate, 0))
+        level.SaveLevel(Target(path))
+    End Sub
+
+    ''' <summary>Solo level 2: a floor, a crystal and the finish.</summary>
+    Private Sub WriteSoloLevel2(ByVal path As String, ByVal physics As Physics, ByVal sounds As SoundFMOD)
+        Dim level As Level_Editor = NewLevel("Long Run", physics, sounds)
+        level.Level_Start1 = New Vector2D(200, 500)
+        level.Level_Start2 = New Vector2D(260, 500)
+        level.Level_Finish1 = New Vector2D(1400, 540)
+        level.AddFloor(New Vector2D(0, 580), New Vector2D(1600, 580), 40, Material.enumMaterial.Metal, Tex("objects\floor.png"))
+        level.AddCrystal_Ordinary(New Vector2D(800, 540))
+        level.SaveLevel(Target(path))
+    End Sub
 
     ''' <summary>The plainest level: a metal floor, one crystal, the start on the left and the finish on the right.</summary>
     Private Sub WriteFirstLevel(ByVal path As String, ByVal name As String, ByVal physics As Physics, ByVal sounds As SoundFMOD)

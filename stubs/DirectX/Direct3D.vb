@@ -1,7 +1,7 @@
 ' Stand-in for Managed DirectX 1.1, namespace Microsoft.DirectX.Direct3D.
 ' No renderer is rebuilt: Device, RenderToSurface, Line and Font accept every call the game
 ' makes and draw nothing (they never throw, whatever the primitive count or texture), and the
-' device is never lost (CheckCooperativeLevel reports Success). Textures are real:
+' device is never lost (CheckCooperativeLevel reports Success); Present keeps 60 Hz frames. Textures are real:
 ' TextureLoader.FromFile decodes the image file with System.Drawing and keeps its native size and
 ' its pixels as tight BGRA32 bytes, which LockRectangle hands back through a GraphicsStream.
 ' Only the types, members and enum values the game uses are defined. A full-screen Device also
@@ -279,6 +279,9 @@ Namespace Global.Microsoft.DirectX.Direct3D
         Private _backBuffer As New Surface(0, 0)
         Private _disposed As Boolean
 
+        Private Shared ReadOnly Retrace As Diagnostics.Stopwatch = Diagnostics.Stopwatch.StartNew()
+        Private Const RefreshRate As Integer = 60
+
         Public Event DeviceLost As EventHandler
         Public Event DeviceReset As EventHandler
         Public Event Disposing As EventHandler
@@ -344,7 +347,15 @@ Namespace Global.Microsoft.DirectX.Direct3D
         Public Sub EndScene()
         End Sub
 
+        ''' <summary>
+        ''' Shows nothing, but waits for the next vertical retrace of a 60 Hz display, as
+        ''' PresentInterval One and Default (the game's only intervals) do. The game's per-frame
+        ''' timing (the level clock kept to hundredths, eased turns) expects frames of that length.
+        ''' </summary>
         Public Sub Present()
+            Dim frameTicks As Long = Diagnostics.Stopwatch.Frequency \ RefreshRate
+            Dim waitTicks As Long = frameTicks - Retrace.ElapsedTicks Mod frameTicks
+            System.Threading.Thread.Sleep(CInt(waitTicks * 1000 \ Diagnostics.Stopwatch.Frequency))
         End Sub
 
         Public Function GetRenderTarget(ByVal renderTargetIndex As Integer) As Surface

@@ -1,0 +1,48 @@
+Imports AdvanceMath
+
+''' <summary>
+''' Solo play through the whole game (shipped level 1: crystal at (600, 540), checkpoint from
+''' x 1000 to 1400 respawning at (1100, 500), finish at (1800, 540)).
+''' </summary>
+Public Class GameTests
+
+    <Fact>
+    Public Sub FinishingALevelKeepsTheBestTimeAndMostCrystalsAndUnlocksTheNext()
+        Using game As New RunningGame()
+            game.StartSoloLevel(1)
+            game.Player1.SetPos(New Vector2D(600, 530))
+            game.RunFor(0.5)
+            game.Player1.SetPos(New Vector2D(1800, 530))
+            game.RunFor(0.5)
+            Dim profile() As String = File.ReadAllLines("Profile.txt")
+            Assert.Equal("2", profile(0))
+            Assert.InRange(CInt(profile(2)), 1, 3)
+            Assert.Equal("1", profile(3))
+
+            ' A slower run without the crystal keeps both records and unlocks nothing more.
+            game.Click(512, 375)
+            game.RunFor(3)
+            game.Player1.SetPos(New Vector2D(1800, 530))
+            game.RunFor(0.5)
+            Assert.Equal(profile, File.ReadAllLines("Profile.txt"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub DeathRespawnsAtTheStartThenAtTheCheckpointReached()
+        Using game As New RunningGame()
+            game.StartSoloLevel(1)
+            game.Player1.SetPos(New Vector2D(800, 530))
+            game.Player1.Player_Die()
+            game.RunFor(1.5)
+            Assert.InRange(game.Player1.Pos.X, 240, 260)
+
+            game.Player1.SetPos(New Vector2D(1200, 530))
+            game.RunFor(0.3)
+            game.Player1.Player_Die()
+            game.RunFor(1.5)
+            Assert.InRange(game.Player1.Pos.X, 1090, 1110)
+        End Using
+    End Sub
+
+End Class

@@ -1,0 +1,80 @@
+Imports AdvanceMath
+
+''' <summary>
+''' Levels authored through Level_Editor's editing calls, saved by SaveLevel and loaded back by
+''' LoadLevel as the game loads them.
+''' </summary>
+Public Class LevelTests
+    Implements IDisposable
+
+    Private ReadOnly TMan As New TextureManager()
+    Private ReadOnly Grafix As New DX_Grafix(TMan)
+    Private ReadOnly Physics As New Physics()
+    Private ReadOnly Sounds As New SoundFMOD()
+    Private ReadOnly Level As Level_Editor
+
+    Public Sub New()
+        Directory.SetCurrentDirectory(Path.Combine(Path.GetDirectoryName(GetType(LevelTests).Assembly.Location), "Resources"))
+        LoadSettings("Settings.txt")
+        SubDivideSize = 12.0F
+        Grafix.Initialize(IntPtr.Zero, False)
+        Dim camera As New Camera()
+        camera.SetBounds(New Vector2D(0, 0), New Vector2D(2000, 1500))
+        Level = New Level_Editor(Grafix, TMan, Physics, camera, Sounds)
+        Level.Initialise(False)
+    End Sub
+
+    Private Shared Function Pick(ByVal n As Integer) As Level_Editor.Pick_Structure
+        Return New Level_Editor.Pick_Structure(Level_Editor.Object_Category.PhysicsObject, n, 0)
+    End Function
+
+    Private Sub Load(ByVal path As String)
+        Physics.Reset()
+        Level.LoadLevel(path)
+        Dim until As Date = Date.Now.AddSeconds(10)
+        While Level.IsLoading And Date.Now < until
+            Threading.Thread.Sleep(10)
+        End While
+        Assert.False(Level.IsLoading)
+    End Sub
+
+    <Fact>
+    Public Sub SavedLevelLoadsBackWithTheSameObjects()
+        Dim floorTex As Integer = TMan.AddTexture(Grafix.Device, "objects\floor.png")
+        Level.Level_Name = "Round Trip"
+        Level.Level_Start1 = New Vector2D(250, 500)
+        Level.Level_Finish1 = New Vector2D(1800, 540)
+        Level.AddFloor(New Vector2D(0, 580), New Vector2D(2000, 580), 40, Material.enumMaterial.Metal, floorTex)
+        Dim spikes As Integer = Level.AddBox(40, 540, 40, 40, 100, Material.enumMaterial.Death, floorTex)
+        Level.LockObjectPosition(spikes)
+        Level.Grabbable(Pick(spikes)) = False
+        Dim crate As Integer = Level.AddBox(450, 434, 30, 30, 10, Material.enumMaterial.Wood, floorTex)
+        Level.AddCrystal_Ordinary(New Vector2D(600, 540))
+        Level.AddPartition(New Vector2D(1000, 0), 400, 1000, New Vector2D(1100, 500))
+        Level.Partition_SmartAddBodyToReset(0, Pick(crate))
+        Dim positions() As Vector2D = {Level.GetObjectPos(0), Level.GetObjectPos(1), Level.GetObjectPos(2)}
+        Dim file As String = Path.GetTempFileName()
+        Level.SaveLevel(file)
+
+        Load(file)
+        Assert.Equal("Round Trip", Level.Level_Name)
+        Assert.Equal(New Vector2D(250, 500), Level.Level_Start1)
+        Assert.Equal(New Vector2D(1800, 540), Level.Level_Finish1)
+        Assert.Equal(positions, {Level.GetObjectPos(0), Level.GetObjectPos(1), Level.GetObjectPos(2)})
+        Assert.Equal(New Vector2D(0, 0), Level.GetObjectPos(3))
+        Assert.Equal(Material.enumMaterial.Death, Level.Mat(Pick(spikes)))
+        Assert.False(Level.Grabbable(Pick(spikes)))
+        Assert.True(Level.Grabbable(Pick(crate)))
+        Assert.Equal(Single.PositiveInfinity, Level.ObjectMass(spikes))
+        Assert.Equal(0, Level.Crystals_Count)
+        Assert.Equal(New Vector2D(600, 540), Level.Crystal_Pos(0))
+        Assert.Equal(New Vector2D(1100, 500), Level.Partition_SpawnPoint(0))
+        Assert.Equal(Pick(crate), Level.Partition_BodiesToReset_Pick(0, 0))
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Physics.Dispose()
+        Sounds.Exit_FMOD()
+    End Sub
+
+End Class

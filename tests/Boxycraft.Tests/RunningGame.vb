@@ -1,0 +1,69 @@
+Imports System.Reflection
+Imports AdvanceMath
+
+''' <summary>
+''' The whole game: a GameEngine made as My.MyApplication makes it, beside the game's Resources,
+''' whose frames run one after another as its idle loop runs them (UpdateGame). Clicks go to its
+''' GUI as the mouse gives them. The profile the game rewrites is put back afterwards.
+''' </summary>
+Friend Class RunningGame
+    Implements IDisposable
+
+    Private Const Hidden As BindingFlags = BindingFlags.NonPublic Or BindingFlags.Instance
+    Private ReadOnly Output As TextWriter = Console.Out
+    Private ReadOnly ProfilePath As String
+    Private ReadOnly SavedProfile As String
+    Public ReadOnly Engine As GameEngine
+
+    Public Sub New()
+        ProfilePath = Path.Combine(Path.GetDirectoryName(GetType(RunningGame).Assembly.Location), "Resources", "Profile.txt")
+        SavedProfile = File.ReadAllText(ProfilePath)
+        Engine = New GameEngine()
+        Console.SetOut(TextWriter.Null)
+        RunFor(2.5)
+    End Sub
+
+    ''' <summary>A private field of the engine: its players, level, GUI or state.</summary>
+    Public Function Field(Of T)(ByVal name As String) As T
+        Return CType(GetType(GameEngine).GetField(name, Hidden).GetValue(Engine), T)
+    End Function
+
+    Public Sub RunFor(ByVal seconds As Double)
+        Dim frame As MethodInfo = GetType(GameEngine).GetMethod("UpdateGame", Hidden)
+        Dim until As Double = HiResTimer.GetTime() + seconds
+        While HiResTimer.GetTime() < until
+            frame.Invoke(Engine, Nothing)
+        End While
+        Assert.False(Field(Of Boolean)("Exiting"))
+    End Sub
+
+    Public Sub Click(ByVal x As Single, ByVal y As Single)
+        Dim gui As GUI = Field(Of GUI)("GUI")
+        gui.Mouse_Pos = New Vector2D(x, y)
+        gui.CheckMouse(True)
+        gui.CheckMouse(False)
+        RunFor(0.1)
+    End Sub
+
+    ''' <summary>Solo, then level n of the list; returns once the level has faded in.</summary>
+    Public Sub StartSoloLevel(ByVal n As Integer)
+        Click(512, 275)
+        Click(132 + 200 * n, 382)
+        RunFor(3)
+    End Sub
+
+    Public ReadOnly Property Player1 As Player
+        Get
+            Return Field(Of Player)("Player1")
+        End Get
+    End Property
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Field(Of Physics)("PEngine")?.Dispose()
+        Field(Of StreamWriter)("SWConsole").Close()
+        Engine.Dispose()
+        File.WriteAllText(ProfilePath, SavedProfile)
+        Console.SetOut(Output)
+    End Sub
+
+End Class
