@@ -453,6 +453,7 @@ Public Class GameEngine
 
         If b2PLayer Then
             PLayer2.Reset()
+            PLayer2.ResetCrystals()
             PLayer2.SetPos(MyLevel.Level_Start2)
         End If
 

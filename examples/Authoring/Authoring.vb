@@ -24,7 +24,7 @@ Module Authoring
 
         WriteMainMenu("Menus\MainMenu.mnu")
         WriteLevelSelect("Menus\newLevelSelect", 2)
-        WriteLevelSelect("Menus\newLevelSelect2", 1)
+        WriteLevelSelect("Menus\newLevelSelect2", 2)
         WriteMessageMenu("Menus\PauseMenu.mnu")
         WriteMessageMenu("Menus\LevelComplete.mnu")
         WriteMessageMenu("Menus\gameover.mnu")
@@ -40,7 +40,8 @@ Module Authoring
         Dim sounds As New SoundFMOD()
         WriteSoloLevel1("levels\level1.lvl", physics, sounds)
         WriteSoloLevel2("levels\level2.lvl", physics, sounds)
-        WriteFirstLevel("levels\coop1.lvl", "Side by Side", physics, sounds)
+        WriteCoopLevel1("levels\coop1.lvl", physics, sounds)
+        WriteCoopLevel2("levels\coop2.lvl", physics, sounds)
         sounds.Exit_FMOD()
         Console.WriteLine("Done.")
     End Sub
@@ -191,14 +192,35 @@ Module Authoring
         level.SaveLevel(Target(path))
     End Sub
 
-    ''' <summary>The plainest level: a metal floor, one crystal, the start on the left and the finish on the right.</summary>
-    Private Sub WriteFirstLevel(ByVal path As String, ByVal name As String, ByVal physics As Physics, ByVal sounds As SoundFMOD)
-        Dim level As Level_Editor = NewLevel(name, physics, sounds)
+    ''' <summary>
+    ''' Coop level 1: a floor with a crystal for each player and a wall just past the finish, where
+    ''' both players gather.
+    ''' </summary>
+    Private Sub WriteCoopLevel1(ByVal path As String, ByVal physics As Physics, ByVal sounds As SoundFMOD)
+        Dim level As Level_Editor = NewLevel("Side by Side", physics, sounds)
         level.Level_Start1 = New Vector2D(200, 500)
-        level.Level_Start2 = New Vector2D(260, 500)
-        level.Level_Finish1 = New Vector2D(900, 540)
-        level.AddFloor(New Vector2D(0, 580), New Vector2D(1000, 580), 40, Material.enumMaterial.Metal, Tex("objects\floor.png"))
+        level.Level_Start2 = New Vector2D(300, 500)
+        level.Level_Finish1 = New Vector2D(1500, 540)
+        level.AddFloor(New Vector2D(0, 580), New Vector2D(2000, 580), 40, Material.enumMaterial.Metal, Tex("objects\floor.png"))
+        Dim wall As Integer = level.AddBox(1550, 480, 40, 200, 100, Material.enumMaterial.Metal, Tex("objects\floor.png"))
+        level.LockObjectPosition(wall)
+        level.Grabbable(New Level_Editor.Pick_Structure(Level_Editor.Object_Category.PhysicsObject, wall, 0)) = False
         level.AddCrystal_Ordinary(New Vector2D(700, 540))
+        level.AddCrystal_Ordinary(New Vector2D(900, 540))
+        level.SaveLevel(Target(path))
+    End Sub
+
+    ''' <summary>Coop level 2: a longer floor with one crystal and the same wall past the finish.</summary>
+    Private Sub WriteCoopLevel2(ByVal path As String, ByVal physics As Physics, ByVal sounds As SoundFMOD)
+        Dim level As Level_Editor = NewLevel("Hand in Hand", physics, sounds)
+        level.Level_Start1 = New Vector2D(200, 500)
+        level.Level_Start2 = New Vector2D(300, 500)
+        level.Level_Finish1 = New Vector2D(1800, 540)
+        level.AddFloor(New Vector2D(0, 580), New Vector2D(2200, 580), 40, Material.enumMaterial.Metal, Tex("objects\floor.png"))
+        Dim wall As Integer = level.AddBox(1850, 480, 40, 200, 100, Material.enumMaterial.Metal, Tex("objects\floor.png"))
+        level.LockObjectPosition(wall)
+        level.Grabbable(New Level_Editor.Pick_Structure(Level_Editor.Object_Category.PhysicsObject, wall, 0)) = False
+        level.AddCrystal_Ordinary(New Vector2D(1000, 540))
         level.SaveLevel(Target(path))
     End Sub
 

@@ -72,6 +72,21 @@ Public Class LevelTests
         Assert.Equal(Pick(crate), Level.Partition_BodiesToReset_Pick(0, 0))
     End Sub
 
+    <Fact>
+    Public Sub CoopLevelCompletesOnceWhenBothPlayersReachTheFinish()
+        Dim completed As Integer = 0
+        AddHandler Level.OnLevelComplete, Sub() completed += 1
+        Level.Level_Finish1 = New Vector2D(1500, 540)
+        Level.StartGame()
+        Level.Update2Player(New Vector2D(1490, 545), New Vector2D(1300, 545))
+        Level.Update2Player(New Vector2D(1300, 545), New Vector2D(1510, 545))
+        Assert.Equal(0, completed)
+        Level.Update2Player(New Vector2D(1490, 545), New Vector2D(1530, 545))
+        Level.Update2Player(New Vector2D(1500, 540), New Vector2D(1500, 540))
+        Assert.Equal(1, completed)
+        Assert.True(Level.IsComplete)
+    End Sub
+
     Public Sub Dispose() Implements IDisposable.Dispose
         Physics.Dispose()
         Sounds.Exit_FMOD()

@@ -45,9 +45,9 @@ Friend Class RunningGame
         RunFor(0.1)
     End Sub
 
-    ''' <summary>Solo, then level n of the list; returns once the level has faded in.</summary>
-    Public Sub StartSoloLevel(ByVal n As Integer)
-        Click(512, 275)
+    ''' <summary>Solo or Coop, then level n of the list; returns once the level has faded in.</summary>
+    Public Sub StartLevel(ByVal coop As Boolean, ByVal n As Integer)
+        Click(512, If(coop, 375, 275))
         Click(132 + 200 * n, 382)
         RunFor(3)
     End Sub
@@ -55,6 +55,12 @@ Friend Class RunningGame
     Public ReadOnly Property Player1 As Player
         Get
             Return Field(Of Player)("Player1")
+        End Get
+    End Property
+
+    Public ReadOnly Property Player2 As Player
+        Get
+            Return Field(Of Player)("PLayer2")
         End Get
     End Property
 
