@@ -2,7 +2,7 @@
 ' callers; the simulation is handed on to Aether.Physics2D. This file holds the game-visible
 ' state of a body (ALVector2D, PhysicsState, MassInfo, Lifespan, Coefficients, Matrices, the
 ' collision ignorer) in the façade's own objects, so the game can read and write it from its own
-' thread while the engine steps. Friend members are for the engine (stage 2) only.
+' thread while the engine steps. Friend members are for the engine only.
 Imports System.Collections.Generic
 Imports AdvanceMath
 
