@@ -548,6 +548,7 @@ Partial Public Class Level_Editor
         Graphics(nGraphics).Visible = P.Visible
         Graphics(nGraphics).Velocity = P.Velocity
         Graphics(nGraphics).Lifetime = P.Lifetime
+        Graphics(nGraphics).Speed = P.Speed
         Graphics(nGraphics).Angle = P.Angle
         Graphics(nGraphics).Velocity = P.Velocity
         Graphics(nGraphics).IsExpired = False

@@ -200,6 +200,7 @@ Namespace Physics2DDotNet.Joints
     ''' <summary>Holds one body at an absolute angle.</summary>
     Public Class FixedAngleJoint
         Inherits Joint
+        Private m_Angle As Single
 
         ''' <summary>The held angle is the body's angle now.</summary>
         Public Sub New(ByVal body As Body, ByVal lifetime As Lifespan)
@@ -212,8 +213,15 @@ Namespace Physics2DDotNet.Joints
 
         ''' <summary>0 = stiff, near 1 = almost no effect.</summary>
         Public Property Softness() As Single
-        ''' <summary>The held angle in radians.</summary>
+        ''' <summary>The held angle in radians, kept from 0 to 2π (the game reads it back so).</summary>
         Public Property Angle() As Single
+            Get
+                Return m_Angle
+            End Get
+            Set(ByVal value As Single)
+                m_Angle = CSng(value - 2 * Math.PI * Math.Floor(value / (2 * Math.PI)))
+            End Set
+        End Property
         Public Property BiasFactor() As Single = 0.2F
     End Class
 #End Region

@@ -25,7 +25,7 @@ Namespace Physics2DDotNet
         ''' <summary>Radius of a particle's circle, in game units.</summary>
         Private Const ParticleRadius As Single = 0.5F
         ''' <summary>Acceleration (units/s²) an explosion gives per unit of its mass, at its centre.</summary>
-        Private Const ExplosionStrength As Single = 1500
+        Private Const ExplosionStrength As Single = 500
 
         ''' <summary>A body's simulated twin and the façade values it was last synced with.</summary>
         Private Class SimBody
@@ -234,6 +234,8 @@ Namespace Physics2DDotNet
             s.Mass = Single.NaN
             If TypeOf shape Is ParticleShape Then
                 s.Body.CreateCircle(ParticleRadius / UnitsPerMetre, 1)
+                ' A particle is a point: it does not turn, so no contact can spin it up.
+                s.Body.FixedRotation = True
                 Return
             End If
             Dim outline As New Vertices
@@ -355,7 +357,9 @@ Namespace Physics2DDotNet
 
         Private Shared Sub SetAngle(ByVal joint As AetherJoint, ByVal angle As Single, ByVal softness As Single, ByVal biasFactor As Single)
             Dim a As AetherJoints.AngleJoint = CType(joint, AetherJoints.AngleJoint)
-            a.TargetAngle = angle
+            ' The turn of the angle nearest the bodies' own, so that no body is spun whole turns.
+            Dim current As Single = a.BodyB.Rotation - a.BodyA.Rotation
+            a.TargetAngle = current + CSng(Math.IEEERemainder(angle - current, 2 * Math.PI))
             a.Softness = softness
             a.BiasFactor = biasFactor
         End Sub

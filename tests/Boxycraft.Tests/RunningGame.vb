@@ -15,9 +15,11 @@ Friend Class RunningGame
     Private ReadOnly SavedProfile As String
     Public ReadOnly Engine As GameEngine
 
-    Public Sub New()
+    ''' <param name="profile">Lines the game starts with in its profile, if given.</param>
+    Public Sub New(Optional ByVal profile As String = Nothing)
         ProfilePath = Path.Combine(Path.GetDirectoryName(GetType(RunningGame).Assembly.Location), "Resources", "Profile.txt")
         SavedProfile = File.ReadAllText(ProfilePath)
+        If profile IsNot Nothing Then File.WriteAllText(ProfilePath, profile)
         Engine = New GameEngine()
         Console.SetOut(TextWriter.Null)
         RunFor(2.5)
@@ -28,10 +30,12 @@ Friend Class RunningGame
         Return CType(GetType(GameEngine).GetField(name, Hidden).GetValue(Engine), T)
     End Function
 
-    Public Sub RunFor(ByVal seconds As Double)
+    ''' <param name="eachFrame">Runs before each frame, e.g. to hold the player's keys down.</param>
+    Public Sub RunFor(ByVal seconds As Double, Optional ByVal eachFrame As Action = Nothing)
         Dim frame As MethodInfo = GetType(GameEngine).GetMethod("UpdateGame", Hidden)
         Dim until As Double = HiResTimer.GetTime() + seconds
         While HiResTimer.GetTime() < until
+            If eachFrame IsNot Nothing Then eachFrame()
             frame.Invoke(Engine, Nothing)
         End While
         Assert.False(Field(Of Boolean)("Exiting"))
