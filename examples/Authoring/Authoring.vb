@@ -171,14 +171,12 @@ Module Authoring
         level.Level_Start2 = New Vector2D(310, 500)
         level.Level_Finish1 = New Vector2D(1800, 540)
         level.AddFloor(New Vector2D(0, 580), New Vector2D(2000, 580), 40, Material.enumMaterial.Metal, Tex("objects\floor.png"))
-        Dim spikes As Integer = level.AddBox(40, 540, 40, 40, 100, Material.enumMaterial.Death, Tex("objects\death.png"))
-        level.LockObjectPosition(spikes)
-        level.Grabbable(New Level_Editor.Pick_Structure(Level_Editor.Object_Category.PhysicsObject, spikes, 0)) = False
+        AddBlock(level, 40, 540, 40, 40, Material.enumMaterial.Death, Tex("objects\death.png"))
         level.AddFloor(New Vector2D(400, 450), New Vector2D(500, 450), 20, Material.enumMaterial.Metal, Tex("objects\floor.png"))
         Dim crate As Integer = level.AddBox(450, 434, 30, 30, 10, Material.enumMaterial.Wood, Tex("objects\box.png"))
         level.AddCrystal_Ordinary(New Vector2D(600, 540))
         level.AddPartition(New Vector2D(1000, 0), 400, 1000, New Vector2D(1100, 500))
-        level.Partition_SmartAddBodyToReset(0, New Level_Editor.Pick_Structure(Level_Editor.Object_Category.PhysicsObject, crate, 0))
+        level.Partition_SmartAddBodyToReset(0, Body(crate))
         level.SaveLevel(Target(path))
     End Sub
 
@@ -217,7 +215,7 @@ Module Authoring
         level.Switch_Action(n, level.Switch_nActions(n)) = a
     End Sub
 
-    ''' <summary>A fixed box: only a motor moves it.</summary>
+    ''' <summary>A fixed box that cannot be grabbed: only a motor moves it.</summary>
     Private Function AddBlock(ByVal level As Level_Editor, ByVal x As Single, ByVal y As Single, ByVal width As Single, ByVal height As Single, ByVal mat As Material.enumMaterial, ByVal texture As Integer) As Integer
         AddBlock = level.AddBox(x, y, width, height, 100, mat, texture)
         level.LockObjectPosition(AddBlock)
@@ -398,9 +396,7 @@ Module Authoring
         level.Level_Start2 = New Vector2D(300, 500)
         level.Level_Finish1 = New Vector2D(1500, 540)
         level.AddFloor(New Vector2D(0, 580), New Vector2D(2000, 580), 40, Material.enumMaterial.Metal, Tex("objects\floor.png"))
-        Dim wall As Integer = level.AddBox(1550, 480, 40, 200, 100, Material.enumMaterial.Metal, Tex("objects\floor.png"))
-        level.LockObjectPosition(wall)
-        level.Grabbable(New Level_Editor.Pick_Structure(Level_Editor.Object_Category.PhysicsObject, wall, 0)) = False
+        AddBlock(level, 1550, 480, 40, 200, Material.enumMaterial.Metal, Tex("objects\floor.png"))
         level.AddCrystal_Ordinary(New Vector2D(700, 540))
         level.AddCrystal_Ordinary(New Vector2D(900, 540))
         level.SaveLevel(Target(path))
@@ -413,9 +409,7 @@ Module Authoring
         level.Level_Start2 = New Vector2D(300, 500)
         level.Level_Finish1 = New Vector2D(1800, 540)
         level.AddFloor(New Vector2D(0, 580), New Vector2D(2200, 580), 40, Material.enumMaterial.Metal, Tex("objects\floor.png"))
-        Dim wall As Integer = level.AddBox(1850, 480, 40, 200, 100, Material.enumMaterial.Metal, Tex("objects\floor.png"))
-        level.LockObjectPosition(wall)
-        level.Grabbable(New Level_Editor.Pick_Structure(Level_Editor.Object_Category.PhysicsObject, wall, 0)) = False
+        AddBlock(level, 1850, 480, 40, 200, Material.enumMaterial.Metal, Tex("objects\floor.png"))
         level.AddCrystal_Ordinary(New Vector2D(1000, 540))
         level.SaveLevel(Target(path))
     End Sub
