@@ -51,27 +51,24 @@ Namespace Physics2DDotNet.Joints
     End Class
 #End Region
 
-#Region " HingeJoint "
-    ''' <summary>Pins two bodies together at one point; each may turn about it.</summary>
-    Public Class HingeJoint
+#Region " HingeJoint, StiffHingeJoint "
+    ''' <summary>
+    ''' Base of the joints that pin a point of one body to a point of another (the game never names
+    ''' it): the anchors, the break distance and the error correction.
+    ''' </summary>
+    Public MustInherit Class PinJoint
         Inherits Joint
         Private ReadOnly m_Anchor1 As Vector2D
         Private ReadOnly m_Anchor2 As Vector2D
 
-        ''' <param name="anchor">World point, taken into both bodies' frames now.</param>
-        Public Sub New(ByVal body1 As Body, ByVal body2 As Body, ByVal anchor As Vector2D, ByVal lifetime As Lifespan)
-            Me.New(body1, body2, ToLocal(body1, anchor), ToLocal(body2, anchor), lifetime)
-        End Sub
         ''' <param name="anchor1">Point in body1's frame.</param>
         ''' <param name="anchor2">Point in body2's frame.</param>
-        Public Sub New(ByVal body1 As Body, ByVal body2 As Body, ByVal anchor1 As Vector2D, ByVal anchor2 As Vector2D, ByVal lifetime As Lifespan)
+        Friend Sub New(ByVal body1 As Body, ByVal body2 As Body, ByVal anchor1 As Vector2D, ByVal anchor2 As Vector2D, ByVal lifetime As Lifespan)
             MyBase.New(lifetime, body1, body2)
             m_Anchor1 = anchor1
             m_Anchor2 = anchor2
         End Sub
 
-        ''' <summary>0 = rigid.</summary>
-        Public Property Softness() As Single
         ''' <summary>The joint breaks (expires) when its anchors drift further apart than this.</summary>
         Public Property DistanceTolerance() As Single = Single.PositiveInfinity
         ''' <summary>How much of the position error is corrected per step.</summary>
@@ -98,6 +95,42 @@ Namespace Physics2DDotNet.Joints
                 Return ToWorldOffset(Bodies(1), m_Anchor2)
             End Get
         End Property
+    End Class
+
+    ''' <summary>Pins two bodies together at one point; each may turn about it.</summary>
+    Public Class HingeJoint
+        Inherits PinJoint
+
+        ''' <param name="anchor">World point, taken into both bodies' frames now.</param>
+        Public Sub New(ByVal body1 As Body, ByVal body2 As Body, ByVal anchor As Vector2D, ByVal lifetime As Lifespan)
+            Me.New(body1, body2, ToLocal(body1, anchor), ToLocal(body2, anchor), lifetime)
+        End Sub
+        Public Sub New(ByVal body1 As Body, ByVal body2 As Body, ByVal anchor1 As Vector2D, ByVal anchor2 As Vector2D, ByVal lifetime As Lifespan)
+            MyBase.New(body1, body2, anchor1, anchor2, lifetime)
+        End Sub
+
+        ''' <summary>0 = rigid.</summary>
+        Public Property Softness() As Single
+    End Class
+
+    ''' <summary>A hinge that also locks the relative angle (a weld).</summary>
+    Public Class StiffHingeJoint
+        Inherits PinJoint
+
+        Public Sub New(ByVal body1 As Body, ByVal body2 As Body, ByVal anchor As Vector2D, ByVal lifetime As Lifespan)
+            Me.New(body1, body2, ToLocal(body1, anchor), ToLocal(body2, anchor), lifetime)
+        End Sub
+        Public Sub New(ByVal body1 As Body, ByVal body2 As Body, ByVal anchor1 As Vector2D, ByVal anchor2 As Vector2D, ByVal lifetime As Lifespan)
+            MyBase.New(body1, body2, anchor1, anchor2, lifetime)
+            Angle = RelativeAngle(body1, body2)
+        End Sub
+
+        ''' <summary>Softness of the point constraint.</summary>
+        Public Property HingeSoftness() As Single
+        ''' <summary>Softness of the angle constraint.</summary>
+        Public Property AngleSoftness() As Single
+        ''' <summary>Held angle of Bodies(1) relative to Bodies(0); the angle at creation by default.</summary>
+        Public Property Angle() As Single
     End Class
 #End Region
 
@@ -127,54 +160,6 @@ Namespace Physics2DDotNet.Joints
         Public ReadOnly Property vR1() As Vector2D
             Get
                 Return ToWorldOffset(Bodies(0), LocalAnchor)
-            End Get
-        End Property
-    End Class
-#End Region
-
-#Region " StiffHingeJoint "
-    ''' <summary>A hinge that also locks the relative angle (a weld).</summary>
-    Public Class StiffHingeJoint
-        Inherits Joint
-        Private ReadOnly m_Anchor1 As Vector2D
-        Private ReadOnly m_Anchor2 As Vector2D
-
-        Public Sub New(ByVal body1 As Body, ByVal body2 As Body, ByVal anchor As Vector2D, ByVal lifetime As Lifespan)
-            Me.New(body1, body2, ToLocal(body1, anchor), ToLocal(body2, anchor), lifetime)
-        End Sub
-        Public Sub New(ByVal body1 As Body, ByVal body2 As Body, ByVal anchor1 As Vector2D, ByVal anchor2 As Vector2D, ByVal lifetime As Lifespan)
-            MyBase.New(lifetime, body1, body2)
-            m_Anchor1 = anchor1
-            m_Anchor2 = anchor2
-            Angle = RelativeAngle(body1, body2)
-        End Sub
-
-        ''' <summary>Softness of the point constraint.</summary>
-        Public Property HingeSoftness() As Single
-        ''' <summary>Softness of the angle constraint.</summary>
-        Public Property AngleSoftness() As Single
-        ''' <summary>Held angle of Bodies(1) relative to Bodies(0); the angle at creation by default.</summary>
-        Public Property Angle() As Single
-        Public Property DistanceTolerance() As Single = Single.PositiveInfinity
-        Public Property BiasFactor() As Single = 0.2F
-        Public ReadOnly Property Anchor1() As Vector2D
-            Get
-                Return m_Anchor1
-            End Get
-        End Property
-        Public ReadOnly Property Anchor2() As Vector2D
-            Get
-                Return m_Anchor2
-            End Get
-        End Property
-        Public ReadOnly Property vR1() As Vector2D
-            Get
-                Return ToWorldOffset(Bodies(0), m_Anchor1)
-            End Get
-        End Property
-        Public ReadOnly Property vR2() As Vector2D
-            Get
-                Return ToWorldOffset(Bodies(1), m_Anchor2)
             End Get
         End Property
     End Class

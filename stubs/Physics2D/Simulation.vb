@@ -287,9 +287,8 @@ Namespace Physics2DDotNet
                 m_SimJoints.Add(j, sims)
             End If
             Dim tolerance As Single = Single.PositiveInfinity
-            If TypeOf j Is HingeJoint Then
-                tolerance = CType(j, HingeJoint).DistanceTolerance
-            ElseIf TypeOf j Is FixedHingeJoint Then
+            If TypeOf j Is PinJoint Then tolerance = CType(j, PinJoint).DistanceTolerance
+            If TypeOf j Is FixedHingeJoint Then
                 Dim h As FixedHingeJoint = CType(j, FixedHingeJoint)
                 Dim r As AetherJoints.RevoluteJoint = CType(sims(0), AetherJoints.RevoluteJoint)
                 r.LocalAnchorA = ToSim(h.Anchor)
@@ -298,7 +297,6 @@ Namespace Physics2DDotNet
             ElseIf TypeOf j Is StiffHingeJoint Then
                 Dim h As StiffHingeJoint = CType(j, StiffHingeJoint)
                 SetAngle(sims(1), h.Angle, h.AngleSoftness, h.BiasFactor)
-                tolerance = h.DistanceTolerance
             ElseIf TypeOf j Is AngleJoint Then
                 Dim a As AngleJoint = CType(j, AngleJoint)
                 SetAngle(sims(0), a.Angle, a.Softness, a.BiasFactor)
