@@ -44,6 +44,8 @@ Public Class GameEngine
     Private CTime As Single
 
     Private KeyDownTime As Single
+    ''' <summary>True while the physics is paused by the P key.</summary>
+    Private bKeyPaused As Boolean
 
     Private ResetButton1Time As Single
     Private ResetButton1LTime As Single
@@ -459,6 +461,7 @@ Public Class GameEngine
 
         'Reset Timer
         Counter = 0.0F
+        bKeyPaused = False
 
     End Sub
 
@@ -507,6 +510,7 @@ Public Class GameEngine
             ' These values must be reset before loading so the Loading branch starts a fresh fade
             ' once the new level's thread finishes.
             Counter = 0.0F
+            bKeyPaused = False
             FadeStartTime = -1.0F
             FadeVal = 0.0F
             If b2PLayer Then
@@ -579,15 +583,12 @@ Public Class GameEngine
                         ' During a fade the world is still drawn but frozen.
                         If GUI.Fading_State = Boxycraft.GUI.Enum_Fading_State.None Then
 
-                            If Not PEngine.Running Then
+                            If Not PEngine.Running And Not bKeyPaused Then
                                 PEngine.Unpause()
                             End If
 
                             'increment timer
                             Counter += CTime - LTime
-                            ' The stored time is kept to hundredths of a second. Decimal.Round
-                            ' rounds halves to even by default, so 12.3456 becomes 12.35.
-                            Counter = Decimal.Round(CDec(Counter), 2)
 
                             CheckForInput()
                             If Exiting Then
@@ -883,8 +884,8 @@ Public Class GameEngine
             Crystals = Player1.Crystals_Count
         End If
 
-        ' The time shown is rounded to whole seconds when Counter is converted to an Integer. The
-        ' best time saved below still keeps hundredths.
+        ' The time shown and the best time saved are rounded to whole seconds when Counter is
+        ' converted to an Integer.
         Dim ts As TimeSpan = New TimeSpan(0, 0, Counter)
 
         ' A BestTime of 0 means the level has no recorded time yet, so any finishing time is
@@ -1416,7 +1417,8 @@ Public Class GameEngine
 
         If m_keyboard.State(Key.P) Then
             If (CTime - KeyDownTime > 0.2) Then 'Check key delay
-                'Toggle pause
+                'Toggle pause, which holds until P is pressed again
+                bKeyPaused = PEngine.Running
                 If PEngine.Running Then
                     'pause
                     PEngine.Pause()

@@ -273,14 +273,14 @@ Partial Public Class Level_Editor
         bLevelComplete = False
         SoundsPaused = True
 
+        bLoading = True
+        State = State_Enum.Loading
+
         LoadingThread = New Thread(AddressOf LoadLevel_Background)
         LoadingThread.Name = "BackgroundLoadThread"
         ' As a background thread it does not keep the process alive if the editor exits mid-load.
         LoadingThread.IsBackground = True
         LoadingThread.Start(path)
-
-        bLoading = True
-        State = State_Enum.Loading
     End Sub
     ''' <summary>
     ''' Every exit path sets bLoading to False, including the failures. Only an invalid-content

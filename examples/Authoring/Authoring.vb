@@ -318,7 +318,7 @@ Module Authoring
 
         ' The pool, with waves, a floating box and sound 1, a waterfall. Swimming near the bottom
         ' (switch 2) mutes the waterfall and pushes the box right until the swimmer leaves.
-        level.AddWater(New Vector2D(1300, 590), New Vector2D(1700, 780))
+        level.AddWater(New Vector2D(1300, 565), New Vector2D(1700, 780))
         level.Water_wavegenMin(0) = -3
         level.Water_wavegenMax(0) = 3
         level.Water_wavegenStep(0) = 4

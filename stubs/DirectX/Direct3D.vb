@@ -350,7 +350,7 @@ Namespace Global.Microsoft.DirectX.Direct3D
         ''' <summary>
         ''' Shows nothing, but waits for the next vertical retrace of a 60 Hz display, as
         ''' PresentInterval One and Default (the game's only intervals) do. The game's per-frame
-        ''' timing (the level clock kept to hundredths, eased turns) expects frames of that length.
+        ''' timing (eased turns) expects frames of that length.
         ''' </summary>
         Public Sub Present()
             Dim frameTicks As Long = Diagnostics.Stopwatch.Frequency \ RefreshRate

@@ -72,4 +72,27 @@ Public Class GameTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub TheLevelClockCountsTheTimePlayed()
+        Using game As New RunningGame()
+            game.StartLevel(False, 1)
+            Dim start As Single = game.Field(Of Single)("Counter")
+            game.RunFor(2)
+            Assert.InRange(game.Field(Of Single)("Counter") - start, 1.9, 2.1)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub PHoldsThePhysicsPauseUntilPressedAgain()
+        Using game As New RunningGame()
+            game.StartLevel(False, 1)
+            game.SetKey(Keys.P, True) : game.SetKey(Keys.P, False)
+            game.RunFor(0.5)
+            Assert.False(game.Field(Of Physics)("PEngine").Running())
+            game.SetKey(Keys.P, True) : game.SetKey(Keys.P, False)
+            game.RunFor(0.1)
+            Assert.True(game.Field(Of Physics)("PEngine").Running())
+        End Using
+    End Sub
+
 End Class

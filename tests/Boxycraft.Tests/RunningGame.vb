@@ -49,6 +49,12 @@ Friend Class RunningGame
         RunFor(0.1)
     End Sub
 
+    ''' <summary>Holds a key down on the game's window, or lets it go, for the keyboard the game reads.</summary>
+    Public Sub SetKey(ByVal key As Keys, ByVal down As Boolean)
+        Dim handler As String = If(down, "OnKeyDown", "OnKeyUp")
+        GetType(Control).GetMethod(handler, Hidden).Invoke(Engine, New Object() {New KeyEventArgs(key)})
+    End Sub
+
     ''' <summary>Solo or Coop, then level n of the list; returns once the level has faded in.</summary>
     Public Sub StartLevel(ByVal coop As Boolean, ByVal n As Integer)
         Click(512, If(coop, 375, 275))
