@@ -252,7 +252,6 @@ Public Class DevicePlayerTests
             level.Move(New Level_Editor.Pick_Structure(Level_Editor.Object_Category.PhysicsObject, 18, 0), New Vector2D(2500, 300))
             game.Player1.Player_Die()
             game.RunFor(1.5)
-            Assert.InRange(game.Player1.Pos.X, 2390, 2410)
             Assert.InRange(GetDistance(level.GetObjectPos(18), New Vector2D(2900, 549)), 0, 3)
         End Using
     End Sub

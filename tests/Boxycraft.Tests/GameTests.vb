@@ -30,19 +30,72 @@ Public Class GameTests
     End Sub
 
     <Fact>
-    Public Sub DeathRespawnsAtTheStartThenAtTheCheckpointReached()
+    Public Sub ArrowKeysWalkAndJumpThroughACrystalAndTheMouseHeldOnABoxGrabsIt()
         Using game As New RunningGame()
             game.StartLevel(False, 1)
-            game.Player1.SetPos(New Vector2D(800, 530))
-            game.Player1.Player_Die()
-            game.RunFor(1.5)
+            Dim ground As Single = game.Player1.Pos.Y
+            game.SetKey(Keys.Right, True)
+            game.RunFor(2)
+            game.SetKey(Keys.Right, False)
+            Assert.True(game.Player1.Pos.X > 650)
+            Assert.Equal(1, game.Player1.Crystals_Count)
+            Dim top As Single = ground
+            game.SetKey(Keys.Up, True)
+            game.RunFor(0.5, Sub() top = Math.Min(top, game.Player1.Pos.Y))
+            game.SetKey(Keys.Up, False)
+            Assert.True(top < ground - 20)
+
+            ' The crate (object 3) put down beside the player, and the mouse on it.
+            game.RunFor(0.5)
+            Dim crate As New Vector2D(game.Player1.Pos.X + 50, game.Player1.Pos.Y)
+            game.Field(Of Level_Editor)("MyLevel").Move(New Level_Editor.Pick_Structure(Level_Editor.Object_Category.PhysicsObject, 3, 0), crate)
+            game.Field(Of GUI)("GUI").Mouse_Pos = crate - game.Field(Of Camera)("Camera").Pos
+            game.SetLeftButton(True)
+            game.RunFor(0.5)
+            Assert.True(game.Player1.IsHolding)
+            game.SetLeftButton(False)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub TouchingTheDeadlyBlockKillsAndRespawnsAtTheStartThenAtTheCheckpointReached()
+        Using game As New RunningGame()
+            game.StartLevel(False, 1)
+            game.Player1.SetPos(New Vector2D(40, 480))
+            game.RunFor(2)
             Assert.InRange(game.Player1.Pos.X, 240, 260)
 
             game.Player1.SetPos(New Vector2D(1200, 530))
             game.RunFor(0.3)
-            game.Player1.Player_Die()
-            game.RunFor(1.5)
+            game.Player1.SetPos(New Vector2D(40, 480))
+            game.RunFor(2)
             Assert.InRange(game.Player1.Pos.X, 1090, 1110)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub EscapeHoldsThePhysicsAndTheClockUntilOKAndRestartPutsThePlayerBackAtTheStart()
+        Using game As New RunningGame()
+            game.StartLevel(False, 1)
+            game.Player1.SetPos(New Vector2D(800, 400))
+            game.SetKey(Keys.Escape, True) : game.SetKey(Keys.Escape, False)
+            game.RunFor(0.1)
+            Dim clock As Single = game.Field(Of Single)("Counter")
+            Dim height As Single = game.Player1.Pos.Y
+            game.RunFor(0.5)
+            Assert.Equal(clock, game.Field(Of Single)("Counter"))
+            Assert.Equal(height, game.Player1.Pos.Y)
+
+            game.Click(512, 275)
+            game.RunFor(0.9)
+            Assert.True(game.Field(Of Single)("Counter") > clock + 0.5)
+            Assert.True(game.Player1.Pos.Y > height + 50)
+
+            game.SetKey(Keys.Escape, True) : game.SetKey(Keys.Escape, False)
+            game.RunFor(0.1)
+            game.Click(512, 375)
+            game.RunFor(3)
+            Assert.InRange(game.Player1.Pos.X, 240, 260)
         End Using
     End Sub
 

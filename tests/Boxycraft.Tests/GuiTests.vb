@@ -1,83 +1,110 @@
 Imports AdvanceMath
 
 ''' <summary>
-''' Menu-button dispatch through GUI, with the shipped menus and level lists set up as
-''' GameEngine.Initialize does. Button centres: main menu Solo (512, 275), Coop (512, 375),
-''' Exit (512, 475); level lists Back (140, 705) and level 1 (332, 382).
+''' The menus of the whole game. Button centres: main menu Solo (512, 275), Coop (512, 375),
+''' Exit (512, 475); level lists Back (140, 705), level 1 (332, 382) and level 2 (532, 382).
 ''' </summary>
 Public Class GuiTests
 
-    Private ReadOnly Gui As GUI
-    Private Exited As Boolean
-    Private Started As New List(Of String)
+    Private Shared Function CurrentMenu(ByVal game As RunningGame) As GUI.Menu_Enum
+        Return game.Field(Of GUI.Menu_Enum)("CurrentMenu", game.Field(Of GUI)("GUI"))
+    End Function
 
-    Public Sub New()
-        Directory.SetCurrentDirectory(Path.Combine(Path.GetDirectoryName(GetType(GuiTests).Assembly.Location), "Resources"))
-        LoadSettings("Settings.txt")
-        Dim tman As New TextureManager()
-        Dim grafix As New DX_Grafix(tman)
-        grafix.Initialize(IntPtr.Zero, False)
-        Dim fonts As New FontRenderer(grafix, tman)
-        fonts.LoadFont("fonts\font.fnt")
-        Gui = New GUI(grafix, tman, fonts)
-        Gui.AddMainMenu("Menus\MainMenu.mnu")
-        Gui.AddLevelSelectMenu1("Menus\newLevelSelect")
-        Gui.AddLevelSelectMenu2("Menus\newLevelSelect2")
-        Gui.AddGameOverMenu("Menus\gameover.mnu")
-        Gui.AddPauseMenu("Menus\PauseMenu.mnu")
-        Gui.AddLevelCompleteMenu("Menus\LevelComplete.mnu")
-        Gui.ShowMenu(GUI.Menu_Enum.MainMenu)
-        LoadLevels1("levellistsolo.txt")
-        LoadLevels2("levellistcoop.txt")
-        LoadProfile("Profile.txt")
-        AddHandler Gui.OnExitGame, Sub() Exited = True
-        AddHandler Gui.OnNewGame, Sub(coop As Boolean, level As Integer) Started.Add(String.Format("{0} {1}", coop, level))
-    End Sub
-
-    ''' <summary>A press and release at (x, y), then two frames, in which a fade ends.</summary>
-    Private Sub Click(ByVal x As Single, ByVal y As Single)
-        Gui.Mouse_Pos = New Vector2D(x, y)
-        Gui.CheckMouse(True)
-        Gui.CheckMouse(False)
-        Gui.Render()
-        Gui.Render()
+    <Fact>
+    Public Sub TheIntroPlaysThenTheMainMenuShowsWithItsMusic()
+        Using game As New RunningGame()
+            Assert.True(game.Field(Of SlideShow)("BoxBoySlide").IsComplete)
+            Assert.Equal(GUI.GUI_State.FullMenu, game.Field(Of GUI)("GUI").State)
+            Assert.Equal(GUI.Menu_Enum.MainMenu, CurrentMenu(game))
+            Assert.True(game.Field(Of SoundFMOD)("Sounds").IsPlaying(game.Field(Of Integer)("Musictrack_Menu")))
+        End Using
     End Sub
 
     <Fact>
     Public Sub ExitButtonEndsTheGame()
-        Click(512, 325)
-        Assert.False(Exited)
-        Click(512, 475)
-        Assert.True(Exited)
+        Using game As New RunningGame()
+            game.Click(512, 325)
+            Assert.False(game.Field(Of Boolean)("Exiting"))
+            game.Click(512, 475)
+            Assert.True(game.Field(Of Boolean)("Exiting"))
+        End Using
     End Sub
 
     <Fact>
-    Public Sub SoloAndCoopOpenTheirListsWhoseLevelsStartThatGame()
-        Click(512, 275)
-        Click(332, 382)
-        Assert.Equal(New String() {"False 1"}, Started)
-        Assert.Equal(GUI.GUI_State.Game, Gui.State)
-
-        Gui.ShowMenu(GUI.Menu_Enum.MainMenu)
-        Gui.Render() : Gui.Render()
-        Click(512, 375)
-        Click(332, 382)
-        Assert.Equal(New String() {"False 1", "True 1"}, Started)
+    Public Sub OnlyALevelTheProfileUnlockedStartsFromItsButton()
+        Using game As New RunningGame()
+            game.Click(512, 275)
+            game.Click(532, 382)
+            Assert.Equal(-1, game.Field(Of Integer)("CurrentLevel"))
+            Assert.Equal(GUI.Menu_Enum.LevelSelectSolo, CurrentMenu(game))
+            game.Click(332, 382)
+            Assert.Equal(1, game.Field(Of Integer)("CurrentLevel"))
+            Assert.Equal(GUI.GUI_State.Game, game.Field(Of GUI)("GUI").State)
+        End Using
     End Sub
 
     <Fact>
     Public Sub BackAndEscapeLeaveAListForTheMainMenu()
-        Click(512, 275)
-        Click(140, 705)
-        Click(512, 475)
-        Assert.True(Exited)
+        Using game As New RunningGame()
+            game.Click(512, 275)
+            game.Click(140, 705)
+            Assert.Equal(GUI.Menu_Enum.MainMenu, CurrentMenu(game))
+            game.Click(512, 375)
+            Assert.Equal(GUI.Menu_Enum.LevelSelectCoop, CurrentMenu(game))
+            game.SetKey(Keys.Escape, True) : game.SetKey(Keys.Escape, False)
+            game.RunFor(0.1)
+            Assert.Equal(GUI.Menu_Enum.MainMenu, CurrentMenu(game))
+        End Using
+    End Sub
 
-        Exited = False
-        Click(512, 375)
-        Gui.Sendkey_Escape()
-        Gui.Render() : Gui.Render()
-        Click(512, 475)
-        Assert.True(Exited)
+End Class
+
+''' <summary>
+''' Menus and slideshows made with their editing calls, saved by SaveMenu and loaded back by
+''' LoadMenu as the game loads them.
+''' </summary>
+Public Class MenuFileTests
+
+    <Fact>
+    Public Sub SavedMenuAndSlideshowLoadBackWithTheSameButtonsLevelsAndGraphics()
+        Directory.SetCurrentDirectory(Path.Combine(Path.GetDirectoryName(GetType(MenuFileTests).Assembly.Location), "Resources"))
+        LoadSettings("Settings.txt")
+        Dim tman As New TextureManager()
+        Dim grafix As New DX_Grafix(tman)
+        grafix.Initialize(IntPtr.Zero, False)
+        Dim tex As Integer = tman.AddTexture(grafix.Device, "Graphics\level.png")
+        Dim file As String = Path.GetTempFileName()
+
+        Dim menu As New LevelMenu(grafix, tman)
+        menu.ButtonAction(menu.AddButton(New Vector2D(40, 680), tex, 200, 50)) = GUI.ButtonEnum.Back
+        menu.LevelButton_Level(menu.AddLevelButton(New Vector2D(300, 350), tex, 64, 64)) = 2
+        menu.SaveMenu(file)
+        menu = New LevelMenu(grafix, tman)
+        menu.LoadMenu(file)
+        Assert.Equal(GUI.ButtonEnum.Back, menu.ButtonAction(0))
+        Assert.Equal(2, menu.LevelButton_Level(0))
+        Assert.Equal(GUI.ButtonEnum.Back, menu.CheckInput(New Vector2D(140, 705), True))
+        Assert.Equal(GUI.ButtonEnum.NewGame, menu.CheckInput(New Vector2D(332, 382), True))
+
+        Dim show As New SlideShow(grafix, tman, New FontRenderer(grafix, tman))
+        IO.File.Delete(file)
+        show.SaveMenu(file)
+        show.LoadMenu(file)
+        Dim slide As SlideShow.Reduced_Animation
+        slide.Graphic = show.AddGraphic(New Vector2D(512, 384), tex, 128, 128)
+        ReDim slide.Frames(0)
+        slide.Frames(0).Points = New Physics2DDotNet.ALVector2D() {New Physics2DDotNet.ALVector2D(0, 512, -100), New Physics2DDotNet.ALVector2D(360, 512, 384)}
+        slide.Frames(0).Scaling = New Vector2D() {New Vector2D(1, 1), New Vector2D(1, 1)}
+        slide.Frames(0).Time = 2
+        slide.Frames(0).Visible = True
+        show.AddReducedFrame(slide)
+        IO.File.Delete(file)
+        show.SaveMenu(file)
+        show = New SlideShow(grafix, tman, New FontRenderer(grafix, tman))
+        show.LoadMenu(file)
+        IO.File.Delete(file)
+        Assert.Equal(New Vector2D(512, 384), show.Graphics_Pos(0))
+        Assert.Equal(New Physics2DDotNet.ALVector2D(360, 512, 384), show.Frame_Point(0, 0, 1))
     End Sub
 
 End Class

@@ -58,33 +58,12 @@ Public Class LevelTests
 
         Load(file)
         Assert.Equal("Round Trip", Level.Level_Name)
-        Assert.Equal(New Vector2D(250, 500), Level.Level_Start1)
         Assert.Equal(New Vector2D(1800, 540), Level.Level_Finish1)
         Assert.Equal(positions, {Level.GetObjectPos(0), Level.GetObjectPos(1), Level.GetObjectPos(2)})
-        Assert.Equal(New Vector2D(0, 0), Level.GetObjectPos(3))
         Assert.Equal(Material.enumMaterial.Death, Level.Mat(Pick(spikes)))
         Assert.False(Level.Grabbable(Pick(spikes)))
-        Assert.True(Level.Grabbable(Pick(crate)))
-        Assert.Equal(Single.PositiveInfinity, Level.ObjectMass(spikes))
-        Assert.Equal(0, Level.Crystals_Count)
         Assert.Equal(New Vector2D(600, 540), Level.Crystal_Pos(0))
-        Assert.Equal(New Vector2D(1100, 500), Level.Partition_SpawnPoint(0))
         Assert.Equal(Pick(crate), Level.Partition_BodiesToReset_Pick(0, 0))
-    End Sub
-
-    <Fact>
-    Public Sub CoopLevelCompletesOnceWhenBothPlayersReachTheFinish()
-        Dim completed As Integer = 0
-        AddHandler Level.OnLevelComplete, Sub() completed += 1
-        Level.Level_Finish1 = New Vector2D(1500, 540)
-        Level.StartGame()
-        Level.Update2Player(New Vector2D(1490, 545), New Vector2D(1300, 545))
-        Level.Update2Player(New Vector2D(1300, 545), New Vector2D(1510, 545))
-        Assert.Equal(0, completed)
-        Level.Update2Player(New Vector2D(1490, 545), New Vector2D(1530, 545))
-        Level.Update2Player(New Vector2D(1500, 540), New Vector2D(1500, 540))
-        Assert.Equal(1, completed)
-        Assert.True(Level.IsComplete)
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose

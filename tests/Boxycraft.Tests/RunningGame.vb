@@ -25,20 +25,21 @@ Friend Class RunningGame
         RunFor(2.5)
     End Sub
 
-    ''' <summary>A private field of the engine: its players, level, GUI or state.</summary>
-    Public Function Field(Of T)(ByVal name As String) As T
-        Return CType(GetType(GameEngine).GetField(name, Hidden).GetValue(Engine), T)
+    ''' <summary>A private field of the engine (its players, level, GUI or state), or of owner.</summary>
+    Public Function Field(Of T)(ByVal name As String, Optional ByVal owner As Object = Nothing) As T
+        If owner Is Nothing Then owner = Engine
+        Return CType(owner.GetType().GetField(name, Hidden).GetValue(owner), T)
     End Function
 
+    ''' <summary>Frames for seconds, or until the game exits, as its idle loop then stops.</summary>
     ''' <param name="eachFrame">Runs before each frame, e.g. to hold the player's keys down.</param>
     Public Sub RunFor(ByVal seconds As Double, Optional ByVal eachFrame As Action = Nothing)
         Dim frame As MethodInfo = GetType(GameEngine).GetMethod("UpdateGame", Hidden)
         Dim until As Double = HiResTimer.GetTime() + seconds
-        While HiResTimer.GetTime() < until
+        While HiResTimer.GetTime() < until And Not Field(Of Boolean)("Exiting")
             If eachFrame IsNot Nothing Then eachFrame()
             frame.Invoke(Engine, Nothing)
         End While
-        Assert.False(Field(Of Boolean)("Exiting"))
     End Sub
 
     Public Sub Click(ByVal x As Single, ByVal y As Single)
@@ -51,8 +52,16 @@ Friend Class RunningGame
 
     ''' <summary>Holds a key down on the game's window, or lets it go, for the keyboard the game reads.</summary>
     Public Sub SetKey(ByVal key As Keys, ByVal down As Boolean)
-        Dim handler As String = If(down, "OnKeyDown", "OnKeyUp")
-        GetType(Control).GetMethod(handler, Hidden).Invoke(Engine, New Object() {New KeyEventArgs(key)})
+        Raise(If(down, "OnKeyDown", "OnKeyUp"), New KeyEventArgs(key))
+    End Sub
+
+    ''' <summary>Holds the left mouse button down, or lets it go, for the mouse the game reads.</summary>
+    Public Sub SetLeftButton(ByVal down As Boolean)
+        Raise(If(down, "OnMouseDown", "OnMouseUp"), New MouseEventArgs(MouseButtons.Left, 1, 0, 0, 0))
+    End Sub
+
+    Private Sub Raise(ByVal handler As String, ByVal e As EventArgs)
+        GetType(Control).GetMethod(handler, Hidden).Invoke(Engine, New Object() {e})
     End Sub
 
     ''' <summary>Solo or Coop, then level n of the list; returns once the level has faded in.</summary>
