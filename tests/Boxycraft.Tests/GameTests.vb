@@ -78,8 +78,7 @@ Public Class GameTests
         Using game As New RunningGame()
             game.StartLevel(False, 1)
             game.Player1.SetPos(New Vector2D(800, 400))
-            game.SetKey(Keys.Escape, True) : game.SetKey(Keys.Escape, False)
-            game.RunFor(0.1)
+            game.Press(Keys.Escape)
             Dim clock As Single = game.Field(Of Single)("Counter")
             Dim height As Single = game.Player1.Pos.Y
             game.RunFor(0.5)
@@ -91,8 +90,7 @@ Public Class GameTests
             Assert.True(game.Field(Of Single)("Counter") > clock + 0.5)
             Assert.True(game.Player1.Pos.Y > height + 50)
 
-            game.SetKey(Keys.Escape, True) : game.SetKey(Keys.Escape, False)
-            game.RunFor(0.1)
+            game.Press(Keys.Escape)
             game.Click(512, 375)
             game.RunFor(3)
             Assert.InRange(game.Player1.Pos.X, 240, 260)
@@ -139,11 +137,10 @@ Public Class GameTests
     Public Sub PHoldsThePhysicsPauseUntilPressedAgain()
         Using game As New RunningGame()
             game.StartLevel(False, 1)
-            game.SetKey(Keys.P, True) : game.SetKey(Keys.P, False)
-            game.RunFor(0.5)
+            game.Press(Keys.P)
+            game.RunFor(0.4)
             Assert.False(game.Field(Of Physics)("PEngine").Running())
-            game.SetKey(Keys.P, True) : game.SetKey(Keys.P, False)
-            game.RunFor(0.1)
+            game.Press(Keys.P)
             Assert.True(game.Field(Of Physics)("PEngine").Running())
         End Using
     End Sub

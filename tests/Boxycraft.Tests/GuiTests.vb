@@ -51,8 +51,7 @@ Public Class GuiTests
             Assert.Equal(GUI.Menu_Enum.MainMenu, CurrentMenu(game))
             game.Click(512, 375)
             Assert.Equal(GUI.Menu_Enum.LevelSelectCoop, CurrentMenu(game))
-            game.SetKey(Keys.Escape, True) : game.SetKey(Keys.Escape, False)
-            game.RunFor(0.1)
+            game.Press(Keys.Escape)
             Assert.Equal(GUI.Menu_Enum.MainMenu, CurrentMenu(game))
         End Using
     End Sub

@@ -55,6 +55,13 @@ Friend Class RunningGame
         Raise(If(down, "OnKeyDown", "OnKeyUp"), New KeyEventArgs(key))
     End Sub
 
+    ''' <summary>A press and release of a key, then frames for a tenth of a second, as Click does.</summary>
+    Public Sub Press(ByVal key As Keys)
+        SetKey(key, True)
+        SetKey(key, False)
+        RunFor(0.1)
+    End Sub
+
     ''' <summary>Holds the left mouse button down, or lets it go, for the mouse the game reads.</summary>
     Public Sub SetLeftButton(ByVal down As Boolean)
         Raise(If(down, "OnMouseDown", "OnMouseUp"), New MouseEventArgs(MouseButtons.Left, 1, 0, 0, 0))
