@@ -31,93 +31,100 @@ Public Class FontRenderer
         Dim Splitchars() As Char = {" ", "="}
         Dim row() As String
         Dim temppage As Integer
-        While fs.EndOfStream = False
-            ReadLine = fs.ReadLine()
-            ' Splitting on both space and '=' turns "key=value" into adjacent tokens, so a key's
-            ' value is always row(a + 1).
-            row = ReadLine.Split(Splitchars)
-            If row(0) = "info" Then
-                For a = 1 To row.Length - 1
-                    If row(a) = "size" Then Charset.RenderedSize = Integer.Parse(row(a + 1))
-                Next
-            ElseIf row(0) = "common" Then
-                For a = 1 To row.Length - 1
-                    If row(a) = "lineHeight" Then
-                        Charset.LineHeight = Integer.Parse(row(a + 1))
-                    ElseIf row(a) = "base" Then
-                        Charset.Base = Integer.Parse(row(a + 1))
-                    ElseIf row(a) = "scaleW" Then
-                        Charset.Width = Integer.Parse(row(a + 1))
-                    ElseIf row(a) = "scaleH" Then
-                        Charset.Height = Integer.Parse(row(a + 1))
-                    ElseIf row(a) = "pages" Then
-                        Charset.Pages = Integer.Parse(row(a + 1))
-                        ' Pages is only allocated here, so the "common" line must come before any
-                        ' "page" line in the file.
-                        ReDim Pages(Charset.Pages - 1)
-                    End If
-                Next
-            ElseIf row(0) = "page" Then
-                ' A page line without an id writes to slot 0.
-                temppage = 0
-                Dim s As String
-                For a = 1 To row.Length - 1
-                    If row(a) = "id" Then
-                        temppage = Integer.Parse(row(a + 1))
-                    ElseIf row(a) = "file" Then
-                        s = row(a + 1)
-                        ' File names are quoted in the description, so the quotes are trimmed
-                        ' before loading.
-                        s = s.Trim(CType("""", Char))
-                        ' Textures are loaded relative to a "fonts\" folder. Pages maps a page id
-                        ' to the handle AddTexture returns.
-                        Pages(temppage) = TMan.AddTexture(Grafix.Device, "fonts\" & s)
-                    End If
-                Next
-            ElseIf row(0) = "char" Then
-                ' On a char line temppage holds the character id. Fields are written to whichever
-                ' id was last read, so "id" must come before the other fields on the line.
-                temppage = 0
-                For a = 1 To row.Length - 1
-                    If row(a) = "id" Then
-                        temppage = Integer.Parse(row(a + 1))
-                    ElseIf row(a) = "x" Then
-                        Charset.Characters(temppage).x = Integer.Parse(row(a + 1))
-                    ElseIf row(a) = "y" Then
-                        Charset.Characters(temppage).y = Integer.Parse(row(a + 1))
-                    ElseIf row(a) = "width" Then
-                        Charset.Characters(temppage).width = Integer.Parse(row(a + 1))
-                    ElseIf row(a) = "height" Then
-                        Charset.Characters(temppage).height = Integer.Parse(row(a + 1))
-                    ElseIf row(a) = "xoffset" Then
-                        Charset.Characters(temppage).xoffset = Integer.Parse(row(a + 1))
-                    ElseIf row(a) = "yoffset" Then
-                        Charset.Characters(temppage).yoffset = Integer.Parse(row(a + 1))
-                    ElseIf row(a) = "xadvance" Then
-                        Charset.Characters(temppage).xadvance = Integer.Parse(row(a + 1))
-                    ElseIf row(a) = "page" Then
-                        Charset.Characters(temppage).page = Integer.Parse(row(a + 1))
-                    End If
-                Next
-            ElseIf row(0) = "kerning" Then
-                ' A kerning line without "first" is stored on character 0.
-                temppage = 0
-                Dim kern As Kerning_Struc
-                For a = 1 To row.Length - 1
-                    If row(a) = "first" Then
-                        temppage = Integer.Parse(row(a + 1))
-                    ElseIf row(a) = "second" Then
-                        kern.Second = Integer.Parse(row(a + 1))
-                    ElseIf row(a) = "amount" Then
-                        kern.Amount = Integer.Parse(row(a + 1))
-                    End If
-                Next
-                ' The pair is stored on the first character's list. Repeated pairs are appended
-                ' again, not merged.
-                Charset.Characters(temppage).KerningList.Add(kern)
-            End If
-        End While
-        fs.Close()
+        Try
+            While fs.EndOfStream = False
+                ReadLine = fs.ReadLine()
+                ' Splitting on both space and '=' turns "key=value" into adjacent tokens, so a key's
+                ' value is always row(a + 1).
+                row = ReadLine.Split(Splitchars)
+                If row(0) = "info" Then
+                    For a = 1 To row.Length - 1
+                        If row(a) = "size" Then Charset.RenderedSize = Integer.Parse(row(a + 1))
+                    Next
+                ElseIf row(0) = "common" Then
+                    For a = 1 To row.Length - 1
+                        If row(a) = "lineHeight" Then
+                            Charset.LineHeight = Integer.Parse(row(a + 1))
+                        ElseIf row(a) = "base" Then
+                            Charset.Base = Integer.Parse(row(a + 1))
+                        ElseIf row(a) = "scaleW" Then
+                            Charset.Width = Integer.Parse(row(a + 1))
+                        ElseIf row(a) = "scaleH" Then
+                            Charset.Height = Integer.Parse(row(a + 1))
+                        ElseIf row(a) = "pages" Then
+                            Charset.Pages = Integer.Parse(row(a + 1))
+                            ' Pages is only allocated here, so the "common" line must come before any
+                            ' "page" line in the file.
+                            ReDim Pages(Charset.Pages - 1)
+                        End If
+                    Next
+                ElseIf row(0) = "page" Then
+                    ' A page line without an id writes to slot 0.
+                    temppage = 0
+                    Dim s As String
+                    For a = 1 To row.Length - 1
+                        If row(a) = "id" Then
+                            temppage = Integer.Parse(row(a + 1))
+                        ElseIf row(a) = "file" Then
+                            s = row(a + 1)
+                            ' File names are quoted in the description, so the quotes are trimmed
+                            ' before loading.
+                            s = s.Trim(CType("""", Char))
+                            ' Textures are loaded relative to a "fonts\" folder. Pages maps a page id
+                            ' to the handle AddTexture returns.
+                            Pages(temppage) = TMan.AddTexture(Grafix.Device, "fonts\" & s)
+                        End If
+                    Next
+                ElseIf row(0) = "char" Then
+                    ' On a char line temppage holds the character id. Fields are written to whichever
+                    ' id was last read, so "id" must come before the other fields on the line.
+                    temppage = 0
+                    For a = 1 To row.Length - 1
+                        If row(a) = "id" Then
+                            temppage = Integer.Parse(row(a + 1))
+                            ' Asc gives no code past the table, so a glyph with a higher id is
+                            ' skipped.
+                            If temppage > 256 Then Exit For
+                        ElseIf row(a) = "x" Then
+                            Charset.Characters(temppage).x = Integer.Parse(row(a + 1))
+                        ElseIf row(a) = "y" Then
+                            Charset.Characters(temppage).y = Integer.Parse(row(a + 1))
+                        ElseIf row(a) = "width" Then
+                            Charset.Characters(temppage).width = Integer.Parse(row(a + 1))
+                        ElseIf row(a) = "height" Then
+                            Charset.Characters(temppage).height = Integer.Parse(row(a + 1))
+                        ElseIf row(a) = "xoffset" Then
+                            Charset.Characters(temppage).xoffset = Integer.Parse(row(a + 1))
+                        ElseIf row(a) = "yoffset" Then
+                            Charset.Characters(temppage).yoffset = Integer.Parse(row(a + 1))
+                        ElseIf row(a) = "xadvance" Then
+                            Charset.Characters(temppage).xadvance = Integer.Parse(row(a + 1))
+                        ElseIf row(a) = "page" Then
+                            Charset.Characters(temppage).page = Integer.Parse(row(a + 1))
+                        End If
+                    Next
+                ElseIf row(0) = "kerning" Then
+                    ' A kerning line without "first" is stored on character 0.
+                    temppage = 0
+                    Dim kern As Kerning_Struc
+                    For a = 1 To row.Length - 1
+                        If row(a) = "first" Then
+                            temppage = Integer.Parse(row(a + 1))
+                        ElseIf row(a) = "second" Then
+                            kern.Second = Integer.Parse(row(a + 1))
+                        ElseIf row(a) = "amount" Then
+                            kern.Amount = Integer.Parse(row(a + 1))
+                        End If
+                    Next
+                    ' The pair is stored on the first character's list. Repeated pairs are appended
+                    ' again, not merged. A pair whose first id is past the table is skipped, as that
+                    ' glyph is.
+                    If temppage <= 256 Then Charset.Characters(temppage).KerningList.Add(kern)
+                End If
+            End While
+        Finally
+            fs.Close()
+        End Try
     End Sub
     Private Structure Font_Rect
         Dim Pos As Vector2D
@@ -349,8 +356,9 @@ Public Class FontRenderer
             For i = brake + 1 To Group_Max
                 GetStringDimensions(groupe(i), size, w_Max, h)
                 ' Only word widths are summed. The spaces inserted between words are not counted
-                ' against Width.
-                If w + w_Max < Width Then
+                ' against Width. A line's first word is placed even when it alone is wider than
+                ' Width, so each pass moves on.
+                If w + w_Max < Width Or i = currentgroupe Then
                     w += w_Max
                     brake += 1
                 Else : Exit For

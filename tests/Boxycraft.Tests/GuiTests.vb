@@ -59,18 +59,25 @@ Public Class GuiTests
 End Class
 
 ''' <summary>
-''' Menus and slideshows made with their editing calls, saved by SaveMenu and loaded back by
+''' Menus, slideshows and fonts made with their editing calls, saved by SaveMenu and loaded back by
 ''' LoadMenu as the game loads them.
 ''' </summary>
 Public Class MenuFileTests
 
-    <Fact>
-    Public Sub SavedMenuAndSlideshowLoadBackWithTheSameButtonsLevelsAndGraphics()
+    ''' <summary>The game's Resources as the working folder, its settings, and a device for textures.</summary>
+    Private Shared Function Device(ByRef tman As TextureManager) As DX_Grafix
         Directory.SetCurrentDirectory(Path.Combine(Path.GetDirectoryName(GetType(MenuFileTests).Assembly.Location), "Resources"))
         LoadSettings("Settings.txt")
-        Dim tman As New TextureManager()
+        tman = New TextureManager()
         Dim grafix As New DX_Grafix(tman)
         grafix.Initialize(IntPtr.Zero, False)
+        Return grafix
+    End Function
+
+    <Fact>
+    Public Sub SavedMenuAndSlideshowLoadBackWithTheSameButtonsLevelsAndGraphics()
+        Dim tman As TextureManager = Nothing
+        Dim grafix As DX_Grafix = Device(tman)
         Dim tex As Integer = tman.AddTexture(grafix.Device, "Graphics\level.png")
         Dim file As String = Path.GetTempFileName()
 
@@ -104,6 +111,18 @@ Public Class MenuFileTests
         IO.File.Delete(file)
         Assert.Equal(New Vector2D(512, 384), show.Graphics_Pos(0))
         Assert.Equal(New Physics2DDotNet.ALVector2D(360, 512, 384), show.Frame_Point(0, 0, 1))
+    End Sub
+
+    <Fact>
+    Public Sub TextWrapsAWordWiderThanItsBoxAndAFontWithIdsPastTheCharacterTableLoads()
+        Dim tman As TextureManager = Nothing
+        Dim font As New FontRenderer(Device(tman), tman)
+        font.LoadFont("fonts\Arial_Black_24.fnt")
+        font.RenderfontRect("Boxycraft rolls on", New Vector2D(0, 0), 40, 100, 24)
+        Dim file As String = Path.GetTempFileName()
+        IO.File.WriteAllText(file, "info size=24" & vbLf & "char id=8364 x=0 y=0 width=9 height=9" & vbLf & "kerning first=8364 second=65 amount=-1" & vbLf)
+        font.LoadFont(file)
+        IO.File.Delete(file)
     End Sub
 
 End Class
