@@ -337,6 +337,7 @@ Public Class GUI
             End If
         End If
         Me.MouseLastStateDown = MouseDown
+        Return a
     End Function
 
     Public Sub Sendkey_Escape()

@@ -25,7 +25,12 @@ Public Class GuiTests
         Using game As New RunningGame()
             game.Click(512, 325)
             Assert.False(game.Field(Of Boolean)("Exiting"))
-            game.Click(512, 475)
+            Dim menus As GUI = game.Field(Of GUI)("GUI")
+            menus.Mouse_Pos = New Vector2D(512, 475)
+            Assert.Equal(GUI.ButtonEnum.ExitGame, menus.CheckMouse(True))
+            ' Only the press is a click: the button held, then let go, presses nothing.
+            Assert.Equal(GUI.ButtonEnum.Blank, menus.CheckMouse(True))
+            Assert.Equal(GUI.ButtonEnum.Blank, menus.CheckMouse(False))
             Assert.True(game.Field(Of Boolean)("Exiting"))
         End Using
     End Sub
