@@ -321,7 +321,7 @@ Public Class GraphicsMenu
         Dim c As Integer
         For c = 0 To nButtons
             cP = Buttons(c).Pos
-            If IsInRect(pos, cP, Buttons(c).Width, Buttons(c).Height) Then
+            If Not Buttons(c).IsExpired And IsInRect(pos, cP, Buttons(c).Width, Buttons(c).Height) Then
                 Return c
             End If
         Next
@@ -526,7 +526,9 @@ Public Class GraphicsMenu
                     ' moves it by less than 360.
                     If Graphics(c).Angle >= 360 Then Graphics(c).Angle -= 360
                     If Graphics(c).Angle < 0 Then Graphics(c).Angle += 360
-                    Graphics(c).lTime = lTime
+                    ' The clock moves on only by the time the whole degrees took, so a part of a
+                    ' degree still to turn carries over to the next update.
+                    Graphics(c).lTime += CInt(Graphics(c).VelocityA * (lTime - Graphics(c).lTime)) / Graphics(c).VelocityA
                 End If
             End If
         Next
@@ -627,7 +629,7 @@ Public Class GraphicsMenu
     End Property
     Public ReadOnly Property Effects_IsPaused() As Boolean
         Get
-            Return Me.Effects.IsPaused
+            Return Me.Effects IsNot Nothing AndAlso Me.Effects.IsPaused
         End Get
     End Property
 
@@ -770,37 +772,38 @@ Public Class GraphicsMenu
         CompileReduced()
 
         FileOpen(1, path, OpenMode.Binary)
+        Try
+            FileGet(1, SWidth)
+            FileGet(1, SHeight)
 
-        FileGet(1, SWidth)
-        FileGet(1, SHeight)
+            FileGet(1, StrLen)
 
-        FileGet(1, StrLen)
+            ' The string is pre-filled with StrLen spaces so the read takes exactly that many
+            ' characters; a stored length of 0 gives an empty string and the background is left unset.
+            Dim s As New String(" "c, StrLen)
+            FileGet(1, s, , False)
+            If s <> "" And s <> Nothing And s <> " " Then
+                BackgroundTex = TMan.AddTexture(Grafix.Device, s)
+            End If
 
-        ' The string is pre-filled with StrLen spaces so the read takes exactly that many
-        ' characters; a stored length of 0 gives an empty string and the background is left unset.
-        Dim s As New String(" "c, StrLen)
-        FileGet(1, s, , False)
-        If s <> "" And s <> Nothing And s <> " " Then
-            BackgroundTex = TMan.AddTexture(Grafix.Device, s)
-        End If
+            FileGet(1, StrLen)
+            EffectsPath = New String(" "c, StrLen)
+            FileGet(1, EffectsPath, , False)
 
-        FileGet(1, StrLen)
-        EffectsPath = New String(" "c, StrLen)
-        FileGet(1, EffectsPath, , False)
+            FileGet(1, StrLen)
+            ' The stored value is an upper bound, not a count, so -1 means no buttons. The array is
+            ' sized first because the read fills the existing length.
+            ReDim ReducedButtons(StrLen)
+            If StrLen > -1 Then
+                FileGet(1, ReducedButtons, , False, False)
+            End If
 
-        FileGet(1, StrLen)
-        ' The stored value is an upper bound, not a count, so -1 means no buttons. The array is
-        ' sized first because the read fills the existing length.
-        ReDim ReducedButtons(StrLen)
-        If StrLen > -1 Then
-            FileGet(1, ReducedButtons, , False, False)
-        End If
-
-        FileGet(1, StrLen)
-        ReDim ReducedGraphics(StrLen)
-        If StrLen > -1 Then FileGet(1, ReducedGraphics, , False, False)
-
-        FileClose(1)
+            FileGet(1, StrLen)
+            ReDim ReducedGraphics(StrLen)
+            If StrLen > -1 Then FileGet(1, ReducedGraphics, , False, False)
+        Finally
+            FileClose(1)
+        End Try
 
         ' Loaded items are appended after any existing buttons and graphics; nothing already in
         ' the menu is cleared.

@@ -413,6 +413,8 @@ Public Class LevelMenu
     Public Property Graphics_VelocityA(ByVal n As Integer) As Single
         Set(ByVal Value As Single)
             Graphics(n).Velocity.Angular = Value
+            ' The turn is timed from now, as for a graphic loaded with its velocity.
+            Graphics(n).lTime = HiResTimer.GetTime
         End Set
         Get
             Return Graphics(n).Velocity.Angular
@@ -833,8 +835,11 @@ Public Class LevelMenu
             If Not Graphics(i).IsExpired Then
                 ' Comparing a Single with Nothing compares it with 0.
                 If Graphics(i).Velocity.Angular <> Nothing Then
-                    Graphics(i).Angle += CInt(Graphics(i).Velocity.Angular * (CTime - LTime))
+                    Graphics(i).Angle += CInt(Graphics(i).Velocity.Angular * (CTime - Graphics(i).lTime))
                     Graphics(i).Angle = NormaliseAngleDegrees(Graphics(i).Angle)
+                    ' The graphic's clock moves on only by the time the whole degrees took, so a
+                    ' part of a degree still to turn carries over to the next frame.
+                    Graphics(i).lTime += CInt(Graphics(i).Velocity.Angular * (CTime - Graphics(i).lTime)) / Graphics(i).Velocity.Angular
                 End If
                 If Graphics(i).ScaleV <> Nothing Then
                     Graphics(i).ScaleAmount += Graphics(i).ScaleV * (Graphics(i).ScaleSpeed * (CTime - LTime)) * Graphics(i).ScaleDirection
@@ -888,15 +893,16 @@ Public Class LevelMenu
         End If
     End Sub
     Public Function GetGraphicsRenderList() As Level_Editor.RenderList_Structure()
-        ReDim GetGraphicsRenderList(nGraphics)
+        Dim RL(nGraphics) As Level_Editor.RenderList_Structure
         Dim i As Integer
         For i = 0 To nGraphics
-            GetGraphicsRenderList(i).Type = Level_Editor.RenderList_Type.Graphic
+            RL(i).Type = Level_Editor.RenderList_Type.Graphic
             ' Z comes from Level, the same value the camera transform receives as scale when
             ' drawing and picking, so depth and that scale change together.
-            GetGraphicsRenderList(i).Z = Graphics(i).Level
-            GetGraphicsRenderList(i).Ref = i
+            RL(i).Z = Graphics(i).Level
+            RL(i).Ref = i
         Next
+        Return RL
     End Function
     ''' <summary>
     ''' Effects are updated and merged only while shown; otherwise the list holds graphics alone.
@@ -913,7 +919,7 @@ Public Class LevelMenu
     End Sub
     ''' <summary>
     ''' CTime is taken first and copied to LTime last, so every update in the frame uses the same
-    ''' step CTime - LTime.
+    ''' step CTime - LTime; a turning graphic keeps its own clock in lTime.
     ''' </summary>
     Public Sub Render()
         CTime = HiResTimer.GetTime
@@ -1214,11 +1220,11 @@ Public Class LevelMenu
         End Get
     End Property
     ''' <summary>
-    ''' Effects must have been loaded, since there is no Nothing check here.
+    ''' False until effects are loaded.
     ''' </summary>
     Public ReadOnly Property Effects_IsPaused() As Boolean
         Get
-            Return Effects.IsPaused
+            Return Effects IsNot Nothing AndAlso Effects.IsPaused
         End Get
     End Property
     Public ReadOnly Property BackgroundTexture() As String
@@ -1373,51 +1379,53 @@ Public Class LevelMenu
     Public Sub LoadMenu(ByVal path As String)
         Dim i As Integer = 0, s As String
         FileOpen(1, path, OpenMode.Binary)
-        ' SWidth and SHeight are the screen size at save time. The AddReduced methods scale every
-        ' loaded position and size by the ratio to the current screen.
-        FileGet(1, SWidth)
-        FileGet(1, SHeight)
-        FileGet(1, Bounds1)
-        FileGet(1, Bounds2)
-        FileGet(1, i)
-        ' The buffer is sized to the length SaveMenu wrote just before the string. The read then
-        ' takes exactly that many characters, so the next field starts in the right place.
-        s = New String(" ", i)
-        FileGet(1, s, , False)
-        ' The background scale is read only when a path was read. This mirrors SaveMenu, which
-        ' writes the scale only together with a path; reading it in every case would shift every
-        ' later field.
-        If s <> "" And s <> Nothing And s <> " " Then
-            BackgroundTex = TMan.AddTexture(Grafix.Device, s)
-            FileGet(1, BackgroundScale)
-        End If
+        Try
+            ' SWidth and SHeight are the screen size at save time. The AddReduced methods scale every
+            ' loaded position and size by the ratio to the current screen.
+            FileGet(1, SWidth)
+            FileGet(1, SHeight)
+            FileGet(1, Bounds1)
+            FileGet(1, Bounds2)
+            FileGet(1, i)
+            ' The buffer is sized to the length SaveMenu wrote just before the string. The read then
+            ' takes exactly that many characters, so the next field starts in the right place.
+            s = New String(" ", i)
+            FileGet(1, s, , False)
+            ' The background scale is read only when a path was read. This mirrors SaveMenu, which
+            ' writes the scale only together with a path; reading it in every case would shift every
+            ' later field.
+            If s <> "" And s <> Nothing And s <> " " Then
+                BackgroundTex = TMan.AddTexture(Grafix.Device, s)
+                FileGet(1, BackgroundScale)
+            End If
 
-        FileGet(1, i)
-        EffectsPath = New String(" ", i)
-        FileGet(1, EffectsPath, , False)
+            FileGet(1, i)
+            EffectsPath = New String(" ", i)
+            FileGet(1, EffectsPath, , False)
 
-        ' Each array is preceded by its last index, not its count: three buttons are stored as 2,
-        ' and -1 means no elements follow. ReDim with -1 leaves an empty array, so CompileMenu's
-        ' loops run zero times.
-        FileGet(1, i)
-        ReDim ReducedButtons(i)
-        If i > -1 Then
-            FileGet(1, ReducedButtons, , False, False)
-        End If
+            ' Each array is preceded by its last index, not its count: three buttons are stored as 2,
+            ' and -1 means no elements follow. ReDim with -1 leaves an empty array, so CompileMenu's
+            ' loops run zero times.
+            FileGet(1, i)
+            ReDim ReducedButtons(i)
+            If i > -1 Then
+                FileGet(1, ReducedButtons, , False, False)
+            End If
 
-        FileGet(1, i)
-        ReDim ReducedlevelButtons(i)
-        If i > -1 Then
-            FileGet(1, ReducedlevelButtons, , False, False)
-        End If
+            FileGet(1, i)
+            ReDim ReducedlevelButtons(i)
+            If i > -1 Then
+                FileGet(1, ReducedlevelButtons, , False, False)
+            End If
 
-        FileGet(1, i)
-        ReDim ReducedGraphics(i)
-        If i > -1 Then
-            FileGet(1, ReducedGraphics, , False, False)
-        End If
-
-        FileClose(1)
+            FileGet(1, i)
+            ReDim ReducedGraphics(i)
+            If i > -1 Then
+                FileGet(1, ReducedGraphics, , False, False)
+            End If
+        Finally
+            FileClose(1)
+        End Try
         CompileMenu()
     End Sub
 End Class

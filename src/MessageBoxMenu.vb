@@ -278,10 +278,10 @@ Public Class MessageBoxMenu
         Return id
     End Function
     Public Function PickButton(ByVal pos As Vector2D) As Integer
-        ' Returns the first button in index order whose rectangle contains pos.
+        ' Returns the first live button in index order whose rectangle contains pos.
         For i As Integer = 0 To nButtons
             Dim p As Vector2D = Buttons(i).pos
-            If IsInRect(pos, p, Buttons(i).Width, Buttons(i).Height) Then
+            If Buttons(i).IsExpired = False And IsInRect(pos, p, Buttons(i).Width, Buttons(i).Height) Then
                 Return i
             End If
         Next
@@ -441,7 +441,9 @@ Public Class MessageBoxMenu
                     ' step stays under 360.
                     If Graphics(i).Angle >= 360 Then Graphics(i).Angle -= 360
                     If Graphics(i).Angle < 0 Then Graphics(i).Angle += 360
-                    Graphics(i).lTime = t
+                    ' The clock moves on only by the time the whole degrees took, so a part of a
+                    ' degree still to turn carries over to the next frame.
+                    Graphics(i).lTime += CInt(Graphics(i).VelocityA * (t - Graphics(i).lTime)) / Graphics(i).VelocityA
                 End If
                 Grafix.DrawintTexturedBox(p, Graphics(i).Angle, Graphics(i).Width, Graphics(i).Height, Graphics(i).Texture, True)
             End If
@@ -522,12 +524,11 @@ Public Class MessageBoxMenu
         End Get
     End Property
     ''' <summary>
-    ''' Needs Effects_LoadFromFile to have run first, because Effects is read without a Nothing
-    ''' check.
+    ''' False until Effects_LoadFromFile has created Effects.
     ''' </summary>
     Public ReadOnly Property Effects_IsPaused() As Boolean
         Get
-            Return Effects.IsPaused
+            Return Effects IsNot Nothing AndAlso Effects.IsPaused
         End Get
     End Property
     Public ReadOnly Property BackgroundTexture() As String
@@ -616,25 +617,28 @@ Public Class MessageBoxMenu
     Public Sub LoadMenu(ByVal path As String)
         Dim n As Integer = 0
         FileOpen(1, path, OpenMode.Binary)
-        FileGet(1, SWidth)
-        FileGet(1, SHeight)
+        Try
+            FileGet(1, SWidth)
+            FileGet(1, SHeight)
 
-        FileGet(1, n)
-        ' FileGet fills an array of the size it already has, so the array is sized from the stored
-        ' index before it is read. -1 gives an empty array.
-        ReDim ReducedButtons(n)
-        If n > -1 Then FileGet(1, ReducedButtons)
+            FileGet(1, n)
+            ' FileGet fills an array of the size it already has, so the array is sized from the stored
+            ' index before it is read. -1 gives an empty array.
+            ReDim ReducedButtons(n)
+            If n > -1 Then FileGet(1, ReducedButtons)
 
-        FileGet(1, n)
-        ReDim ReducedGraphics(n)
-        If n > -1 Then FileGet(1, ReducedGraphics)
+            FileGet(1, n)
+            ReDim ReducedGraphics(n)
+            If n > -1 Then FileGet(1, ReducedGraphics)
 
-        Textbox = New Rectangle
-        FileGet(1, Textbox.X)
-        FileGet(1, Textbox.Y)
-        FileGet(1, Textbox.Width)
-        FileGet(1, Textbox.Height)
-        FileClose(1)
+            Textbox = New Rectangle
+            FileGet(1, Textbox.X)
+            FileGet(1, Textbox.Y)
+            FileGet(1, Textbox.Width)
+            FileGet(1, Textbox.Height)
+        Finally
+            FileClose(1)
+        End Try
 
         ' The text frame does not go through AddReducedButton or AddReducedGraphic, so it is
         ' rescaled here. Rectangle fields are Integer, so each product is rounded.

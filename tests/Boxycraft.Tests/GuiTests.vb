@@ -119,6 +119,39 @@ Public Class MenuFileTests
     End Sub
 
     <Fact>
+    Public Sub MenusPickNoDeletedButtonTurnSlowGraphicsAndAnswerUnpausedWithoutEffects()
+        Dim tman As TextureManager = Nothing
+        Dim grafix As DX_Grafix = Device(tman)
+        Dim tex As Integer = tman.AddTexture(grafix.Device, "Graphics\level.png")
+        Dim menu As New GraphicsMenu(grafix, tman)
+        Dim box As New MessageBoxMenu(grafix, tman)
+        Dim list As New LevelMenu(grafix, tman)
+        Assert.False(menu.Effects_IsPaused Or box.Effects_IsPaused Or list.Effects_IsPaused)
+        menu.ButtonAction(menu.AddButton(New Vector2D(0, 0), tex, 50, 50)) = GUI.ButtonEnum.OK
+        box.ButtonAction(box.AddButton(New Vector2D(0, 0), tex, 50, 50)) = GUI.ButtonEnum.OK
+        menu.DeleteItem(New GraphicsMenu.Pick_Structure With {.Type = GraphicsMenu.Object_Category.Button})
+        box.DeleteItem(New MessageBoxMenu.Pick_Structure With {.Type = MessageBoxMenu.Object_Category.Button})
+        Assert.Equal(GUI.ButtonEnum.Blank, menu.CheckInput(New Vector2D(25, 25), True))
+        Assert.Equal(GUI.ButtonEnum.Blank, box.CheckInput(New Vector2D(25, 25), True))
+
+        ' 20 degrees a second, drawn at about 60 frames a second: a third of a degree a frame.
+        Dim turned As Double = HiResTimer.GetTime()
+        menu.Graphics_Velocity(menu.AddGraphic(New Vector2D(0, 0), tex, 50, 50)) = 20
+        box.Graphics_Velocity(box.AddGraphic(New Vector2D(0, 0), tex, 50, 50)) = 20
+        list.Graphics_VelocityA(list.AddGraphic(New Vector2D(0, 0), tex, 50, 50)) = 20
+        While HiResTimer.GetTime() < turned + 0.5
+            menu.Render()
+            box.Render()
+            list.Render()
+            Threading.Thread.Sleep(16)
+        End While
+        turned = 20 * (HiResTimer.GetTime() - turned)
+        Assert.InRange(menu.Objects_Array(0).Angle, turned - 2, turned + 1)
+        Assert.InRange(box.Objects_Array(0).Angle, turned - 2, turned + 1)
+        Assert.InRange(list.Graphics_Angle(0), turned - 2, turned + 1)
+    End Sub
+
+    <Fact>
     Public Sub TextWrapsAWordWiderThanItsBoxAndAFontWithIdsPastTheCharacterTableLoads()
         Dim tman As TextureManager = Nothing
         Dim font As New FontRenderer(Device(tman), tman)
