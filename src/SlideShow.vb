@@ -180,9 +180,9 @@ Public Class SlideShow
         ReDim Preserve Graphics(nGraphics)
         Graphics(nGraphics).Angle = Graphics(iGraphicToCopy).Angle
         Graphics(nGraphics).CurrentFrame = Graphics(iGraphicToCopy).CurrentFrame
-        ' The copy shares the Frames array with the original, so SetTexture or Graphics_Texture on
-        ' one changes both.
-        Graphics(nGraphics).Frames = Graphics(iGraphicToCopy).Frames
+        ' The copy gets its own Frames array, so SetTexture or Graphics_Texture on one leaves the
+        ' other as it is.
+        Graphics(nGraphics).Frames = Graphics(iGraphicToCopy).Frames.Clone()
         Graphics(nGraphics).Height = Graphics(iGraphicToCopy).Height
         Graphics(nGraphics).IsExpired = False
         Graphics(nGraphics).LastTime = Graphics(iGraphicToCopy).LastTime
@@ -247,9 +247,11 @@ Public Class SlideShow
         Slides(nSlides).nFrames = Slides(iSlideToCopy).nFrames
         ReDim Slides(nSlides).Frames(Slides(nSlides).nFrames)
         For i = 0 To Slides(nSlides).nFrames
-            ' Each Frame_Structure is copied, but its Points and Scaling arrays are shared with
-            ' the source slide. Moving a pose in one slide moves it in the other.
+            ' Each Frame_Structure is copied with its own Points and Scaling arrays, so moving a
+            ' pose in one slide leaves the other slide's path as it is.
             Slides(nSlides).Frames(i) = Slides(iSlideToCopy).Frames(i)
+            Slides(nSlides).Frames(i).Points = Slides(iSlideToCopy).Frames(i).Points.Clone()
+            Slides(nSlides).Frames(i).Scaling = Slides(iSlideToCopy).Frames(i).Scaling.Clone()
         Next i
         Slides(nSlides).IsExpired = False
         ' The copy animates a new copy of the graphic, not the original.
@@ -826,11 +828,16 @@ Public Class SlideShow
         Dim fram1 As Frame_Structure
         Dim fram2 As Frame_Structure
         Dim fram3 As Frame_Structure
-        ' Every slide must have exactly three frames here. Frames 0 to 2 are read, and the
-        ' write-back loop runs up to each slide's nFrames inside a three-frame copy.
+        ' A three-frame slide is copied field by field. Any other slide keeps a plain copy of its
+        ' frames, as only their times are read back, over the frames both slides have.
         Dim sld(nSlides) As Animation_Structure
         '--- put it in a temp variale backwards
         For i = 0 To nSlides
+            If Slides(i).nFrames <> 2 Then
+                sld(i).Frames = Slides(i).Frames.Clone()
+                sld(i).nFrames = Slides(i).nFrames
+                Continue For
+            End If
             'setup a temp variable
             ReDim sld(i).Frames(2)
             ReDim sld(i).Frames(0).Points(1)
@@ -894,7 +901,7 @@ Public Class SlideShow
         Next i
         '--- put it back
         For i = 0 To nSlides
-            For n = 0 To Slides(i).nFrames
+            For n = 0 To Math.Min(Slides(i).nFrames, sld(nSlides - i).nFrames)
                 ' Only Time values move; points, scaling and visibility stay as they are. Slide i
                 ' takes the frame times of slide nSlides - i. With slides 0 to 2, slides 0 and 2
                 ' swap timings and slide 1 keeps its own.
@@ -990,7 +997,8 @@ Public Class SlideShow
             Case Object_Category.Graphic
                 If n.CategoryRef > -1 And n.CategoryRef <= nGraphics Then
                     ' This is a soft delete: the index stays, so slide references remain valid.
-                    ' Expired graphics are skipped by picking and drawing and dropped when saving.
+                    ' Expired graphics are skipped by picking and drawing and dropped when saving,
+                    ' together with the slides that animate them.
                     Graphics(n.CategoryRef).IsExpired = True
                 Else
 
@@ -1351,7 +1359,8 @@ Public Class SlideShow
         ReDim ReducedFrames(-1)
         nFrames = -1
         For i = 0 To nSlides
-            If Not Slides(i).IsExpired Then
+            ' A slide whose graphic was deleted is left out with it.
+            If Not Slides(i).IsExpired And Not Graphics(Slides(i).Graphic).IsExpired Then
                 nFrames += 1
                 ReDim Preserve ReducedFrames(nFrames)
                 ReducedFrames(nFrames).Graphic = Slides(i).Graphic
@@ -1410,21 +1419,23 @@ Public Class SlideShow
     Public Sub LoadMenu(ByVal path As String)
         Dim t As Integer = 0
         FileOpen(1, path, OpenMode.Binary)
-        ' This is the screen size the show was saved at. AddReducedGraphic and AddReducedFrame
-        ' scale by the current screen size over it.
-        FileGet(1, SWidth)
-        FileGet(1, SHeight)
-        FileGet(1, t)
+        Try
+            ' This is the screen size the show was saved at. AddReducedGraphic and AddReducedFrame
+            ' scale by the current screen size over it.
+            FileGet(1, SWidth)
+            FileGet(1, SHeight)
+            FileGet(1, t)
 
-        ' A stored -1 gives an empty array, and nothing is read for it.
-        ReDim ReducedGraphics(t)
-        If t > -1 Then FileGet(1, ReducedGraphics)
+            ' A stored -1 gives an empty array, and nothing is read for it.
+            ReDim ReducedGraphics(t)
+            If t > -1 Then FileGet(1, ReducedGraphics)
 
-        FileGet(1, t)
-        ReDim ReducedFrames(t)
-        If t > -1 Then FileGet(1, ReducedFrames)
-
-        FileClose(1)
+            FileGet(1, t)
+            ReDim ReducedFrames(t)
+            If t > -1 Then FileGet(1, ReducedFrames)
+        Finally
+            FileClose(1)
+        End Try
         CompileShow()
 
     End Sub

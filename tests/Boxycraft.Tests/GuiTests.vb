@@ -119,6 +119,50 @@ Public Class MenuFileTests
     End Sub
 
     <Fact>
+    Public Sub SlideCopiesKeepTheirOwnPathsAndTexturesTimesReverseAndADeletedGraphicLeavesWithItsSlide()
+        Dim tman As TextureManager = Nothing
+        Dim grafix As DX_Grafix = Device(tman)
+        Dim tex As Integer = tman.AddTexture(grafix.Device, "Graphics\level.png")
+        Dim file As String = Path.GetTempFileName()
+        Dim show As New SlideShow(grafix, tman, New FontRenderer(grafix, tman))
+        ' An empty show saved and loaded back holds the screen size AddReducedFrame scales by.
+        IO.File.Delete(file)
+        show.SaveMenu(file)
+        show.LoadMenu(file)
+        Dim slide As SlideShow.Reduced_Animation
+        slide.Graphic = show.AddGraphic(New Vector2D(512, 384), tex, 128, 128)
+        ReDim slide.Frames(0)
+        slide.Frames(0).Points = New Physics2DDotNet.ALVector2D() {New Physics2DDotNet.ALVector2D(0, 512, -100), New Physics2DDotNet.ALVector2D(360, 512, 384)}
+        slide.Frames(0).Scaling = New Vector2D() {New Vector2D(1, 1), New Vector2D(1, 1)}
+        slide.Frames(0).Time = 2
+        show.AddReducedFrame(slide)
+
+        Dim copy As Integer = show.AddSlideCopy(0)
+        show.SlideOffsetY(copy, 10)
+        show.Frame_Time(copy, 0) = 3
+        show.Graphics_Texture(show.Slide_Graphic(copy), 0) = tman.AddTexture(grafix.Device, "Graphics\cursor.png")
+        Assert.Equal(New Physics2DDotNet.ALVector2D(360, 512, 384), show.Frame_Point(0, 0, 1))
+        Assert.Equal(tex, show.Graphics_Texture(0, 0))
+        ReDim Preserve slide.Frames(1)
+        slide.Frames(1) = slide.Frames(0)
+        slide.nFrames = 1
+        show.Frame_Time(show.AddReducedFrame(slide), 0) = 5
+        show.Reverseimes()
+        Assert.Equal(5.0F, show.Frame_Time(0, 0))
+        Assert.Equal(3.0F, show.Frame_Time(copy, 0))
+        Assert.Equal(2.0F, show.Frame_Time(2, 0))
+
+        show.DeleteItem(New SlideShow.Pick_Structure With {.Type = SlideShow.Object_Category.Graphic, .CategoryRef = 0})
+        IO.File.Delete(file)
+        show.SaveMenu(file)
+        show = New SlideShow(grafix, tman, New FontRenderer(grafix, tman))
+        show.LoadMenu(file)
+        IO.File.Delete(file)
+        Assert.Equal(0, show.Slide_Count)
+        Assert.Equal(New Physics2DDotNet.ALVector2D(360, 512, 394), show.Frame_Point(0, 0, 1))
+    End Sub
+
+    <Fact>
     Public Sub MenusPickNoDeletedButtonTurnSlowGraphicsAndAnswerUnpausedWithoutEffects()
         Dim tman As TextureManager = Nothing
         Dim grafix As DX_Grafix = Device(tman)
