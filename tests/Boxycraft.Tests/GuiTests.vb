@@ -25,7 +25,12 @@ Public Class GuiTests
         Using game As New RunningGame()
             game.Click(512, 325)
             Assert.False(game.Field(Of Boolean)("Exiting"))
-            game.Click(512, 475)
+            Dim menus As GUI = game.Field(Of GUI)("GUI")
+            menus.Mouse_Pos = New Vector2D(512, 475)
+            Assert.Equal(GUI.ButtonEnum.ExitGame, menus.CheckMouse(True))
+            ' Only the press is a click: the button held, then let go, presses nothing.
+            Assert.Equal(GUI.ButtonEnum.Blank, menus.CheckMouse(True))
+            Assert.Equal(GUI.ButtonEnum.Blank, menus.CheckMouse(False))
             Assert.True(game.Field(Of Boolean)("Exiting"))
         End Using
     End Sub
@@ -59,18 +64,25 @@ Public Class GuiTests
 End Class
 
 ''' <summary>
-''' Menus and slideshows made with their editing calls, saved by SaveMenu and loaded back by
+''' Menus, slideshows and fonts made with their editing calls, saved by SaveMenu and loaded back by
 ''' LoadMenu as the game loads them.
 ''' </summary>
 Public Class MenuFileTests
 
-    <Fact>
-    Public Sub SavedMenuAndSlideshowLoadBackWithTheSameButtonsLevelsAndGraphics()
+    ''' <summary>The game's Resources as the working folder, its settings, and a device for textures.</summary>
+    Private Shared Function Device(ByRef tman As TextureManager) As DX_Grafix
         Directory.SetCurrentDirectory(Path.Combine(Path.GetDirectoryName(GetType(MenuFileTests).Assembly.Location), "Resources"))
         LoadSettings("Settings.txt")
-        Dim tman As New TextureManager()
+        tman = New TextureManager()
         Dim grafix As New DX_Grafix(tman)
         grafix.Initialize(IntPtr.Zero, False)
+        Return grafix
+    End Function
+
+    <Fact>
+    Public Sub SavedMenuAndSlideshowLoadBackWithTheSameButtonsLevelsAndGraphics()
+        Dim tman As TextureManager = Nothing
+        Dim grafix As DX_Grafix = Device(tman)
         Dim tex As Integer = tman.AddTexture(grafix.Device, "Graphics\level.png")
         Dim file As String = Path.GetTempFileName()
 
@@ -104,6 +116,95 @@ Public Class MenuFileTests
         IO.File.Delete(file)
         Assert.Equal(New Vector2D(512, 384), show.Graphics_Pos(0))
         Assert.Equal(New Physics2DDotNet.ALVector2D(360, 512, 384), show.Frame_Point(0, 0, 1))
+    End Sub
+
+    <Fact>
+    Public Sub SlideCopiesKeepTheirOwnPathsAndTexturesTimesReverseAndADeletedGraphicLeavesWithItsSlide()
+        Dim tman As TextureManager = Nothing
+        Dim grafix As DX_Grafix = Device(tman)
+        Dim tex As Integer = tman.AddTexture(grafix.Device, "Graphics\level.png")
+        Dim file As String = Path.GetTempFileName()
+        Dim show As New SlideShow(grafix, tman, New FontRenderer(grafix, tman))
+        ' An empty show saved and loaded back holds the screen size AddReducedFrame scales by.
+        IO.File.Delete(file)
+        show.SaveMenu(file)
+        show.LoadMenu(file)
+        Dim slide As SlideShow.Reduced_Animation
+        slide.Graphic = show.AddGraphic(New Vector2D(512, 384), tex, 128, 128)
+        ReDim slide.Frames(0)
+        slide.Frames(0).Points = New Physics2DDotNet.ALVector2D() {New Physics2DDotNet.ALVector2D(0, 512, -100), New Physics2DDotNet.ALVector2D(360, 512, 384)}
+        slide.Frames(0).Scaling = New Vector2D() {New Vector2D(1, 1), New Vector2D(1, 1)}
+        slide.Frames(0).Time = 2
+        show.AddReducedFrame(slide)
+
+        Dim copy As Integer = show.AddSlideCopy(0)
+        show.SlideOffsetY(copy, 10)
+        show.Frame_Time(copy, 0) = 3
+        show.Graphics_Texture(show.Slide_Graphic(copy), 0) = tman.AddTexture(grafix.Device, "Graphics\cursor.png")
+        Assert.Equal(New Physics2DDotNet.ALVector2D(360, 512, 384), show.Frame_Point(0, 0, 1))
+        Assert.Equal(tex, show.Graphics_Texture(0, 0))
+        ReDim Preserve slide.Frames(1)
+        slide.Frames(1) = slide.Frames(0)
+        slide.nFrames = 1
+        show.Frame_Time(show.AddReducedFrame(slide), 0) = 5
+        show.Reverseimes()
+        Assert.Equal(5.0F, show.Frame_Time(0, 0))
+        Assert.Equal(3.0F, show.Frame_Time(copy, 0))
+        Assert.Equal(2.0F, show.Frame_Time(2, 0))
+
+        show.DeleteItem(New SlideShow.Pick_Structure With {.Type = SlideShow.Object_Category.Graphic, .CategoryRef = 0})
+        IO.File.Delete(file)
+        show.SaveMenu(file)
+        show = New SlideShow(grafix, tman, New FontRenderer(grafix, tman))
+        show.LoadMenu(file)
+        IO.File.Delete(file)
+        Assert.Equal(0, show.Slide_Count)
+        Assert.Equal(New Physics2DDotNet.ALVector2D(360, 512, 394), show.Frame_Point(0, 0, 1))
+    End Sub
+
+    <Fact>
+    Public Sub MenusPickNoDeletedButtonTurnSlowGraphicsAndAnswerUnpausedWithoutEffects()
+        Dim tman As TextureManager = Nothing
+        Dim grafix As DX_Grafix = Device(tman)
+        Dim tex As Integer = tman.AddTexture(grafix.Device, "Graphics\level.png")
+        Dim menu As New GraphicsMenu(grafix, tman)
+        Dim box As New MessageBoxMenu(grafix, tman)
+        Dim list As New LevelMenu(grafix, tman)
+        Assert.False(menu.Effects_IsPaused Or box.Effects_IsPaused Or list.Effects_IsPaused)
+        menu.ButtonAction(menu.AddButton(New Vector2D(0, 0), tex, 50, 50)) = GUI.ButtonEnum.OK
+        box.ButtonAction(box.AddButton(New Vector2D(0, 0), tex, 50, 50)) = GUI.ButtonEnum.OK
+        menu.DeleteItem(New GraphicsMenu.Pick_Structure With {.Type = GraphicsMenu.Object_Category.Button})
+        box.DeleteItem(New MessageBoxMenu.Pick_Structure With {.Type = MessageBoxMenu.Object_Category.Button})
+        Assert.Equal(GUI.ButtonEnum.Blank, menu.CheckInput(New Vector2D(25, 25), True))
+        Assert.Equal(GUI.ButtonEnum.Blank, box.CheckInput(New Vector2D(25, 25), True))
+
+        ' 20 degrees a second, drawn at about 60 frames a second: a third of a degree a frame.
+        Dim turned As Double = HiResTimer.GetTime()
+        menu.Graphics_Velocity(menu.AddGraphic(New Vector2D(0, 0), tex, 50, 50)) = 20
+        box.Graphics_Velocity(box.AddGraphic(New Vector2D(0, 0), tex, 50, 50)) = 20
+        list.Graphics_VelocityA(list.AddGraphic(New Vector2D(0, 0), tex, 50, 50)) = 20
+        While HiResTimer.GetTime() < turned + 0.5
+            menu.Render()
+            box.Render()
+            list.Render()
+            Threading.Thread.Sleep(16)
+        End While
+        turned = 20 * (HiResTimer.GetTime() - turned)
+        Assert.InRange(menu.Objects_Array(0).Angle, turned - 2, turned + 1)
+        Assert.InRange(box.Objects_Array(0).Angle, turned - 2, turned + 1)
+        Assert.InRange(list.Graphics_Angle(0), turned - 2, turned + 1)
+    End Sub
+
+    <Fact>
+    Public Sub TextWrapsAWordWiderThanItsBoxAndAFontWithIdsPastTheCharacterTableLoads()
+        Dim tman As TextureManager = Nothing
+        Dim font As New FontRenderer(Device(tman), tman)
+        font.LoadFont("fonts\Arial_Black_24.fnt")
+        font.RenderfontRect("Boxycraft rolls on", New Vector2D(0, 0), 40, 100, 24)
+        Dim file As String = Path.GetTempFileName()
+        IO.File.WriteAllText(file, "info size=24" & vbLf & "char id=8364 x=0 y=0 width=9 height=9" & vbLf & "kerning first=8364 second=65 amount=-1" & vbLf)
+        font.LoadFont(file)
+        IO.File.Delete(file)
     End Sub
 
 End Class
