@@ -48,7 +48,8 @@ Public Class SoundFMOD
     Sub Exit_FMOD()
         For i As Integer = 0 To nSounds
 
-            ' A handle of 0 means the sound was never created, so there is nothing to release.
+            ' A handle of 0 means the sound was never created or was already removed, so there is
+            ' nothing to release.
             If Sounds(i).Sound > 0 Then
                 result = FMOD_Sound_Release(Sounds(i).Sound)
             End If
@@ -61,12 +62,15 @@ Public Class SoundFMOD
         End If
     End Sub
     ''' <summary>
-    ''' Only the FMOD sound is released. The slot stays in Sounds, so the indices of later sounds do
-    ''' not shift.
+    ''' Only the FMOD sound is released and its handle set to 0. The slot stays in Sounds, so the
+    ''' indices of later sounds do not shift.
     ''' </summary>
     Public Sub Remove_Sound(ByVal index As Integer)
-        result = FMOD_Sound_Release(Sounds(index).Sound)
-        ERRCHECK(result)
+        If Sounds(index).Sound > 0 Then
+            result = FMOD_Sound_Release(Sounds(index).Sound)
+            ERRCHECK(result)
+            Sounds(index).Sound = 0
+        End If
     End Sub
     Public Function AddSound(ByVal Path As String, Optional ByVal USE_EXISTING As Boolean = False, Optional ByVal LOOP_TRACK As Boolean = False) As Integer
         Try
@@ -81,9 +85,9 @@ Public Class SoundFMOD
             If USE_EXISTING = True Then
                 ' Search for existing sound
                 For i = 0 To nSounds
-                    ' Returns the first entry whose path matches exactly. LOOP_TRACK is not
-                    ' applied to a sound found this way.
-                    If Sounds(i).path = Path Then Return i
+                    ' Returns the first entry not removed whose path matches exactly. LOOP_TRACK
+                    ' is not applied to a sound found this way.
+                    If Sounds(i).path = Path And Sounds(i).Sound > 0 Then Return i
                 Next i
             End If
             result = FMOD_System_CreateSound(system, Path, FMOD_MODE.FMOD_HARDWARE, tmpSound)
@@ -163,8 +167,8 @@ Public Class SoundFMOD
             result = FMOD_Sound_GetMode(Sounds(iSound).Sound, loopmode)
             ERRCHECK(result)
 
-            If loopmode = FMOD_MODE.FMOD_DEFAULT Then
-                Return False
+            If (loopmode And FMOD_MODE.FMOD_LOOP_NORMAL) = FMOD_MODE.FMOD_LOOP_NORMAL Then
+                Return True
             End If
             Return False
         End Get

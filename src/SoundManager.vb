@@ -9,6 +9,7 @@ Public Class SoundManager
         Public path As String
         Public Sound As Microsoft.DirectX.AudioVideoPlayback.Audio
         Public WasPlaying As Boolean
+        Public Looping As Boolean
     End Structure
     Private Sounds() As Sound_Structure
     ''' <summary>
@@ -23,8 +24,9 @@ Public Class SoundManager
         Console.WriteLine("Soundmanager: Clear")
         Console.WriteLine("Soundmanager: Disposing sounds: {0}", nSounds)
         For i = 0 To nSounds
-            Sounds(i).Sound.Dispose()
+            If Not Sounds(i).Sound.Disposed Then Sounds(i).Sound.Dispose()
         Next
+        nSounds = -1
 
     End Sub
 
@@ -65,12 +67,14 @@ Public Class SoundManager
                 Next
             End If
 
+            Dim tmpSound As New Microsoft.DirectX.AudioVideoPlayback.Audio(Path, False)
             nSounds += 1
             ' The array grows by one slot per new sound, and indices already handed out keep
             ' pointing at the same sound.
             ReDim Preserve Sounds(nSounds)
             Sounds(nSounds).path = Path
-            Sounds(nSounds).Sound = New Microsoft.DirectX.AudioVideoPlayback.Audio(Path, False)
+            Sounds(nSounds).Sound = tmpSound
+            Sounds(nSounds).Looping = LOOP_TRACK
             If LOOP_TRACK Then
                 AddHandler Sounds(nSounds).Sound.Ending, AddressOf Me.MusicEnds
             End If
@@ -153,8 +157,10 @@ Public Class SoundManager
     End Sub
     Public Property LoopSound(ByVal item As Integer) As Boolean
         Get
+            Return Sounds(item).Looping
         End Get
         Set(ByVal value As Boolean)
+            Sounds(item).Looping = value
             If value Then
                 AddHandler Sounds(item).Sound.Ending, AddressOf Me.MusicEnds
             Else
@@ -164,6 +170,7 @@ Public Class SoundManager
     End Property
     Public Sub Remove_Sound(ByVal index As Integer)
         Sounds(index).Sound.Dispose()
+        Sounds(index).path = Nothing
     End Sub
 #End Region
     Public Sub ReleaseSounds()
