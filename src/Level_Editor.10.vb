@@ -129,7 +129,9 @@ Public Class CustomPath
         LastPoint = P1
         PathComplete = False
 
-        nObjects = (Length - ObjectWidth) \ (ObjectWidth + Spacing)
+        ' One object sits on each recorded point, so nObjects follows nPoints as AddPoint stores
+        ' them.
+        nObjects = nPoints
         Length = (Spacing + (ObjectWidth + Spacing)) * nObjects
     End Sub
     Public Sub AddPoint(ByVal p As Vector2D)
@@ -148,13 +150,14 @@ Public Class CustomPath
             p = LastPoint + Y * (p - LastPoint)
             PointList(nPoints) = p
             LastPoint = p
+            nObjects = nPoints
         End If
 
 
 
     End Sub
     Public Sub TransformObject(ByVal n As Integer, ByRef v() As Microsoft.DirectX.Direct3D.CustomVertex.TransformedColored)
-        ' n is checked against nObjects, not against PointCount.
+        ' n is checked against nObjects, which equals PointCount.
         If n < 0 Or n > nObjects Then Exit Sub
 
         Dim WidthBy2, HeightBy2 As Single
@@ -237,10 +240,8 @@ Public Class CustomPath
 
         Count += 1
 
-        ' Count starts at -1, so the first object is centred WidthBy2 past P1.
-        Dist = Count * (ObjectWidth + Spacing) + WidthBy2
-        p.X = P1.X + Dist
-        p.Y = P1.Y + HeightBy2
+        ' Count starts at -1, so the first object is centred on the first recorded point.
+        p = PointList(Count)
 
         If Count >= nObjects Then
             PathComplete = True
@@ -496,12 +497,12 @@ Public Class StraightPath
 
     Public Function GetPoint(ByVal n As Integer) As Vector2D
 
-        ' The position comes from Count, the last placed object; n is only range-checked, and
-        ' outside 1 to nObjects a zero vector is returned.
-        If n > 0 And n <= nObjects Then
+        ' The centre of object n, as AddObject places it; outside 0 to nObjects a zero vector is
+        ' returned.
+        If n > -1 And n <= nObjects Then
 
             With GetPoint
-                .X = P1.X + Count * (ObjectWidth + Spacing) + ObjectWidth * 0.5
+                .X = P1.X + n * (ObjectWidth + Spacing) + ObjectWidth * 0.5
                 .Y = P1.Y + ObjectHeight * 0.5
             End With
 

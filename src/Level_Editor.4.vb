@@ -474,10 +474,8 @@ Partial Public Class Level_Editor
                 End If
             End If
             If n.Type = Object_Category.Crystal Then
-                If n.CategoryRef > -1 And n.CategoryRef <= nChains Then
-                    If n.ItemRef > -1 And n.ItemRef <= Chains(n.CategoryRef).nBodies Then
-                        Return Material.enumMaterial.Glass
-                    End If
+                If n.CategoryRef > -1 And n.CategoryRef <= nCrystals Then
+                    Return Material.enumMaterial.Glass
                 End If
             End If
             ' Any pick no branch accepts reads as Metal, with no error logged.

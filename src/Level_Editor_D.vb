@@ -175,7 +175,7 @@ Partial Public Class Level_Editor
     'Joints
 
     Public Function AddStiffHingeJoint(ByVal Body1 As Pick_Structure, ByVal Body2 As Pick_Structure, ByVal Anchor As Vector2D) As Integer
-        Dim nJoint As Integer
+        Dim nJoint As Integer = -1
         Dim J As Physics2DDotNet.Joints.StiffHingeJoint
         ' Both picks are resolved to engine body indices before the joint is built.
         J = Me.PEngine.AddStiffHingeJoint(Pick_GetPhysicsRef(Body1), Pick_GetPhysicsRef(Body2), Anchor)
@@ -183,6 +183,7 @@ Partial Public Class Level_Editor
         ' and nJoints untouched.
         If J IsNot Nothing Then
             Me.nJoints += 1
+            nJoint = Me.nJoints
             ' The array grows by one slot per joint, copying the old entries each time. Existing
             ' joints keep their indices.
             ReDim Preserve Me.Joints(Me.nJoints)
@@ -206,18 +207,19 @@ Partial Public Class Level_Editor
     ''' tolerance and the target angle, all applied to the joint as it is built.
     ''' </summary>
     Public Function AddStiffHingeJoint(ByVal Body1 As Pick_Structure, ByVal Body2 As Pick_Structure, ByVal A1 As Vector2D, ByVal A2 As Vector2D, ByVal HingeSoftness As Single, ByVal HingeDistTol As Single, ByVal AngleSoftness As Single, ByVal Angle As Single) As Integer
-        Dim nJoint As Integer
+        Dim nJoint As Integer = -1
         Dim J As Physics2DDotNet.Joints.StiffHingeJoint
 
         J = Me.PEngine.AddStiffHingeJoint(Pick_GetPhysicsRef(Body1), Pick_GetPhysicsRef(Body2), A1, A2)
-        J.HingeSoftness = HingeSoftness
-        J.DistanceTolerance = HingeDistTol
-        J.AngleSoftness = AngleSoftness
-        J.Angle = Angle
 
 
         If J IsNot Nothing Then
+            J.HingeSoftness = HingeSoftness
+            J.DistanceTolerance = HingeDistTol
+            J.AngleSoftness = AngleSoftness
+            J.Angle = Angle
             Me.nJoints += 1
+            nJoint = Me.nJoints
             ReDim Preserve Me.Joints(Me.nJoints)
             ' With two anchors there is no single point to keep, so P is left at its default here.
             With Me.Joints(Me.nJoints)
@@ -234,11 +236,12 @@ Partial Public Class Level_Editor
 
     Public Function AddHingeJoint(ByVal Body1 As Pick_Structure, ByVal Body2 As Pick_Structure, ByVal Anchor As Vector2D) As Integer
 
-        Dim nJoint As Integer
+        Dim nJoint As Integer = -1
         Dim J As Physics2DDotNet.Joints.HingeJoint
         J = Me.PEngine.AddHingeJoint(Pick_GetPhysicsRef(Body1), Pick_GetPhysicsRef(Body2), Anchor)
         If J IsNot Nothing Then
             Me.nJoints += 1
+            nJoint = Me.nJoints
             ReDim Preserve Me.Joints(Me.nJoints)
             With Me.Joints(Me.nJoints)
                 .B1 = Body1
@@ -255,7 +258,7 @@ Partial Public Class Level_Editor
     End Function
 
     Public Function AddSpringJoint(ByVal Body1 As Pick_Structure, ByVal Body2 As Pick_Structure, ByVal Anchor As Vector2D) As Integer
-        Dim nJoint As Integer
+        Dim nJoint As Integer = -1
         Dim J As Physics2DDotNet.Joints.SpringJoint
 
         ' The engine is given no anchor for a spring. Anchor is kept only in the editor's record
@@ -263,6 +266,7 @@ Partial Public Class Level_Editor
         J = Me.PEngine.AddSpringJoint(Pick_GetPhysicsRef(Body1), Pick_GetPhysicsRef(Body2))
         If J IsNot Nothing Then
             Me.nJoints += 1
+            nJoint = Me.nJoints
             ReDim Preserve Me.Joints(Me.nJoints)
             With Me.Joints(Me.nJoints)
                 .B1 = Body1
@@ -283,12 +287,13 @@ Partial Public Class Level_Editor
     ''' engine at creation.
     ''' </summary>
     Public Function AddHingeJoint(ByVal Body1 As Pick_Structure, ByVal Body2 As Pick_Structure, ByVal Anchor As Vector2D, ByVal Disttol As Single, ByVal Softness As Single) As Integer
-        Dim nJoint As Integer
+        Dim nJoint As Integer = -1
 
         Dim J As Physics2DDotNet.Joints.HingeJoint
         J = Me.PEngine.AddHingeJoint(Pick_GetPhysicsRef(Body1), Pick_GetPhysicsRef(Body2), Anchor, Disttol, Softness)
         If J IsNot Nothing Then
             Me.nJoints += 1
+            nJoint = Me.nJoints
             ReDim Preserve Me.Joints(Me.nJoints)
             With Me.Joints(Me.nJoints)
                 .B1 = Body1
@@ -305,11 +310,12 @@ Partial Public Class Level_Editor
     End Function
 
     Public Function AddHingeJoint(ByVal Body1 As Pick_Structure, ByVal Body2 As Pick_Structure, ByVal Anchor1 As Vector2D, ByVal Anchor2 As Vector2D, ByVal Disttol As Single, ByVal Softness As Single) As Integer
-        Dim nJoint As Integer
+        Dim nJoint As Integer = -1
         Dim J As Physics2DDotNet.Joints.HingeJoint
         J = Me.PEngine.AddHingeJoint(Pick_GetPhysicsRef(Body1), Pick_GetPhysicsRef(Body2), Anchor1, Anchor2, Disttol, Softness)
         If J IsNot Nothing Then
             Me.nJoints += 1
+            nJoint = Me.nJoints
             ReDim Preserve Me.Joints(Me.nJoints)
             ' Two anchors were given, so P is not set and keeps its default value.
             With Me.Joints(Me.nJoints)
@@ -328,12 +334,13 @@ Partial Public Class Level_Editor
     ''' A fixed hinge pins one body to a world point. Only B1 is filled, and B2 keeps its default.
     ''' </summary>
     Public Function AddFixedHingeJoint(ByVal Body1 As Pick_Structure, ByVal Anchor As Vector2D) As Integer
-        Dim nJoint As Integer
+        Dim nJoint As Integer = -1
 
         Dim J As Physics2DDotNet.Joints.FixedHingeJoint
         J = Me.PEngine.AddFixedHingeJoint(Pick_GetPhysicsRef(Body1), Anchor)
         If J IsNot Nothing Then
             Me.nJoints += 1
+            nJoint = Me.nJoints
             ReDim Preserve Me.Joints(Me.nJoints)
             With Me.Joints(Me.nJoints)
                 .B1 = Body1
@@ -348,11 +355,12 @@ Partial Public Class Level_Editor
     End Function
 
     Public Function AddFixedHingeJoint(ByVal Body1 As Pick_Structure, ByVal Anchor As Vector2D, ByVal Disttol As Single, ByVal Softness As Single) As Integer
-        Dim nJoint As Integer
+        Dim nJoint As Integer = -1
         Dim J As Physics2DDotNet.Joints.FixedHingeJoint
         J = Me.PEngine.AddFixedHingeJoint(Pick_GetPhysicsRef(Body1), Anchor, Disttol, Softness)
         If J IsNot Nothing Then
             Me.nJoints += 1
+            nJoint = Me.nJoints
             ReDim Preserve Me.Joints(Me.nJoints)
             With Me.Joints(Me.nJoints)
                 .B1 = Body1
@@ -371,11 +379,12 @@ Partial Public Class Level_Editor
     ''' P.
     ''' </summary>
     Public Function AddFixedHingeJoint(ByVal Body1 As Pick_Structure, ByVal Anchor1 As Vector2D, ByVal Anchor2 As Vector2D, ByVal Disttol As Single, ByVal Softness As Single) As Integer
-        Dim nJoint As Integer
+        Dim nJoint As Integer = -1
         Dim J As Physics2DDotNet.Joints.FixedHingeJoint
         J = Me.PEngine.AddFixedHingeJoint(Pick_GetPhysicsRef(Body1), Anchor1, Anchor2, Disttol, Softness)
         If J IsNot Nothing Then
             Me.nJoints += 1
+            nJoint = Me.nJoints
             ReDim Preserve Me.Joints(Me.nJoints)
             With Me.Joints(Me.nJoints)
                 .B1 = Body1
@@ -392,12 +401,13 @@ Partial Public Class Level_Editor
     ''' A fixed angle joint involves a single body. Only B1 is recorded.
     ''' </summary>
     Public Function AddFixedAngleJoint(ByVal Body1 As Pick_Structure) As Integer
-        Dim nJoint As Integer
+        Dim nJoint As Integer = -1
 
         Dim J As Physics2DDotNet.Joints.FixedAngleJoint
         J = Me.PEngine.AddFixedAngleJoint(Pick_GetPhysicsRef(Body1))
         If J IsNot Nothing Then
             Me.nJoints += 1
+            nJoint = Me.nJoints
             ReDim Preserve Me.Joints(Me.nJoints)
             With Me.Joints(Me.nJoints)
                 .B1 = Body1
@@ -411,11 +421,12 @@ Partial Public Class Level_Editor
     End Function
 
     Public Function AddFixedAngleJoint(ByVal Body1 As Pick_Structure, ByVal Softness As Single) As Integer
-        Dim nJoint As Integer
+        Dim nJoint As Integer = -1
         Dim J As Physics2DDotNet.Joints.FixedAngleJoint
         J = Me.PEngine.AddFixedAngleJoint(Pick_GetPhysicsRef(Body1), Softness)
         If J IsNot Nothing Then
             Me.nJoints += 1
+            nJoint = Me.nJoints
             ReDim Preserve Me.Joints(Me.nJoints)
             With Me.Joints(Me.nJoints)
                 .B1 = Body1
@@ -430,12 +441,13 @@ Partial Public Class Level_Editor
     End Function
 
     Public Function AddFixedAngleJoint(ByVal Body1 As Pick_Structure, ByVal Softness As Single, ByVal Angle As Single) As Integer
-        Dim nJoint As Integer
+        Dim nJoint As Integer = -1
         Dim J As Physics2DDotNet.Joints.FixedAngleJoint
         J = Me.PEngine.AddFixedAngleJoint(Pick_GetPhysicsRef(Body1), Softness)
-        J.Angle = Angle
         If J IsNot Nothing Then
+            J.Angle = Angle
             Me.nJoints += 1
+            nJoint = Me.nJoints
             ReDim Preserve Me.Joints(Me.nJoints)
             With Me.Joints(Me.nJoints)
                 .B1 = Body1

@@ -66,6 +66,34 @@ Public Class LevelTests
         Assert.Equal(Pick(crate), Level.Partition_BodiesToReset_Pick(0, 0))
     End Sub
 
+    <Fact>
+    Public Sub PathsPlaceTheirObjectsOnTheirOwnPoints()
+        ' A freehand path down and then right, one point every 20: objects sit on its points.
+        Dim rope As New CustomPath(New Vector2D(100, 100), 10, 10, 20)
+        rope.AddPoint(New Vector2D(100, 120))
+        rope.AddPoint(New Vector2D(120, 120))
+        Dim box(4) As Microsoft.DirectX.Vector2
+        rope.TransformObject(1, box)
+        Assert.Equal({115.0F, 115.0F}, {box(0).X, box(0).Y})
+        Dim centre As Vector2D, corners(3) As Vector2D
+        rope.AddObject(centre, corners)
+        rope.AddObject(centre, corners)
+        Assert.Equal(New Vector2D(120, 120), centre)
+        ' Boxes 20 wide, 5 apart, from (0, 0): box 0 is centred at (10, 10), box 2 at (60, 10).
+        Dim bridge As New StraightPath(New Vector2D(0, 0), 100, 20, 20, 5)
+        Assert.Equal({New Vector2D(10, 10), New Vector2D(60, 10)}, {bridge.GetPoint(0), bridge.GetPoint(2)})
+    End Sub
+
+    <Fact>
+    Public Sub JointsReturnTheirIndexAndCrystalsAreGlass()
+        Dim a As Integer = Level.AddBox(100, 100, 20, 20, 1, Material.enumMaterial.Wood, 0)
+        Dim b As Integer = Level.AddBox(130, 100, 20, 20, 1, Material.enumMaterial.Wood, 0)
+        Assert.Equal(0, Level.AddHingeJoint(Pick(a), Pick(b), New Vector2D(115, 100)))
+        Assert.Equal(1, Level.AddFixedAngleJoint(Pick(a)))
+        Dim crystal As Integer = Level.AddCrystal_Ordinary(New Vector2D(300, 100))
+        Assert.Equal(Material.enumMaterial.Glass, Level.Mat(New Level_Editor.Pick_Structure(Level_Editor.Object_Category.Crystal, crystal, 0)))
+    End Sub
+
     Public Sub Dispose() Implements IDisposable.Dispose
         Physics.Dispose()
         Sounds.Exit_FMOD()
