@@ -375,7 +375,7 @@ Partial Public Class Level_Editor
                             Call ParticleSplash(Pos, Vel2)
                             VVel = Vel2.Y
                             For Each p As Vector2D In LinkedList
-                                PEngine.GetVelocityAtWorldPoint(PhysicsObjects(n).PhysicsRef, Vel2)
+                                Vel2 = PEngine.GetVelocityAtWorldPoint(PhysicsObjects(n).PhysicsRef, p)
                                 ' The mass cancels, so each submerged vertex disturbs the surface
                                 ' at its X by its vertical velocity divided by 100; a point
                                 ' sinking at 300 gives a disturbance of 3.

@@ -398,7 +398,8 @@ Partial Public Class Level_Editor
                 ReducedMotors(Counter).Active = Motors(i).Active
                 ReducedMotors(Counter).B1 = Motors(i).B1
                 ReducedMotors(Counter).B2 = Motors(i).B2
-                ReducedMotors(Counter).Actions = Motors(i).Actions
+                ' A copy, so the action remap below leaves the live motor's actions alone.
+                If Motors(i).Actions IsNot Nothing Then ReducedMotors(Counter).Actions = CType(Motors(i).Actions.Clone(), Action_Structure())
                 ReducedMotors(Counter).Item = Motors(i).Item
                 ReducedMotors(Counter).OnReachLimit = Motors(i).OnReachLimit
                 ReducedMotors(Counter).MinV = Motors(i).MinV
@@ -631,6 +632,55 @@ Partial Public Class Level_Editor
                     For k As Integer = 0 To nmCounter
                         If nmStruct(k).iOld = ReducedTimers(i).Actions(j).Item.CategoryRef Then
                             ReducedTimers(i).Actions(j).Item.CategoryRef = nmStruct(k).iNew
+                        End If
+                    Next
+                End If
+            Next
+        Next
+
+        ' Motor actions are remapped the same way.
+        For i As Integer = 0 To ReducedMotors.Length - 1
+            For j As Integer = 0 To ReducedMotors(i).nActions
+                If ReducedMotors(i).Actions(j).Item.Type = Object_Category.PhysicsObject Then
+                    For k As Integer = 0 To mCounter
+                        If mStruct(k).iOld = ReducedMotors(i).Actions(j).Item.CategoryRef Then
+                            ReducedMotors(i).Actions(j).Item.CategoryRef = mStruct(k).iNew
+                        End If
+                    Next
+                ElseIf ReducedMotors(i).Actions(j).Item.Type = Object_Category.Joint Then
+                    For k As Integer = 0 To m4Counter
+                        If m4Struct(k).iOld = ReducedMotors(i).Actions(j).Item.CategoryRef Then
+                            ReducedMotors(i).Actions(j).Item.CategoryRef = m4Struct(k).iNew
+                        End If
+                    Next
+                ElseIf ReducedMotors(i).Actions(j).Item.Type = Object_Category.Graphic Then
+                    For k As Integer = 0 To mGCounter
+                        If mGStruct(k).iOld = ReducedMotors(i).Actions(j).Item.CategoryRef Then
+                            ReducedMotors(i).Actions(j).Item.CategoryRef = mGStruct(k).iNew
+                        End If
+                    Next
+                ElseIf ReducedMotors(i).Actions(j).Item.Type = Object_Category.Motor Then
+                    For k As Integer = 0 To m5Counter
+                        If m5Struct(k).iOld = ReducedMotors(i).Actions(j).Item.CategoryRef Then
+                            ReducedMotors(i).Actions(j).Item.CategoryRef = m5Struct(k).iNew
+                        End If
+                    Next
+                ElseIf ReducedMotors(i).Actions(j).Item.Type = Object_Category.Crystal Then
+                    For k As Integer = 0 To m2Counter
+                        If m2Struct(k).iOld = ReducedMotors(i).Actions(j).Item.CategoryRef Then
+                            ReducedMotors(i).Actions(j).Item.CategoryRef = m2Struct(k).iNew
+                        End If
+                    Next
+                ElseIf ReducedMotors(i).Actions(j).Item.Type = Object_Category.Chain Then
+                    For k As Integer = 0 To m3Counter
+                        If m3Struct(k).iOld = ReducedMotors(i).Actions(j).Item.CategoryRef Then
+                            ReducedMotors(i).Actions(j).Item.CategoryRef = m3Struct(k).iNew
+                        End If
+                    Next
+                ElseIf ReducedMotors(i).Actions(j).Item.Type = Object_Category.Sound Then
+                    For k As Integer = 0 To nmCounter
+                        If nmStruct(k).iOld = ReducedMotors(i).Actions(j).Item.CategoryRef Then
+                            ReducedMotors(i).Actions(j).Item.CategoryRef = nmStruct(k).iNew
                         End If
                     Next
                 End If

@@ -160,106 +160,109 @@ Partial Public Class Level_Editor
         ' File number 1 is also used by the loader, FitsInFile and AbortLoad_Background. FileOpen
         ' throws if that number is already open, and nothing here catches it.
         FileOpen(1, Path, OpenMode.Binary)
-        ' A Nothing name is saved as length 0, so the loader reads it back as an empty string.
-        If LevelName = Nothing Then
-            Length = 0
-        Else
-            Length = LevelName.Length
-        End If
-        ' Binary mode writes strings without a length descriptor. The loader needs this explicit
-        ' count to size its buffer before reading the characters.
-        FilePut(1, Length)
-        FilePut(1, LevelName)
-
-        FilePut(1, LevelStart1)
-        FilePut(1, LevelStart2)
-        FilePut(1, LevelFinish1)
-        FilePut(1, LevelFinish2)
-        ' The camera bounds are stored so the loader can pass them to Camera.SetBounds.
-        FilePut(1, Camera.BoundsP1)
-        FilePut(1, Camera.BoundsP2)
-
-        ' Textures are saved as paths, not texture indices. On load, TMan.AddTexture turns the
-        ' path back into an index.
-        s = TMan.GetTexturePath(BackgroundTex)
-        Length = s.Length
-        FilePut(1, Length)
-        FilePut(1, s)
-        FilePut(1, BackgroundScale)
-
-        s = TMan.GetTexturePath(WaterTex)
-        Length = s.Length
-        FilePut(1, Length)
-        FilePut(1, s)
-
-        ' When effects are off or have no file name, an empty string with length 0 is written. On
-        ' load that gives an empty EffectsPath, and CompileLevel_Edit skips effects.
-        If ShowEffects = True Then
-            If Effects.FileName <> "" Then
-                s = Effects.FileName
-            Else : s = ""
+        Try
+            ' A Nothing name is saved as length 0, so the loader reads it back as an empty string.
+            If LevelName = Nothing Then
+                Length = 0
+            Else
+                Length = LevelName.Length
             End If
-        Else
-            s = ""
-        End If
+            ' Binary mode writes strings without a length descriptor. The loader needs this explicit
+            ' count to size its buffer before reading the characters.
+            FilePut(1, Length)
+            FilePut(1, LevelName)
 
-        Length = s.Length
-        FilePut(1, Length)
-        FilePut(1, s)
+            FilePut(1, LevelStart1)
+            FilePut(1, LevelStart2)
+            FilePut(1, LevelFinish1)
+            FilePut(1, LevelFinish2)
+            ' The camera bounds are stored so the loader can pass them to Camera.SetBounds.
+            FilePut(1, Camera.BoundsP1)
+            FilePut(1, Camera.BoundsP2)
 
-        ' Each array is preceded by its upper bound, not its count. Three objects are written as
-        ' 2, and an empty array as -1 with no data after it. The loader passes this value straight
-        ' to ReDim.
-        n = ReducedObjects.Length - 1
-        FilePut(1, n)
-        ' ArrayIsDynamic False writes no array descriptor. The element count comes only from the
-        ' bound written just above it.
-        If n <> -1 Then FilePut(1, ReducedObjects, , False)
+            ' Textures are saved as paths, not texture indices. On load, TMan.AddTexture turns the
+            ' path back into an index.
+            s = TMan.GetTexturePath(BackgroundTex)
+            Length = s.Length
+            FilePut(1, Length)
+            FilePut(1, s)
+            FilePut(1, BackgroundScale)
 
-        n = ReducedChains.Length - 1
-        FilePut(1, n)
-        If n <> -1 Then FilePut(1, ReducedChains, , False)
+            s = TMan.GetTexturePath(WaterTex)
+            Length = s.Length
+            FilePut(1, Length)
+            FilePut(1, s)
 
-        n = ReducedJoints.Length - 1
-        FilePut(1, n)
-        If n <> -1 Then FilePut(1, ReducedJoints, , False)
+            ' When effects are off or have no file name, an empty string with length 0 is written. On
+            ' load that gives an empty EffectsPath, and CompileLevel_Edit skips effects.
+            If ShowEffects = True Then
+                If Effects.FileName <> "" Then
+                    s = Effects.FileName
+                Else : s = ""
+                End If
+            Else
+                s = ""
+            End If
 
-        n = ReducedGraphics.Length - 1
-        FilePut(1, n)
-        If n <> -1 Then FilePut(1, ReducedGraphics, , False)
+            Length = s.Length
+            FilePut(1, Length)
+            FilePut(1, s)
 
-        n = ReducedSwitches.Length - 1
-        FilePut(1, n)
-        If n <> -1 Then FilePut(1, ReducedSwitches, , False)
+            ' Each array is preceded by its upper bound, not its count. Three objects are written as
+            ' 2, and an empty array as -1 with no data after it. The loader passes this value straight
+            ' to ReDim.
+            n = ReducedObjects.Length - 1
+            FilePut(1, n)
+            ' ArrayIsDynamic False writes no array descriptor. The element count comes only from the
+            ' bound written just above it.
+            If n <> -1 Then FilePut(1, ReducedObjects, , False)
 
-        n = ReducedWater.Length - 1
-        FilePut(1, n)
-        If n <> -1 Then FilePut(1, ReducedWater, , False)
+            n = ReducedChains.Length - 1
+            FilePut(1, n)
+            If n <> -1 Then FilePut(1, ReducedChains, , False)
 
-        n = ReducedMotors.Length - 1
-        FilePut(1, n)
-        If n <> -1 Then FilePut(1, ReducedMotors, , False)
+            n = ReducedJoints.Length - 1
+            FilePut(1, n)
+            If n <> -1 Then FilePut(1, ReducedJoints, , False)
 
-        n = ReducedCrystals.Length - 1
-        FilePut(1, n)
-        If n <> -1 Then FilePut(1, ReducedCrystals, , False)
+            n = ReducedGraphics.Length - 1
+            FilePut(1, n)
+            If n <> -1 Then FilePut(1, ReducedGraphics, , False)
 
-        n = ReducedPartitions.Length - 1
-        FilePut(1, n)
-        If n <> -1 Then FilePut(1, ReducedPartitions, , False)
+            n = ReducedSwitches.Length - 1
+            FilePut(1, n)
+            If n <> -1 Then FilePut(1, ReducedSwitches, , False)
 
-        n = ReducedTimers.Length - 1
-        FilePut(1, n)
-        If n <> -1 Then FilePut(1, ReducedTimers, , False)
+            n = ReducedWater.Length - 1
+            FilePut(1, n)
+            If n <> -1 Then FilePut(1, ReducedWater, , False)
 
-        n = ReducedSounds.Length - 1
-        FilePut(1, n)
-        If n <> -1 Then FilePut(1, ReducedSounds, , False)
+            n = ReducedMotors.Length - 1
+            FilePut(1, n)
+            If n <> -1 Then FilePut(1, ReducedMotors, , False)
 
-        ' Passing the file number closes only file 1. FileClose with no arguments would close
-        ' every open file.
-        Temp = New Integer() {1}
-        FileClose(Temp)
+            n = ReducedCrystals.Length - 1
+            FilePut(1, n)
+            If n <> -1 Then FilePut(1, ReducedCrystals, , False)
+
+            n = ReducedPartitions.Length - 1
+            FilePut(1, n)
+            If n <> -1 Then FilePut(1, ReducedPartitions, , False)
+
+            n = ReducedTimers.Length - 1
+            FilePut(1, n)
+            If n <> -1 Then FilePut(1, ReducedTimers, , False)
+
+            n = ReducedSounds.Length - 1
+            FilePut(1, n)
+            If n <> -1 Then FilePut(1, ReducedSounds, , False)
+
+        Finally
+            ' Passing the file number closes only file 1. FileClose with no arguments would close
+            ' every open file. A failed write still closes it before the error reaches the caller.
+            Temp = New Integer() {1}
+            FileClose(Temp)
+        End Try
     End Sub
     ''' <summary>
     ''' Clears the current level and starts the read on a background thread. The caller learns it
@@ -320,213 +323,221 @@ Partial Public Class Level_Editor
             Exit Sub
         End Try
 
-        LoadingPercentage = 0.0F
+        Try
+            LoadingPercentage = 0.0F
 
-        'Level Name ------------------------------------------------
-        FileGet(1, Length)
-        ' Rejects a negative or oversized length before allocating the string. A corrupt header
-        ' therefore aborts the load instead of creating a huge buffer.
-        If Not FitsInFile(Length) Then
+            'Level Name ------------------------------------------------
+            FileGet(1, Length)
+            ' Rejects a negative or oversized length before allocating the string. A corrupt header
+            ' therefore aborts the load instead of creating a huge buffer.
+            If Not FitsInFile(Length) Then
+                AbortLoad_Background(path)
+                Exit Sub
+            End If
+            ' In Binary mode FileGet reads as many characters as the string already holds. The string
+            ' is padded to Length first for that reason.
+            LevelName = New String(" "c, Length)
+            FileGet(1, Me.LevelName, , False)
+            'Level Start and Ends --------------------------------
+            Temp = LevelStart1
+            FileGet(1, Temp)
+            LevelStart1 = CType(Temp, Vector2D)
+            Temp = LevelStart2
+            FileGet(1, Temp)
+            LevelStart2 = CType(Temp, Vector2D)
+            Temp = LevelFinish1
+            FileGet(1, Temp)
+            LevelFinish1 = CType(Temp, Vector2D)
+            Temp = LevelFinish2
+            FileGet(1, Temp)
+            LevelFinish2 = CType(Temp, Vector2D)
+
+            'Read Camera settings------------------------------------------
+            p1 = Void
+            p2 = Void
+            Temp = p1
+            FileGet(1, Temp)
+            p1 = CType(Temp, Vector2D)
+            Temp = p2
+            FileGet(1, Temp)
+            p2 = CType(Temp, Vector2D)
+
+            Camera.SetBounds(p1, p2)
+            'Read Background ----------------------------------------
+            FileGet(1, Length)
+            If Not FitsInFile(Length) Then
+                AbortLoad_Background(path)
+                Exit Sub
+            End If
+            sTemp = New String(" "c, Length)
+            FileGet(1, sTemp, , False)
+            BackgroundTex = TMan.AddTexture(Grafix.Device, sTemp)
+
+            FileGet(1, BackgroundScale)
+
+            'Water Texture -------------------------------------------------
+            FileGet(1, Length)
+            If Not FitsInFile(Length) Then
+                AbortLoad_Background(path)
+                Exit Sub
+            End If
+            sTemp = New String(" "c, Length)
+            FileGet(1, sTemp, , True)
+            WaterTex = TMan.AddTexture(Grafix.Device, sTemp)
+
+            'Effects -------------------------------------------------------
+            EffectsPath = ""
+            FileGet(1, Length)
+            If Not FitsInFile(Length) Then
+                AbortLoad_Background(path)
+                Exit Sub
+            End If
+            EffectsPath = New String(" "c, Length)
+            FileGet(1, EffectsPath, , False)
+
+
+            'Read Objects -------------------------------------------
+            FileGet(1, n)
+            ' n is an upper bound, so -1 is the smallest valid value and means an empty array. CLng(n)
+            ' + 1 is the element count, computed as Long so n = Integer.MaxValue cannot overflow. Each
+            ' element takes at least one byte, so a count larger than the bytes left marks a corrupt
+            ' file before ReDim allocates it.
+            If n < -1 OrElse Not FitsInFile(CLng(n) + 1) Then
+                AbortLoad_Background(path)
+                Exit Sub
+            End If
+            ' ReDim to the stored bound, because FileGet with ArrayIsDynamic False fills only as many
+            ' elements as the array already has.
+            ReDim ReducedObjects(n)
+            If n <> -1 Then
+                FileGet(1, ReducedObjects, , False)
+            End If
+
+            'Read Chains -------------------------------------------
+
+            FileGet(1, n)
+            If n < -1 OrElse Not FitsInFile(CLng(n) + 1) Then
+                AbortLoad_Background(path)
+                Exit Sub
+            End If
+            ReDim ReducedChains(n)
+
+            If n <> -1 Then
+                FileGet(1, ReducedChains, , False)
+            End If
+
+            'Read Joints --------------------------------------------
+            FileGet(1, n)
+            If n < -1 OrElse Not FitsInFile(CLng(n) + 1) Then
+                AbortLoad_Background(path)
+                Exit Sub
+            End If
+            ReDim ReducedJoints(n)
+
+            If n <> -1 Then
+                FileGet(1, ReducedJoints, , False)
+            End If
+
+            ' Read Graphics  -----------------------------------------
+            FileGet(1, n)
+            If n < -1 OrElse Not FitsInFile(CLng(n) + 1) Then
+                AbortLoad_Background(path)
+                Exit Sub
+            End If
+            ReDim ReducedGraphics(n)
+
+            If n <> -1 Then
+                FileGet(1, ReducedGraphics, , False)
+            End If
+
+            'Read Switches -------------------------------------------
+            FileGet(1, n)
+            If n < -1 OrElse Not FitsInFile(CLng(n) + 1) Then
+                AbortLoad_Background(path)
+                Exit Sub
+            End If
+            ReDim ReducedSwitches(n)
+
+            If n <> -1 Then
+                FileGet(1, ReducedSwitches, , False)
+            End If
+
+            'Read Water ----------------------------------------------
+            FileGet(1, n)
+            If n < -1 OrElse Not FitsInFile(CLng(n) + 1) Then
+                AbortLoad_Background(path)
+                Exit Sub
+            End If
+            ReDim ReducedWater(n)
+
+            If n <> -1 Then
+                FileGet(1, ReducedWater, , False)
+            End If
+            'Read Motors --------------------------------------------
+            FileGet(1, n)
+            If n < -1 OrElse Not FitsInFile(CLng(n) + 1) Then
+                AbortLoad_Background(path)
+                Exit Sub
+            End If
+            ReDim ReducedMotors(n)
+
+            If n <> -1 Then
+                FileGet(1, ReducedMotors, , False)
+            End If
+
+            'Read Crystals ----------------------------------------
+            FileGet(1, n)
+            If n < -1 OrElse Not FitsInFile(CLng(n) + 1) Then
+                AbortLoad_Background(path)
+                Exit Sub
+            End If
+            ReDim ReducedCrystals(n)
+
+            If n <> -1 Then
+                FileGet(1, ReducedCrystals, , False)
+            End If
+
+            'Read Partitions -----------------------------------
+            FileGet(1, n)
+            If n < -1 OrElse Not FitsInFile(CLng(n) + 1) Then
+                AbortLoad_Background(path)
+                Exit Sub
+            End If
+            ReDim ReducedPartitions(n)
+
+            If n <> -1 Then
+                FileGet(1, ReducedPartitions, , False)
+            End If
+
+            'Read Timers -------------------------------------
+            FileGet(1, n)
+            If n < -1 OrElse Not FitsInFile(CLng(n) + 1) Then
+                AbortLoad_Background(path)
+                Exit Sub
+            End If
+            ReDim ReducedTimers(n)
+
+            If n <> -1 Then
+                FileGet(1, ReducedTimers, , False)
+            End If
+
+            'Read Sounds -------------------------------------
+            FileGet(1, n)
+            If n < -1 OrElse Not FitsInFile(CLng(n) + 1) Then
+                AbortLoad_Background(path)
+                Exit Sub
+            End If
+            ReDim ReducedSounds(n)
+
+            If n <> -1 Then
+                FileGet(1, ReducedSounds, , False)
+            End If
+
+        Catch Exception
+            ' A truncated or corrupt file makes FileGet throw part way through.
             AbortLoad_Background(path)
             Exit Sub
-        End If
-        ' In Binary mode FileGet reads as many characters as the string already holds. The string
-        ' is padded to Length first for that reason.
-        LevelName = New String(" "c, Length)
-        FileGet(1, Me.LevelName, , False)
-        'Level Start and Ends --------------------------------
-        Temp = LevelStart1
-        FileGet(1, Temp)
-        LevelStart1 = CType(Temp, Vector2D)
-        Temp = LevelStart2
-        FileGet(1, Temp)
-        LevelStart2 = CType(Temp, Vector2D)
-        Temp = LevelFinish1
-        FileGet(1, Temp)
-        LevelFinish1 = CType(Temp, Vector2D)
-        Temp = LevelFinish2
-        FileGet(1, Temp)
-        LevelFinish2 = CType(Temp, Vector2D)
-
-        'Read Camera settings------------------------------------------
-        p1 = Void
-        p2 = Void
-        Temp = p1
-        FileGet(1, Temp)
-        p1 = CType(Temp, Vector2D)
-        Temp = p2
-        FileGet(1, Temp)
-        p2 = CType(Temp, Vector2D)
-
-        Camera.SetBounds(p1, p2)
-        'Read Background ----------------------------------------
-        FileGet(1, Length)
-        If Not FitsInFile(Length) Then
-            AbortLoad_Background(path)
-            Exit Sub
-        End If
-        sTemp = New String(" "c, Length)
-        FileGet(1, sTemp, , False)
-        BackgroundTex = TMan.AddTexture(Grafix.Device, sTemp)
-
-        FileGet(1, BackgroundScale)
-
-        'Water Texture -------------------------------------------------
-        FileGet(1, Length)
-        If Not FitsInFile(Length) Then
-            AbortLoad_Background(path)
-            Exit Sub
-        End If
-        sTemp = New String(" "c, Length)
-        FileGet(1, sTemp, , True)
-
-        'Effects -------------------------------------------------------
-        EffectsPath = ""
-        FileGet(1, Length)
-        If Not FitsInFile(Length) Then
-            AbortLoad_Background(path)
-            Exit Sub
-        End If
-        EffectsPath = New String(" "c, Length)
-        FileGet(1, EffectsPath, , False)
-
-
-        'Read Objects -------------------------------------------
-        FileGet(1, n)
-        ' n is an upper bound, so -1 is the smallest valid value and means an empty array. CLng(n)
-        ' + 1 is the element count, computed as Long so n = Integer.MaxValue cannot overflow. Each
-        ' element takes at least one byte, so a count larger than the bytes left marks a corrupt
-        ' file before ReDim allocates it.
-        If n < -1 OrElse Not FitsInFile(CLng(n) + 1) Then
-            AbortLoad_Background(path)
-            Exit Sub
-        End If
-        ' ReDim to the stored bound, because FileGet with ArrayIsDynamic False fills only as many
-        ' elements as the array already has.
-        ReDim ReducedObjects(n)
-        If n <> -1 Then
-            FileGet(1, ReducedObjects, , False)
-        End If
-
-        'Read Chains -------------------------------------------
-
-        FileGet(1, n)
-        If n < -1 OrElse Not FitsInFile(CLng(n) + 1) Then
-            AbortLoad_Background(path)
-            Exit Sub
-        End If
-        ReDim ReducedChains(n)
-
-        If n <> -1 Then
-            FileGet(1, ReducedChains, , False)
-        End If
-
-        'Read Joints --------------------------------------------
-        FileGet(1, n)
-        If n < -1 OrElse Not FitsInFile(CLng(n) + 1) Then
-            AbortLoad_Background(path)
-            Exit Sub
-        End If
-        ReDim ReducedJoints(n)
-
-        If n <> -1 Then
-            FileGet(1, ReducedJoints, , False)
-        End If
-
-        ' Read Graphics  -----------------------------------------
-        FileGet(1, n)
-        If n < -1 OrElse Not FitsInFile(CLng(n) + 1) Then
-            AbortLoad_Background(path)
-            Exit Sub
-        End If
-        ReDim ReducedGraphics(n)
-
-        If n <> -1 Then
-            FileGet(1, ReducedGraphics, , False)
-        End If
-
-        'Read Switches -------------------------------------------
-        FileGet(1, n)
-        If n < -1 OrElse Not FitsInFile(CLng(n) + 1) Then
-            AbortLoad_Background(path)
-            Exit Sub
-        End If
-        ReDim ReducedSwitches(n)
-
-        If n <> -1 Then
-            FileGet(1, ReducedSwitches, , False)
-        End If
-
-        'Read Water ----------------------------------------------
-        FileGet(1, n)
-        If n < -1 OrElse Not FitsInFile(CLng(n) + 1) Then
-            AbortLoad_Background(path)
-            Exit Sub
-        End If
-        ReDim ReducedWater(n)
-
-        If n <> -1 Then
-            FileGet(1, ReducedWater, , False)
-        End If
-        'Read Motors --------------------------------------------
-        FileGet(1, n)
-        If n < -1 OrElse Not FitsInFile(CLng(n) + 1) Then
-            AbortLoad_Background(path)
-            Exit Sub
-        End If
-        ReDim ReducedMotors(n)
-
-        If n <> -1 Then
-            FileGet(1, ReducedMotors, , False)
-        End If
-
-        'Read Crystals ----------------------------------------
-        FileGet(1, n)
-        If n < -1 OrElse Not FitsInFile(CLng(n) + 1) Then
-            AbortLoad_Background(path)
-            Exit Sub
-        End If
-        ReDim ReducedCrystals(n)
-
-        If n <> -1 Then
-            FileGet(1, ReducedCrystals, , False)
-        End If
-
-        'Read Partitions -----------------------------------
-        FileGet(1, n)
-        If n < -1 OrElse Not FitsInFile(CLng(n) + 1) Then
-            AbortLoad_Background(path)
-            Exit Sub
-        End If
-        ReDim ReducedPartitions(n)
-
-        If n <> -1 Then
-            FileGet(1, ReducedPartitions, , False)
-        End If
-
-        'Read Timers -------------------------------------
-        FileGet(1, n)
-        If n < -1 OrElse Not FitsInFile(CLng(n) + 1) Then
-            AbortLoad_Background(path)
-            Exit Sub
-        End If
-        ReDim ReducedTimers(n)
-
-        If n <> -1 Then
-            FileGet(1, ReducedTimers, , False)
-        End If
-
-        'Read Sounds -------------------------------------
-        FileGet(1, n)
-        If n < -1 OrElse Not FitsInFile(CLng(n) + 1) Then
-            AbortLoad_Background(path)
-            Exit Sub
-        End If
-        ReDim ReducedSounds(n)
-
-        If n <> -1 Then
-            FileGet(1, ReducedSounds, , False)
-        End If
+        End Try
 
         LoadingPercentage = 99.0F
 

@@ -280,6 +280,9 @@ Partial Public Class Level_Editor
 
         Water(trgWater).col = Color.FromArgb(128, Color.Black)
 
+        ' nwaveNumber is the wave node count; the frequency is the default of the two-point
+        ' overload.
+        Water(trgWater).Logic = PEngine.AddWater(p1, p2, Density, LinearDrag, RotationalDrag, DampeningFactor, 0.02F, CInt(nwaveNumber))
     End Sub
 
 

@@ -114,7 +114,7 @@ Partial Public Class Level_Editor
     Private Sub InitialiseSounds()
         ' initialise global sounds 
         SplashSound = SoundMan.AddSound("sounds\water-splash-1 pacdv.mp3", False, False)
-        SoundMan.SetVolume(TwinkleSound1, 0.4F)
+        SoundMan.SetVolume(SplashSound, 0.4F)
 
         TwinkleSound1 = SoundMan.AddSound("sounds\twinkle 2.mp3", False, False)
         SoundMan.SetVolume(TwinkleSound1, 0.4F)
@@ -164,14 +164,16 @@ Partial Public Class Level_Editor
     End Function
 
     ''' <summary>
-    ''' Rebuilds a saved crystal; only the Ordinary type is created here. The saved position
-    ''' including angle, the velocity and the collision groups are applied after creation, replacing
-    ''' the defaults set by AddCrystal_Ordinary.
+    ''' Rebuilds a saved crystal; only the Ordinary type is created here, and any other type is
+    ''' skipped. The saved position including angle, the velocity and the collision groups are
+    ''' applied after creation, replacing the defaults set by AddCrystal_Ordinary.
     ''' </summary>
     Private Sub AddReducedCrystal(ByVal p As Reduced_Crystal)
         Dim index As Integer
         If p.Type = Crystal_Enum.Ordinary Then
             index = AddCrystal_Ordinary(p.Pos.Linear)
+        Else
+            Exit Sub
         End If
 
         PEngine.ApplyPosition(Crystals(index).PhysicsRef, p.Pos)

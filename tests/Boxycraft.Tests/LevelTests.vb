@@ -94,6 +94,70 @@ Public Class LevelTests
         Assert.Equal(Material.enumMaterial.Glass, Level.Mat(New Level_Editor.Pick_Structure(Level_Editor.Object_Category.Crystal, crystal, 0)))
     End Sub
 
+    <Fact>
+    Public Sub SavedWaterTextureAndMotorActionsLoadBack()
+        ' Object 0 is deleted before the save, so the crate, object 1, is saved as object 0.
+        Level.AddBox(100, 100, 20, 20, 1, Material.enumMaterial.Wood, 0)
+        Dim crate As Integer = Level.AddBox(200, 100, 20, 20, 1, Material.enumMaterial.Wood, 0)
+        Level.DeleteObject(Pick(0))
+        Dim motor As Level_Editor.Reduced_Motors
+        motor.Actions = New Level_Editor.Action_Structure() {}
+        motor.nActions = -1
+        Level.Motor_AddAction_ResetBody(Level.AddReducedMotor(motor), Pick(crate))
+        Level.AddWater(New Vector2D(0, 500), New Vector2D(400, 700), 0.05F, 3, 3, 0.9F, 10)
+        Level.Water_Texture = TMan.AddTexture(Grafix.Device, "objects\rope.png")
+        Dim file As String = Path.GetTempFileName()
+        Level.SaveLevel(file)
+        Assert.Equal(Pick(crate), Level.CreateReducedMotor(0).Actions(0).Item)
+
+        Level.Water_Texture = TMan.AddTexture(Grafix.Device, "objects\plank.png")
+        Load(file)
+        Assert.Equal(Pick(0), Level.CreateReducedMotor(0).Actions(0).Item)
+        Assert.Equal(0.05F, Level.Water_Density(0))
+        Assert.Equal("objects\rope.png", TMan.GetTexturePath(Level.Water_Texture))
+    End Sub
+
+    <Fact>
+    Public Sub ASpinningBoxStirsTheWaterAsItsCornersMove()
+        ' A still box spinning where it enters the water, on screen: one lower corner rises, the
+        ' other sinks.
+        Level.AddWater(New Vector2D(1200, 900), New Vector2D(1600, 1100))
+        Dim box As Integer = Level.AddBox(1400, 900, 40, 40, 1, Material.enumMaterial.Wood, 0)
+        Level.ObjectVelocity(box) = New Physics2DDotNet.ALVector2D(10, 0, 0)
+        Level.UpdateWater()
+        Dim water As Object = CType(GetType(Level_Editor).GetField("Water", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(Level), Array).GetValue(0)
+        Dim wave As Physics2DDotNet.WaveController = CType(water.GetType().GetField("Logic").GetValue(water), Physics2DDotNet.PhysicsLogics.WaveFluidLogic).wave
+        ' The corners at x 1380 and 1420 lie nearest nodes 9 and 10 of the 20.
+        Assert.NotEqual(0.0F, wave.CurrentWave(9))
+        Assert.Equal(-wave.CurrentWave(9), wave.CurrentWave(10))
+    End Sub
+
+    <Fact>
+    Public Sub LevelFilesWithASuperCrystalOrCutShortLoad()
+        Level.AddCrystal_Ordinary(New Vector2D(600, 540))
+        Level.AddCrystal_Ordinary(New Vector2D(700, 540))
+        Dim file As String = Path.GetTempFileName()
+        Level.SaveLevel(file)
+        ' Crystal 1 becomes a Super crystal: its Type lies just before its infinite Lifespan, the
+        ' last infinity in the file.
+        Dim bytes() As Byte = IO.File.ReadAllBytes(file)
+        Dim at As Integer = bytes.Length - 4
+        While BitConverter.ToSingle(bytes, at) <> Single.PositiveInfinity
+            at -= 1
+        End While
+        bytes(at - 4) = CByte(Level_Editor.Crystal_Enum.Super)
+        IO.File.WriteAllBytes(file, bytes)
+        Load(file)
+        Assert.Equal(0, Level.Crystals_Count)
+        Assert.Equal(New Vector2D(600, 540), Level.Crystal_Pos(0))
+
+        ' Cut inside crystal 1, the load ends, and file 1 is free for the next save.
+        Array.Resize(bytes, at)
+        IO.File.WriteAllBytes(file, bytes)
+        Load(file)
+        Level.SaveLevel(file)
+    End Sub
+
     Public Sub Dispose() Implements IDisposable.Dispose
         Physics.Dispose()
         Sounds.Exit_FMOD()
