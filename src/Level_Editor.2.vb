@@ -14,13 +14,14 @@ Partial Public Class Level_Editor
     Private Effects As Effects
     Private ShowEffects As Boolean
     Public Sub Effects_LoadFromFile(ByVal Path As String)
-        ' The field is replaced before loading, so a failed load leaves Effects pointing at the
-        ' new, unloaded object and ShowEffects unchanged.
-        Effects = New Effects(Grafix, TMan, Camera)
-        Effects.ScreenWidth = GlobalMod.ScreenWidth
-        Effects.ScreenHeight = GlobalMod.ScreenHeight
+        ' The field is replaced only once the file has loaded, so a failed load leaves the
+        ' effects already shown, and ShowEffects, unchanged.
+        Dim NewEffects As New Effects(Grafix, TMan, Camera)
+        NewEffects.ScreenWidth = GlobalMod.ScreenWidth
+        NewEffects.ScreenHeight = GlobalMod.ScreenHeight
         Try
-            Effects.FromFile(Path)
+            NewEffects.FromFile(Path)
+            Effects = NewEffects
             ShowEffects = True
         Catch ex As Exception
             ' The original exception is dropped and not attached as an inner exception; only the

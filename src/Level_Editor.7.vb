@@ -92,7 +92,7 @@ Partial Public Class Level_Editor
 
                                 pos1.X -= (0.5 * JointSize)
                                 pos1.Y -= (0.5 * JointSize)
-                                Grafix.DrawTexturedBox(pos1, 8, 8, JointTex, True)
+                                Grafix.DrawTexturedBox(pos1, JointSize, JointSize, JointTex, True)
                             End With
                         Case Joint_Enum.FixedAngle
                             With DirectCast(Joints(i).J, FixedAngleJoint)
@@ -454,7 +454,7 @@ Partial Public Class Level_Editor
         Dim cosa, sina As Single, angle As Integer
         Dim i As Integer
         ' Results go into a new array, so the vertices passed in are left unchanged.
-        Dim NewV(V.Length - 1) As CustomVertex.TransformedTextured
+        Dim NewV() As CustomVertex.TransformedTextured = CType(V.Clone(), CustomVertex.TransformedTextured())
 
         'get angle in degrees
         angle = NormaliseAngleDegrees(RadiansToDegrees(a))
@@ -474,7 +474,7 @@ Partial Public Class Level_Editor
     Private Function TransformVertices(ByVal V() As CustomVertex.TransformedColored, ByVal p As Vector2D, ByVal a As Single) As CustomVertex.TransformedColored()
         Dim cosa, sina As Single, angle As Integer
         Dim i As Integer
-        Dim NewV(V.Length - 1) As CustomVertex.TransformedColored
+        Dim NewV() As CustomVertex.TransformedColored = CType(V.Clone(), CustomVertex.TransformedColored())
 
         'get angle in degrees
         angle = NormaliseAngleDegrees(RadiansToDegrees(a))
