@@ -58,8 +58,8 @@ Partial Public Class Level_Editor
     End Property
     ReadOnly Property Effects_IsPaused() As Boolean
         Get
-            ' Throws NullReferenceException if no effects file has been loaded yet.
-            Return Effects.IsPaused
+            ' False until an effects file has been loaded.
+            Return Effects IsNot Nothing AndAlso Effects.IsPaused
         End Get
     End Property
 
