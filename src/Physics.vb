@@ -348,7 +348,7 @@ Public Class Physics : Implements IDisposable
         Dim k As Integer = 0
         ' Each pixel is 4 bytes and only the fourth is tested: any nonzero value counts as solid.
         ' Rows are read back to back, so this relies on the locked pitch being 4 * w.
-        For j As Integer = 0 To iSamples - 4 Step 4
+        For j As Integer = 0 To iSamples - 3 Step 4
             If ByteArray(j + 3) = 0 Then l1D(k) = False Else l1D(k) = True
             k += 1
         Next
@@ -390,7 +390,7 @@ Public Class Physics : Implements IDisposable
         Dim l1D(w * h - 1) As Boolean
 
         Dim k As Integer = 0
-        For j As Integer = 0 To iSamples - 4 Step 4
+        For j As Integer = 0 To iSamples - 3 Step 4
             If ByteArray(j + 3) = 0 Then l1D(k) = False Else l1D(k) = True
             k += 1
         Next
@@ -710,6 +710,7 @@ Public Class Physics : Implements IDisposable
         nBodies += 1
         ReDim Preserve Bodies(nBodies)
         Bodies(nBodies) = RayB
+        PEngine.AddBody(Bodies(nBodies))
 
         Return nBodies
     End Function
@@ -991,7 +992,8 @@ Public Class Physics : Implements IDisposable
             ' local grid.
             Dim LV As AdvanceMath.Vector2D = CurrBody.Matrices.ToBody * New AdvanceMath.Vector2D(Mousex, Mousey)
             Dim i As Physics2DDotNet.IntersectionInfo
-            If CurrBody.Shape.CanGetIntersection = True And _
+            If CurrBody.Lifetime.IsExpired = False And _
+                        CurrBody.Shape.CanGetIntersection = True And _
                         CurrBody.IsBroadPhaseOnly = False And _
                         CurrBody.IgnoresPhysicsLogics = False And _
                         CurrBody.Shape.TryGetIntersection(LV, i) = True Then

@@ -89,7 +89,7 @@ Public Class PhysicsTests
     End Sub
 
     <Fact>
-    Public Sub RayReportsTheDistanceToTheFloorBelowIt()
+    Public Sub RayReportsTheDistanceToTheFloorBelowItAndARayMadeForABodyJoinsTheEngine()
         Dim floor As Integer = AddFloor()
         Dim logic As Physics2DDotNet.PhysicsLogics.RaySegmentsCollisionLogic = Nothing
         Dim ray As Integer = P.AddRay(Vector2D.Zero, New Vector2D(0, 20), 20, logic)
@@ -103,6 +103,11 @@ Public Class PhysicsTests
         P.ApplyPosition(ray, New Vector2D(0, -500))
         Run(0.01)
         Assert.Equal(-1, logic.Collisions(0).Distance)
+
+        Dim count As Integer = P.GetNumberBodies()
+        P.CreateRay(floor)
+        Run(0.01)
+        Assert.Equal(count + 1, P.GetNumberBodies())
     End Sub
 
     <Fact>
@@ -116,14 +121,16 @@ Public Class PhysicsTests
     End Sub
 
     <Fact>
-    Public Sub ExpiredBodyLeavesTheSimulation()
+    Public Sub ExpiredBodyLeavesTheSimulationAndIsNoLongerPicked()
         Dim floor As Integer = AddFloor()
         Dim box As Integer = P.AddBox(New Vector2D(0, 200), 40, 40, 10)
         Run(1)
         Dim count As Integer = P.GetNumberBodies()
+        Assert.Equal(floor, P.Pick(150, 300))
         P.ExpireBody(floor)
         Run(1)
         Assert.Equal(count - 1, P.GetNumberBodies())
+        Assert.Equal(-1, P.Pick(150, 300))
         Assert.True(P.GetPos(box).Y > 500)
     End Sub
 End Class
