@@ -218,6 +218,7 @@ Partial Public Class Player
         Catch e As Exception
             ' Every failure, including a missing file, comes out as one wrapped exception. The
             ' function never returns False.
+            If sr IsNot Nothing Then sr.Close()
             Throw New Exception(String.Format("Error Loading PLayer : Ex : {0}", e))
         End Try
     End Function
@@ -368,7 +369,7 @@ Partial Public Class Player
     Public Sub SetPos(ByRef p As Vector2D)
         Console.WriteLine("Player - SetPos : {0}", p)
         PEngine.ApplyPosition(Boxref, p.X, p.Y)
-        PEngine.ApplyPosition(Ballref, p.X, p.Y + 24)
+        PEngine.ApplyPosition(Ballref, p.X, p.Y + CSng(((BoxHeight * 0.5) + (PlayerHeight - BoxHeight)) - BallR))
 
         PlayerPos = p
         PlayerState = Player_Enum.Standing
@@ -596,8 +597,8 @@ Partial Public Class Player
         End If
     End Sub
     ''' <summary>
-    ''' Expires the box, ball, hand bar and ground rays. From then on Update only grows the death
-    ''' effect, and pausing the sound is left to Update through bStopSounds.
+    ''' Expires the box, ball, hand bar, grapple ray and ground rays. From then on Update only grows
+    ''' the death effect, and pausing the sound is left to Update through bStopSounds.
     ''' </summary>
     Public Sub Player_Die()
         If PlayerState = Player_Enum.Die Then Exit Sub
@@ -605,6 +606,7 @@ Partial Public Class Player
         PEngine.ExpireBody(Boxref)
         PEngine.ExpireBody(Ballref)
         PEngine.ExpireBody(HandRef)
+        PEngine.ExpireBody(GrappleRay)
         For i As Integer = 0 To nRays
             PEngine.ExpireBody(Ray(i))
         Next
@@ -706,9 +708,11 @@ Partial Public Class Player
                 bPlayCrystalSound = True
             End If
         ElseIf Level(index) = Level_Editor.Crystal_Enum.Super Then
-            Level.Expire_Crystal(index)
-            nCrystals += 1
-            bPlayCrystalSound = True
+            If Not Level.Crystal_Expired(index) Then
+                Level.Expire_Crystal(index)
+                nCrystals += 1
+                bPlayCrystalSound = True
+            End If
         End If
     End Sub
     Public Sub UpdatePlayerAngle()
@@ -723,13 +727,14 @@ Partial Public Class Player
         ADiff = APlay - ANow
         ' The step is proportional to the remaining difference and the frame time, so the box
         ' eases toward the target. CInt rounds the step to whole degrees.
-        AngleJoint.Angle += GlobalMod.DegreesToRadians(GlobalMod.NormaliseAngleDegrees(CInt(ADiff * IntAngleSpeed * (CTime - LTime))))
+        AngleJoint.Angle += GlobalMod.DegreesToRadians(GlobalMod.NormaliseAngleDegreesNegative(CInt(ADiff * IntAngleSpeed * (CTime - LTime))))
     End Sub
 
     ''' <summary>
     ''' Each ray's nearest hit gives three things: the bodies stood on, whether the player is
-    ''' airborne, and the average ground angle. Any exception silently ends the rest of the check,
-    ''' leaving PlayerJumping, GroundAngle and PlayerintAngle as the previous frame left them.
+    ''' airborne, and the average ground angle. A ray with no hit at all reads as distance -1. Any
+    ''' other exception silently ends the rest of the check, leaving PlayerJumping, GroundAngle and
+    ''' PlayerintAngle as the previous frame left them.
     ''' </summary>
     Public Sub CheckRayCollisions()
         Dim CollDex(2) As Integer
@@ -752,7 +757,7 @@ Partial Public Class Player
             Dim mindist As Single = -1                                                  'Mindist denotes the minimum distance to the ground out of all the rays in a single frame
             Dim PrevDist As Single                                                      'PrevDist stores the distance of the current ray to be compared to mindist
             For i As Integer = 0 To nRays
-                PrevDist = RayLogic(i).Collisions(CollDex(i)).Distance
+                PrevDist = If(CollDex(i) = -1, -1, RayLogic(i).Collisions(CollDex(i)).Distance)
                 ' A hit closer than 1.1 counts as standing on that body. StandingPick was cleared
                 ' above, so it only holds this frame's contacts.
                 If PrevDist >= 0 And PrevDist < 1.1 Then
@@ -782,7 +787,7 @@ Partial Public Class Player
             Dim ANow As Integer = 0                                 'ANow reps the next angle of the player to be travelling on
 
             For i As Integer = 0 To nRays
-                If RayLogic(i).Collisions(CollDex(i)).Distance >= 0 Then
+                If CollDex(i) > -1 AndAlso RayLogic(i).Collisions(CollDex(i)).Distance >= 0 Then
                     ''This part of the code takes the normal at the point of collision and as it is perpendicular to the
                     'surface of the plane colliding it will give the direction of the surface
                     Dim ref As New Vector2D(0, 0) 'The reference point for the ray is the first endpoint and thus has

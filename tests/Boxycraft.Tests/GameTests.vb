@@ -124,6 +124,28 @@ Public Class GameTests
     End Sub
 
     <Fact>
+    Public Sub ARespawnedPlayerIsAirborneUntilHisRaysFindTheGround()
+        Using game As New RunningGame()
+            game.StartLevel(False, 1)
+            game.RunFor(0.5)
+            Assert.False(game.Player1.IsJumping)
+
+            ' As a respawn does, with the physics held: before the new rays are cast, nothing is
+            ' known to be below the player.
+            Dim physics As Physics = game.Field(Of Physics)("PEngine")
+            physics.Pause()
+            game.Player1.Player_Die()
+            game.Player1.Reset()
+            game.Player1.SetPos(New Vector2D(400, 300))
+            game.Player1.CheckRayCollisions()
+            Assert.True(game.Player1.IsJumping)
+            physics.Unpause()
+            game.RunFor(1.5)
+            Assert.False(game.Player1.IsJumping)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub TheLevelClockCountsTheTimePlayed()
         Using game As New RunningGame()
             game.StartLevel(False, 1)
