@@ -328,9 +328,9 @@ Public Class ParticleGraphicsEffects
     ''' The list stores a copy of the particle.
     ''' </summary>
     Public Sub AddGraphic(ByRef Graphic As Particle_Graphics_Structure)
-        GraphicsList.Add(Graphic)
         Graphic.V2 = ALVector2D.Zero
         Graphic.WaveCounter = 0.5
+        GraphicsList.Add(Graphic)
     End Sub
 
     Public Sub Update(ByVal dt As Single)

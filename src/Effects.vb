@@ -55,36 +55,39 @@ Public Class Effects
         If System.IO.File.Exists(Path) Then
             ' This uses file number 1, so that number must not already be open elsewhere.
             FileOpen(1, Path, OpenMode.Binary)
-            FileGet(1, Direction.X)
-            FileGet(1, Direction.Y)
-            FileGet(1, Angle)
-            WaveDirection = New Physics2DDotNet.ALVector2D
-            FileGet(1, WaveDirection.Angular)
-            FileGet(1, WaveDirection.Linear.X)
-            FileGet(1, WaveDirection.Linear.Y)
-            FileGet(1, WaveSpeedMin)
-            FileGet(1, WaveSpeedMax)
-            ' Rotate is stored as an Integer, and any nonzero value becomes True.
-            FileGet(1, Dummy)
-            Rotate = Dummy
-            FileGet(1, RotateSpeed)
-            FileGet(1, RandomSpeedMarginX)
-            FileGet(1, RandomSpeedMarginY)
-            FileGet(1, RandomRotateMargin)
-            FileGet(1, RandomDepthMargin)
-            ' texScale is read before the texture names so that AddTexture(tex) below scales each
-            ' texture by it.
-            FileGet(1, texScale)
-            FileGet(1, nTex)
-            ' nTex is a highest index, so nTex + 1 names are read.
-            For n = 0 To nTex
-                FileGetObject(1, FImg)
-                FNam = FImg
-                AddTexture(TMan.AddTexture(Grafix.Device, FNam))
-            Next
-            ' This is also a highest index: a stored 3 gives four sprites.
-            FileGet(1, nGraphics)
-            FileClose(1)
+            Try
+                FileGet(1, Direction.X)
+                FileGet(1, Direction.Y)
+                FileGet(1, Angle)
+                WaveDirection = New Physics2DDotNet.ALVector2D
+                FileGet(1, WaveDirection.Angular)
+                FileGet(1, WaveDirection.Linear.X)
+                FileGet(1, WaveDirection.Linear.Y)
+                FileGet(1, WaveSpeedMin)
+                FileGet(1, WaveSpeedMax)
+                ' Rotate is stored as an Integer, and any nonzero value becomes True.
+                FileGet(1, Dummy)
+                Rotate = Dummy
+                FileGet(1, RotateSpeed)
+                FileGet(1, RandomSpeedMarginX)
+                FileGet(1, RandomSpeedMarginY)
+                FileGet(1, RandomRotateMargin)
+                FileGet(1, RandomDepthMargin)
+                ' texScale is read before the texture names so that AddTexture(tex) below scales each
+                ' texture by it.
+                FileGet(1, texScale)
+                FileGet(1, nTex)
+                ' nTex is a highest index, so nTex + 1 names are read.
+                For n = 0 To nTex
+                    FileGetObject(1, FImg)
+                    FNam = FImg
+                    AddTexture(TMan.AddTexture(Grafix.Device, FNam))
+                Next
+                ' This is also a highest index: a stored 3 gives four sprites.
+                FileGet(1, nGraphics)
+            Finally
+                FileClose(1)
+            End Try
             AddGraphics(nGraphics)
             sPath = Path
         End If
@@ -201,11 +204,11 @@ Public Class Effects
 
         ' p is still zero here, so w and h are only the sprite size. That size is used as an
         ' offscreen margin.
-        w = p.X + Textures(Graphics(n).Frames(0)).Width * texScale
-        h = p.Y + Textures(Graphics(n).Frames(0)).Height * texScale
+        w = p.X + Textures(Graphics(n).Frames(0)).Width
+        h = p.Y + Textures(Graphics(n).Frames(0)).Height
 
-        ' The spawn edge is the one opposite the movement. Sign combinations not listed leave p at
-        ' screen point (0, 0).
+        ' The spawn edge is the one opposite the movement. With no movement p stays at screen
+        ' point (0, 0).
         If Direction.X > 0 And Direction.Y > 0 Then
             ' The Integer assignment rounds 2 * Rnd() + 1 to 1, 2 or 3. Only 1 enters from the
             ' left; the other values enter from the top.
@@ -229,6 +232,16 @@ Public Class Effects
         ElseIf Direction.X = 0 And Direction.Y < 0 Then
             p.X = CInt((ScreenWidth + 1) * Rnd() + 1)
             p.Y = ScreenHeight + h
+        ElseIf Direction.X <> 0 And Direction.Y <> 0 Then
+            ' The other diagonals, as the first: 1 enters from the side, 2 or 3 from the top or bottom.
+            Dir = 2 * Rnd() + 1
+            If Dir = 1 Then
+                p.X = If(Direction.X > 0, -w, ScreenWidth + w)
+                p.Y = CInt(ScreenHeight * Rnd() + 1)
+            Else
+                p.X = CInt(ScreenWidth * Rnd() + 1)
+                p.Y = If(Direction.Y > 0, -h, ScreenHeight + h)
+            End If
         End If
 
         Graphics(n).Pos = Camera.TranslateScaleVectorWorld(p, Graphics(n).Scaling)
@@ -283,8 +296,8 @@ Public Class Effects
         Dim w As Integer
         Dim h As Integer
         p = Camera.TranslateScaleVectorScreen(Graphics(i).Pos, Graphics(i).Scaling)
-        w = Textures(Graphics(i).Frames(0)).Width * texScale
-        h = Textures(Graphics(i).Frames(0)).Height * texScale
+        w = Textures(Graphics(i).Frames(0)).Width
+        h = Textures(Graphics(i).Frames(0)).Height
         ' The one-sprite margin means a sprite is recycled only once fully out of view. This
         ' matches the spawn offset in ResetGraphic.
         If p.X < -w Or p.X > ScreenWidth + w Or p.Y < -h Or p.Y > ScreenHeight + h Then
@@ -311,7 +324,7 @@ Public Class Effects
             End If
         End If
         Graphics(i).Pos += Graphics(i).Velocity.Linear * (CTime - LTime)
-        Graphics(i).Pos += Graphics(i).V2.Linear
+        Graphics(i).Pos += Graphics(i).V2.Linear * (CTime - LTime)
         If Rotate = True Then
             Graphics(i).Angle += Graphics(i).Velocity.Angular * (CTime - LTime)
             ' A single correction only covers turning less than 360 degrees in one step.

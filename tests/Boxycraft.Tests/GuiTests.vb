@@ -106,4 +106,43 @@ Public Class MenuFileTests
         Assert.Equal(New Physics2DDotNet.ALVector2D(360, 512, 384), show.Frame_Point(0, 0, 1))
     End Sub
 
+    ''' <summary>One backdrop sprite (Effects, behind a menu) of a 100×100 texture, swaying down.</summary>
+    Private Shared Function Backdrop() As Effects
+        Backdrop = New Effects(Nothing, Nothing, New Camera())
+        Backdrop.ScreenWidth = 1024 : Backdrop.ScreenHeight = 768
+        Backdrop.WaveDirection = New Physics2DDotNet.ALVector2D(0, 0, 40)
+        Backdrop.WaveSpeedMin = 0.5 : Backdrop.WaveSpeedMax = 0.5
+        Backdrop.AddTexture(0, 100, 100)
+        Backdrop.AddGraphics(0)
+    End Function
+
+    Private Shared Function SpritePos(ByVal fx As Effects) As Vector2D
+        Dim sprite As Object = CType(GetType(Effects).GetField("Graphics", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(fx), Array).GetValue(0)
+        Return CType(sprite.GetType().GetField("Pos").GetValue(sprite), Vector2D)
+    End Function
+
+    <Fact>
+    Public Sub BackdropSpritesComeInFromOffscreenAndSwayAlikeAtAnyFrameRate()
+        ' Moving left and down, a recycled sprite starts beyond the right or the top edge.
+        Dim fx As Effects = Backdrop()
+        fx.Direction = New Vector2D(-30, 20)
+        For i As Integer = 1 To 20
+            fx.ResetGraphic(0)
+            Assert.True(SpritePos(fx).X > 1024 Or SpritePos(fx).Y < 0, SpritePos(fx).ToString())
+        Next
+
+        ' Half a second of sway, at 100 and at 25 frames a second.
+        Dim fast As Effects = Backdrop(), slow As Effects = Backdrop()
+        Dim fastStart As Vector2D = SpritePos(fast), slowStart As Vector2D = SpritePos(slow)
+        For i As Integer = 1 To 50
+            Threading.Thread.Sleep(10)
+            fast.Update()
+            If i Mod 4 = 0 Then slow.Update()
+        Next
+        slow.Update()
+        Dim fastSway As Single = SpritePos(fast).Y - fastStart.Y
+        Assert.InRange(fastSway, 1, 5)
+        Assert.InRange(SpritePos(slow).Y - slowStart.Y, fastSway * 0.8, fastSway * 1.25)
+    End Sub
+
 End Class
