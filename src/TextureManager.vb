@@ -46,6 +46,8 @@ Public Class TextureManager
 
         Catch ex As Exception
             Console.WriteLine(String.Format("TextureManager.AddTexture : Error Loading file {0}", tPath))
+            ' The slot of the failed file is given back, so the path is not cached without a texture.
+            nTextures -= 1
             Throw ex
         End Try
 
@@ -68,6 +70,7 @@ Public Class TextureManager
 
         Catch ex As Exception
             Console.WriteLine(String.Format("TextureManager.AddTexture : Error Loading file {0} : error : {1}", tPath, ex))
+            nTextures -= 1
             Throw New Exception(String.Format("TextureManager.AddTexture : Error Loading file {0} : error : {1}", tPath, ex))
         End Try
 
@@ -120,14 +123,9 @@ Public Class TextureManager
     ''' </summary>
     Public Function GetDimensions(ByVal tIndex As Integer, ByRef tWidth As Integer, ByRef tHeight As Integer) As Single
         If tIndex > -1 And tIndex <= nTextures Then
-            Dim Pitch As Integer
-            Dim GS As Microsoft.DirectX.GraphicsStream = Textures(tIndex).Texture.LockRectangle(0, Microsoft.DirectX.Direct3D.LockFlags.None, Pitch)
+            ' The level description gives the size without a lock, which default-pool textures refuse.
             tWidth = Textures(tIndex).Texture.GetLevelDescription(0).Width
             tHeight = Textures(tIndex).Texture.GetLevelDescription(0).Height
-            ' The stream is closed and the surface unlocked after each read, so the texture is not
-            ' left locked.
-            GS.Close()
-            Textures(tIndex).Texture.UnlockRectangle(0)
         End If
     End Function
 

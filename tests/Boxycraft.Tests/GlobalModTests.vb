@@ -4,7 +4,7 @@
 
 ''' <summary>
 ''' The settings, level-list and profile files of GlobalMod: loading, the range checks that throw,
-''' and saving and reading back.
+''' and saving and reading back; and the TextureManager's cache of image files by path.
 ''' </summary>
 Public Class GlobalModTests
 
@@ -105,6 +105,23 @@ Public Class GlobalModTests
         Assert.Equal(4, Levels(0).Levels(1).CrystalsCollected)
 
         Assert.Throws(Of Exception)(Sub() SaveProfile(Path.Combine(Dir, "none.txt")))
+    End Sub
+
+    <Fact>
+    Public Sub AnImageMissingAtTheFirstLoadIsLoadedOnceItIsThere()
+        Dim tman As New TextureManager()
+        Dim a As String = Path.Combine(Dir, "a.png"), b As String = Path.Combine(Dir, "b.png")
+        Assert.ThrowsAny(Of Exception)(Sub() tman.AddTexture(Nothing, a))
+        Assert.ThrowsAny(Of Exception)(Sub() tman.AddTextureEx(Nothing, b, 0, 0, 0))
+        Using bmp As New Drawing.Bitmap(3, 2)
+            bmp.Save(a, Drawing.Imaging.ImageFormat.Png)
+            bmp.Save(b, Drawing.Imaging.ImageFormat.Png)
+        End Using
+        Dim w, h As Integer
+        tman.GetDimensions(tman.AddTexture(Nothing, a), w, h)
+        Assert.Equal({3, 2}, {w, h})
+        tman.GetDimensions(tman.AddTextureEx(Nothing, b, 0, 0, 0), w, h)
+        Assert.Equal({3, 2}, {w, h})
     End Sub
 
 End Class
