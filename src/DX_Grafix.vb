@@ -58,9 +58,9 @@ Public Class DX_Grafix
     End Sub
 
     ''' <summary>
-    ''' Creates the device for Handle in full-screen or windowed mode, then the three fonts. Only
-    ''' DirectXException is caught and logged. InitialiseRect runs after the Try either way and
-    ''' needs m_device for its Line object.
+    ''' Creates the device for Handle in full-screen or windowed mode, then the three fonts. A
+    ''' DirectXException is logged and thrown on to the caller, so InitialiseRect, which needs
+    ''' m_device for its Line object, runs only once the device exists.
     ''' </summary>
     Public Sub Initialize(ByVal Handle As IntPtr, ByVal Window As Boolean)
 
@@ -87,6 +87,7 @@ Public Class DX_Grafix
 
         Catch dxex As Microsoft.DirectX.DirectXException
             Console.WriteLine(dxex.Message)
+            Throw
 
         End Try
 
@@ -460,8 +461,6 @@ Public Class DX_Grafix
         ' Pure device only with hardware vertex processing, as in ConfigureDevice.
         If DevCaps.DeviceCaps.SupportsPureDevice AndAlso CreateFlags = Microsoft.DirectX.Direct3D.CreateFlags.HardwareVertexProcessing Then
             CreateFlags = CreateFlags Or Microsoft.DirectX.Direct3D.CreateFlags.PureDevice
-        Else
-            CreateFlags = CreateFlags Or Microsoft.DirectX.Direct3D.CreateFlags.SoftwareVertexProcessing
         End If
 
         ' Set-Up PresentParams
@@ -544,6 +543,7 @@ Public Class DX_Grafix
 
             m_device.Reset(New Microsoft.DirectX.Direct3D.PresentParameters() {presentParams})
             m_device.CheckCooperativeLevel(Retval)
+            Result = Retval
 
             If Result = Microsoft.DirectX.Direct3D.ResultCode.Success Then
 
@@ -845,6 +845,9 @@ Public Class DX_Grafix
             RenderToSurf.EndScene(Microsoft.DirectX.Direct3D.Filter.None)
 
             m_device.SetRenderTarget(0, backbuffer)
+            RenderToSurf.Dispose()
+            TextSurface.Dispose()
+            backbuffer.Dispose()
 
             DrawTextBorderToTexture = output
             width = w
@@ -917,6 +920,9 @@ Public Class DX_Grafix
             RenderToSurf.EndScene(Microsoft.DirectX.Direct3D.Filter.None)
 
             m_device.SetRenderTarget(0, backbuffer)
+            RenderToSurf.Dispose()
+            TextSurface.Dispose()
+            backbuffer.Dispose()
 
             DrawFontToTexture = output
             width = w

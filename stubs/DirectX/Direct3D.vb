@@ -461,6 +461,9 @@ Namespace Global.Microsoft.DirectX.Direct3D
                 Return _description
             End Get
         End Property
+
+        Public Sub Dispose()
+        End Sub
     End Class
 
     ''' <summary>
@@ -601,6 +604,9 @@ Namespace Global.Microsoft.DirectX.Direct3D
         End Sub
 
         Public Sub EndScene(ByVal mipFilter As Filter)
+        End Sub
+
+        Public Sub Dispose()
         End Sub
     End Class
 #End Region
