@@ -210,7 +210,7 @@ Public Class NativeMethods
         Public msg As WindowMessage
         Public wParam As IntPtr
         Public lParam As IntPtr
-        Public time As Long
+        Public time As UInteger
         Public p As System.Drawing.Point
     End Structure
 
@@ -221,7 +221,7 @@ Public Class NativeMethods
     Public Shared Function PeekMessage(ByRef lpMsg As Message, ByVal hwnd As Integer, ByVal wMsgFilterMin As Integer, ByVal wMsgFilterMax As Integer, ByVal wRemoveMsg As Integer) As Boolean
     End Function
 
-    Public Enum WindowMessage As Long
+    Public Enum WindowMessage As UInteger
         Destroy = &H2
         Close = &H10
         Quit = &H12

@@ -8,7 +8,8 @@ Public Class FrameRate
     ''' second reports 0.
     ''' </summary>
     Public Function CalculateFrameRate() As Integer
-        If System.Environment.TickCount - lastTick >= 1000 Then
+        ' TickCount wraps to negative after about 24.9 days; the difference is taken modulo 2^32.
+        If ((CLng(System.Environment.TickCount) - lastTick) And &HFFFFFFFFL) >= 1000 Then
             lastFrameRate = frameRate
             frameRate = 0
             lastTick = System.Environment.TickCount

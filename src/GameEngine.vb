@@ -206,6 +206,7 @@ Public Class GameEngine
 
             If Exiting Then
                 ExitGame()
+                Exit Sub
             End If
 
             Me.Show()
