@@ -37,12 +37,12 @@ Module GlobalMod
         If (Not System.IO.File.Exists(path)) Then
             Throw New Exception(String.Format("File does not existt : {0}", path))
         End If
-        Dim file As New System.IO.StreamReader(path)
-        str = file.ReadLine
-        ScreenWidth = CInt(str)
-        str = file.ReadLine
-        ScreenHeight = CInt(str)
-        file.Close()
+        Using file As New System.IO.StreamReader(path)
+            str = file.ReadLine
+            ScreenWidth = CInt(str)
+            str = file.ReadLine
+            ScreenHeight = CInt(str)
+        End Using
 
         If (ScreenWidth < 640) Or (ScreenHeight < 480) Then
             Throw New Exception("Screen Size must be bigger than 640 x 480")
@@ -57,26 +57,26 @@ Module GlobalMod
         If (Not System.IO.File.Exists(path)) Then
             Throw New Exception(String.Format("File does not existt : {0}", path))
         End If
-        Dim file As New System.IO.StreamReader(path)
-        str = file.ReadLine
-        Levels(0).nLevels = CInt(str) - 1
-        ' The array is sized before the count is checked. A count of 0 gives an upper bound of -1,
-        ' and the check below then throws.
-        ReDim Levels(0).Levels(Levels(0).nLevels)
-        Console.WriteLine(String.Format("--Number of levels in list : {0}", Levels(0).nLevels + 1))
+        Using file As New System.IO.StreamReader(path)
+            str = file.ReadLine
+            Levels(0).nLevels = CInt(str) - 1
+            ' The array is sized before the count is checked. A count of 0 gives an upper bound of -1,
+            ' and the check below then throws.
+            ReDim Levels(0).Levels(Levels(0).nLevels)
+            Console.WriteLine(String.Format("--Number of levels in list : {0}", Levels(0).nLevels + 1))
 
-        If (Levels(0).nLevels < 0) Then
-            Throw New Exception("Number of levels must be greater than 0")
-        End If
-        For i As Integer = 0 To Levels(0).nLevels
-            ' Past the end of the file ReadLine gives Nothing, and File.Exists(Nothing) is False,
-            ' so a short list throws in the next loop.
-            str = file.ReadLine
-            Levels(0).Levels(i).Path = str
-            str = file.ReadLine
-            Levels(0).Levels(i).LoadingscreenPath = str
-        Next
-        file.Close()
+            If (Levels(0).nLevels < 0) Then
+                Throw New Exception("Number of levels must be greater than 0")
+            End If
+            For i As Integer = 0 To Levels(0).nLevels
+                ' Past the end of the file ReadLine gives Nothing, and File.Exists(Nothing) is False,
+                ' so a short list throws in the next loop.
+                str = file.ReadLine
+                Levels(0).Levels(i).Path = str
+                str = file.ReadLine
+                Levels(0).Levels(i).LoadingscreenPath = str
+            Next
+        End Using
 
         For i As Integer = 0 To Levels(0).nLevels
             If (Not System.IO.File.Exists(Levels(0).Levels(i).Path)) Then
@@ -114,22 +114,22 @@ Module GlobalMod
         If (Not System.IO.File.Exists(path)) Then
             Throw New Exception(String.Format("File does not existt : {0}", path))
         End If
-        Dim file As New System.IO.StreamReader(path)
-        str = file.ReadLine
-        Levels(1).nLevels = CInt(str) - 1
-        ReDim Levels(1).Levels(Levels(1).nLevels)
-        Console.WriteLine(String.Format("--Number of levels in list : {0}", Levels(1).nLevels + 1))
+        Using file As New System.IO.StreamReader(path)
+            str = file.ReadLine
+            Levels(1).nLevels = CInt(str) - 1
+            ReDim Levels(1).Levels(Levels(1).nLevels)
+            Console.WriteLine(String.Format("--Number of levels in list : {0}", Levels(1).nLevels + 1))
 
-        If (Levels(1).nLevels < 0) Then
-            Throw New Exception("Number of levels must be greater than 0")
-        End If
-        For i As Integer = 0 To Levels(1).nLevels
-            str = file.ReadLine
-            Levels(1).Levels(i).Path = str
-            str = file.ReadLine
-            Levels(1).Levels(i).LoadingscreenPath = str
-        Next
-        file.Close()
+            If (Levels(1).nLevels < 0) Then
+                Throw New Exception("Number of levels must be greater than 0")
+            End If
+            For i As Integer = 0 To Levels(1).nLevels
+                str = file.ReadLine
+                Levels(1).Levels(i).Path = str
+                str = file.ReadLine
+                Levels(1).Levels(i).LoadingscreenPath = str
+            Next
+        End Using
 
         For i As Integer = 0 To Levels(1).nLevels
             If (Not System.IO.File.Exists(Levels(1).Levels(i).Path)) Then
@@ -164,36 +164,36 @@ Module GlobalMod
         If (Not System.IO.File.Exists(path)) Then
             Throw New Exception(String.Format("File does not exist : {0}", path))
         End If
-        Dim file As New System.IO.StreamReader(path)
-        str = file.ReadLine
-        ' Stored 1-based and kept 0-based, e.g. "3" becomes 2 and unlocks indices 0 to 2.
-        HighestLevelSolo = CInt(str) - 1
-        str = file.ReadLine
-        HighestLevelCoop = CInt(str) - 1
-
-        If (HighestLevelSolo < 0) Or (HighestLevelSolo > Levels(0).nLevels) Then
-            Throw New Exception("Profile HighestLevelSolo not within range")
-        End If
-
-        If (HighestLevelCoop < 0) Or (HighestLevelCoop > Levels(1).nLevels) Then
-            Throw New Exception("Profile HighestLevelCoop not within range")
-        End If
-
-        For i As Integer = 0 To HighestLevelSolo
+        Using file As New System.IO.StreamReader(path)
             str = file.ReadLine
-            Levels(0).Levels(i).BestTime = CInt(str)
+            ' Stored 1-based and kept 0-based, e.g. "3" becomes 2 and unlocks indices 0 to 2.
+            HighestLevelSolo = CInt(str) - 1
             str = file.ReadLine
-            Levels(0).Levels(i).CrystalsCollected = CInt(str)
-        Next i
+            HighestLevelCoop = CInt(str) - 1
 
-        For i As Integer = 0 To HighestLevelCoop
-            str = file.ReadLine
-            Levels(1).Levels(i).BestTime = CInt(str)
-            str = file.ReadLine
-            Levels(1).Levels(i).CrystalsCollected = CInt(str)
-        Next i
+            If (HighestLevelSolo < 0) Or (HighestLevelSolo > Levels(0).nLevels) Then
+                Throw New Exception("Profile HighestLevelSolo not within range")
+            End If
 
-        file.Close()
+            If (HighestLevelCoop < 0) Or (HighestLevelCoop > Levels(1).nLevels) Then
+                Throw New Exception("Profile HighestLevelCoop not within range")
+            End If
+
+            For i As Integer = 0 To HighestLevelSolo
+                str = file.ReadLine
+                Levels(0).Levels(i).BestTime = CInt(str)
+                str = file.ReadLine
+                Levels(0).Levels(i).CrystalsCollected = CInt(str)
+            Next i
+
+            For i As Integer = 0 To HighestLevelCoop
+                str = file.ReadLine
+                Levels(1).Levels(i).BestTime = CInt(str)
+                str = file.ReadLine
+                Levels(1).Levels(i).CrystalsCollected = CInt(str)
+            Next i
+
+        End Using
 
         ' Levels up to and including the highest one are enabled; every level after it is
         ' disabled.

@@ -55,6 +55,7 @@ Class Keyboard
 	If Not _disposed Then
 	    If disposing Then
 		If _device IsNot Nothing Then _device.Unacquire()
+		If _device IsNot Nothing Then _device.Dispose()
 	    End If
 	End If
 	_disposed = True

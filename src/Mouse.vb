@@ -84,6 +84,7 @@ Class Mouse
 	If Not _disposed Then
 	    If disposing Then
 		If Not (_device = Nothing) Then _device.Unacquire()
+		If Not (_device = Nothing) Then _device.Dispose()
 	    End If
 	End If
 	_disposed = True

@@ -213,6 +213,10 @@ Namespace Global.Microsoft.DirectX.DirectInput
             End SyncLock
         End Sub
 
+        ''' <summary>Holds no native device, so there is nothing to release.</summary>
+        Public Sub Dispose()
+        End Sub
+
         ''' <summary>
         ''' Throws NotAcquiredException when the device is not acquired; otherwise does nothing
         ''' (the state is read by GetCurrentKeyboardState and CurrentMouseState).
