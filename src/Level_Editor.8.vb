@@ -590,101 +590,59 @@ Partial Public Class Level_Editor
         ' Action remapping waits until here because actions can target motors and sounds, whose
         ' tables are filled only above. ReducedTimers.Length - 1 gives -1 for an empty array, so
         ' an empty timer list is skipped.
+        ' Timer and motor actions are remapped by one pass, as both hold Action_Structure arrays.
+        Dim RemapActions = Sub(Actions() As Action_Structure, nActions As Integer)
+            For j As Integer = 0 To nActions
+                If Actions(j).Item.Type = Object_Category.PhysicsObject Then
+                    For k As Integer = 0 To mCounter
+                        If mStruct(k).iOld = Actions(j).Item.CategoryRef Then
+                            Actions(j).Item.CategoryRef = mStruct(k).iNew
+                        End If
+                    Next
+                ElseIf Actions(j).Item.Type = Object_Category.Joint Then
+                    For k As Integer = 0 To m4Counter
+                        If m4Struct(k).iOld = Actions(j).Item.CategoryRef Then
+                            Actions(j).Item.CategoryRef = m4Struct(k).iNew
+                        End If
+                    Next
+                ElseIf Actions(j).Item.Type = Object_Category.Graphic Then
+                    For k As Integer = 0 To mGCounter
+                        If mGStruct(k).iOld = Actions(j).Item.CategoryRef Then
+                            Actions(j).Item.CategoryRef = mGStruct(k).iNew
+                        End If
+                    Next
+                ElseIf Actions(j).Item.Type = Object_Category.Motor Then
+                    For k As Integer = 0 To m5Counter
+                        If m5Struct(k).iOld = Actions(j).Item.CategoryRef Then
+                            Actions(j).Item.CategoryRef = m5Struct(k).iNew
+                        End If
+                    Next
+                ElseIf Actions(j).Item.Type = Object_Category.Crystal Then
+                    For k As Integer = 0 To m2Counter
+                        If m2Struct(k).iOld = Actions(j).Item.CategoryRef Then
+                            Actions(j).Item.CategoryRef = m2Struct(k).iNew
+                        End If
+                    Next
+                ElseIf Actions(j).Item.Type = Object_Category.Chain Then
+                    For k As Integer = 0 To m3Counter
+                        If m3Struct(k).iOld = Actions(j).Item.CategoryRef Then
+                            Actions(j).Item.CategoryRef = m3Struct(k).iNew
+                        End If
+                    Next
+                ElseIf Actions(j).Item.Type = Object_Category.Sound Then
+                    For k As Integer = 0 To nmCounter
+                        If nmStruct(k).iOld = Actions(j).Item.CategoryRef Then
+                            Actions(j).Item.CategoryRef = nmStruct(k).iNew
+                        End If
+                    Next
+                End If
+            Next
+        End Sub
         For i As Integer = 0 To ReducedTimers.Length - 1
-            For j As Integer = 0 To ReducedTimers(i).nActions
-                If ReducedTimers(i).Actions(j).Item.Type = Object_Category.PhysicsObject Then
-                    For k As Integer = 0 To mCounter
-                        If mStruct(k).iOld = ReducedTimers(i).Actions(j).Item.CategoryRef Then
-                            ReducedTimers(i).Actions(j).Item.CategoryRef = mStruct(k).iNew
-                        End If
-                    Next
-                ElseIf ReducedTimers(i).Actions(j).Item.Type = Object_Category.Joint Then
-                    For k As Integer = 0 To m4Counter
-                        If m4Struct(k).iOld = ReducedTimers(i).Actions(j).Item.CategoryRef Then
-                            ReducedTimers(i).Actions(j).Item.CategoryRef = m4Struct(k).iNew
-                        End If
-                    Next
-                ElseIf ReducedTimers(i).Actions(j).Item.Type = Object_Category.Graphic Then
-                    For k As Integer = 0 To mGCounter
-                        If mGStruct(k).iOld = ReducedTimers(i).Actions(j).Item.CategoryRef Then
-                            ReducedTimers(i).Actions(j).Item.CategoryRef = mGStruct(k).iNew
-                        End If
-                    Next
-                ElseIf ReducedTimers(i).Actions(j).Item.Type = Object_Category.Motor Then
-                    For k As Integer = 0 To m5Counter
-                        If m5Struct(k).iOld = ReducedTimers(i).Actions(j).Item.CategoryRef Then
-                            ReducedTimers(i).Actions(j).Item.CategoryRef = m5Struct(k).iNew
-                        End If
-                    Next
-                ElseIf ReducedTimers(i).Actions(j).Item.Type = Object_Category.Crystal Then
-                    For k As Integer = 0 To m2Counter
-                        If m2Struct(k).iOld = ReducedTimers(i).Actions(j).Item.CategoryRef Then
-                            ReducedTimers(i).Actions(j).Item.CategoryRef = m2Struct(k).iNew
-                        End If
-                    Next
-                ElseIf ReducedTimers(i).Actions(j).Item.Type = Object_Category.Chain Then
-                    For k As Integer = 0 To m3Counter
-                        If m3Struct(k).iOld = ReducedTimers(i).Actions(j).Item.CategoryRef Then
-                            ReducedTimers(i).Actions(j).Item.CategoryRef = m3Struct(k).iNew
-                        End If
-                    Next
-                ElseIf ReducedTimers(i).Actions(j).Item.Type = Object_Category.Sound Then
-                    For k As Integer = 0 To nmCounter
-                        If nmStruct(k).iOld = ReducedTimers(i).Actions(j).Item.CategoryRef Then
-                            ReducedTimers(i).Actions(j).Item.CategoryRef = nmStruct(k).iNew
-                        End If
-                    Next
-                End If
-            Next
+            RemapActions(ReducedTimers(i).Actions, ReducedTimers(i).nActions)
         Next
-
-        ' Motor actions are remapped the same way.
         For i As Integer = 0 To ReducedMotors.Length - 1
-            For j As Integer = 0 To ReducedMotors(i).nActions
-                If ReducedMotors(i).Actions(j).Item.Type = Object_Category.PhysicsObject Then
-                    For k As Integer = 0 To mCounter
-                        If mStruct(k).iOld = ReducedMotors(i).Actions(j).Item.CategoryRef Then
-                            ReducedMotors(i).Actions(j).Item.CategoryRef = mStruct(k).iNew
-                        End If
-                    Next
-                ElseIf ReducedMotors(i).Actions(j).Item.Type = Object_Category.Joint Then
-                    For k As Integer = 0 To m4Counter
-                        If m4Struct(k).iOld = ReducedMotors(i).Actions(j).Item.CategoryRef Then
-                            ReducedMotors(i).Actions(j).Item.CategoryRef = m4Struct(k).iNew
-                        End If
-                    Next
-                ElseIf ReducedMotors(i).Actions(j).Item.Type = Object_Category.Graphic Then
-                    For k As Integer = 0 To mGCounter
-                        If mGStruct(k).iOld = ReducedMotors(i).Actions(j).Item.CategoryRef Then
-                            ReducedMotors(i).Actions(j).Item.CategoryRef = mGStruct(k).iNew
-                        End If
-                    Next
-                ElseIf ReducedMotors(i).Actions(j).Item.Type = Object_Category.Motor Then
-                    For k As Integer = 0 To m5Counter
-                        If m5Struct(k).iOld = ReducedMotors(i).Actions(j).Item.CategoryRef Then
-                            ReducedMotors(i).Actions(j).Item.CategoryRef = m5Struct(k).iNew
-                        End If
-                    Next
-                ElseIf ReducedMotors(i).Actions(j).Item.Type = Object_Category.Crystal Then
-                    For k As Integer = 0 To m2Counter
-                        If m2Struct(k).iOld = ReducedMotors(i).Actions(j).Item.CategoryRef Then
-                            ReducedMotors(i).Actions(j).Item.CategoryRef = m2Struct(k).iNew
-                        End If
-                    Next
-                ElseIf ReducedMotors(i).Actions(j).Item.Type = Object_Category.Chain Then
-                    For k As Integer = 0 To m3Counter
-                        If m3Struct(k).iOld = ReducedMotors(i).Actions(j).Item.CategoryRef Then
-                            ReducedMotors(i).Actions(j).Item.CategoryRef = m3Struct(k).iNew
-                        End If
-                    Next
-                ElseIf ReducedMotors(i).Actions(j).Item.Type = Object_Category.Sound Then
-                    For k As Integer = 0 To nmCounter
-                        If nmStruct(k).iOld = ReducedMotors(i).Actions(j).Item.CategoryRef Then
-                            ReducedMotors(i).Actions(j).Item.CategoryRef = nmStruct(k).iNew
-                        End If
-                    Next
-                End If
-            Next
+            RemapActions(ReducedMotors(i).Actions, ReducedMotors(i).nActions)
         Next
 
         ' Switch actions wrap an action in .Action, so the reference is Actions(j).Action.Item.
