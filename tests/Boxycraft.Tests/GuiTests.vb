@@ -79,6 +79,23 @@ Public Class MenuFileTests
         Return grafix
     End Function
 
+    ''' <summary>A slideshow with one graphic at the screen centre and one slide, given back in slide, that turns it in from above.</summary>
+    Private Shared Function ShowWithOneSlide(ByVal grafix As DX_Grafix, ByVal tman As TextureManager, ByVal tex As Integer, ByVal file As String, ByRef slide As SlideShow.Reduced_Animation) As SlideShow
+        Dim show As New SlideShow(grafix, tman, New FontRenderer(grafix, tman))
+        ' An empty show saved and loaded back holds the screen size AddReducedFrame scales by.
+        IO.File.Delete(file)
+        show.SaveMenu(file)
+        show.LoadMenu(file)
+        slide.Graphic = show.AddGraphic(New Vector2D(512, 384), tex, 128, 128)
+        ReDim slide.Frames(0)
+        slide.Frames(0).Points = New Physics2DDotNet.ALVector2D() {New Physics2DDotNet.ALVector2D(0, 512, -100), New Physics2DDotNet.ALVector2D(360, 512, 384)}
+        slide.Frames(0).Scaling = New Vector2D() {New Vector2D(1, 1), New Vector2D(1, 1)}
+        slide.Frames(0).Time = 2
+        slide.Frames(0).Visible = True
+        show.AddReducedFrame(slide)
+        Return show
+    End Function
+
     <Fact>
     Public Sub SavedMenuAndSlideshowLoadBackWithTheSameButtonsLevelsAndGraphics()
         Dim tman As TextureManager = Nothing
@@ -97,18 +114,7 @@ Public Class MenuFileTests
         Assert.Equal(GUI.ButtonEnum.Back, menu.CheckInput(New Vector2D(140, 705), True))
         Assert.Equal(GUI.ButtonEnum.NewGame, menu.CheckInput(New Vector2D(332, 382), True))
 
-        Dim show As New SlideShow(grafix, tman, New FontRenderer(grafix, tman))
-        IO.File.Delete(file)
-        show.SaveMenu(file)
-        show.LoadMenu(file)
-        Dim slide As SlideShow.Reduced_Animation
-        slide.Graphic = show.AddGraphic(New Vector2D(512, 384), tex, 128, 128)
-        ReDim slide.Frames(0)
-        slide.Frames(0).Points = New Physics2DDotNet.ALVector2D() {New Physics2DDotNet.ALVector2D(0, 512, -100), New Physics2DDotNet.ALVector2D(360, 512, 384)}
-        slide.Frames(0).Scaling = New Vector2D() {New Vector2D(1, 1), New Vector2D(1, 1)}
-        slide.Frames(0).Time = 2
-        slide.Frames(0).Visible = True
-        show.AddReducedFrame(slide)
+        Dim show As SlideShow = ShowWithOneSlide(grafix, tman, tex, file, Nothing)
         IO.File.Delete(file)
         show.SaveMenu(file)
         show = New SlideShow(grafix, tman, New FontRenderer(grafix, tman))
@@ -124,18 +130,8 @@ Public Class MenuFileTests
         Dim grafix As DX_Grafix = Device(tman)
         Dim tex As Integer = tman.AddTexture(grafix.Device, "Graphics\level.png")
         Dim file As String = Path.GetTempFileName()
-        Dim show As New SlideShow(grafix, tman, New FontRenderer(grafix, tman))
-        ' An empty show saved and loaded back holds the screen size AddReducedFrame scales by.
-        IO.File.Delete(file)
-        show.SaveMenu(file)
-        show.LoadMenu(file)
         Dim slide As SlideShow.Reduced_Animation
-        slide.Graphic = show.AddGraphic(New Vector2D(512, 384), tex, 128, 128)
-        ReDim slide.Frames(0)
-        slide.Frames(0).Points = New Physics2DDotNet.ALVector2D() {New Physics2DDotNet.ALVector2D(0, 512, -100), New Physics2DDotNet.ALVector2D(360, 512, 384)}
-        slide.Frames(0).Scaling = New Vector2D() {New Vector2D(1, 1), New Vector2D(1, 1)}
-        slide.Frames(0).Time = 2
-        show.AddReducedFrame(slide)
+        Dim show As SlideShow = ShowWithOneSlide(grafix, tman, tex, file, slide)
 
         Dim copy As Integer = show.AddSlideCopy(0)
         show.SlideOffsetY(copy, 10)
