@@ -209,16 +209,16 @@ Public Class Effects
 
         ' The spawn edge is the one opposite the movement. With no movement p stays at screen
         ' point (0, 0).
-        If Direction.X > 0 And Direction.Y > 0 Then
+        If Direction.X <> 0 And Direction.Y <> 0 Then
             ' The Integer assignment rounds 2 * Rnd() + 1 to 1, 2 or 3. Only 1 enters from the
-            ' left; the other values enter from the top.
+            ' left or right side; the other values enter from the top or bottom.
             Dir = 2 * Rnd() + 1
             If Dir = 1 Then
-                p.X = -w
+                p.X = If(Direction.X > 0, -w, ScreenWidth + w)
                 p.Y = CInt(ScreenHeight * Rnd() + 1)
             Else
                 p.X = CInt(ScreenWidth * Rnd() + 1)
-                p.Y = -h
+                p.Y = If(Direction.Y > 0, -h, ScreenHeight + h)
             End If
         ElseIf Direction.X > 0 And Direction.Y = 0 Then
             p.X = -w
@@ -232,16 +232,6 @@ Public Class Effects
         ElseIf Direction.X = 0 And Direction.Y < 0 Then
             p.X = CInt((ScreenWidth + 1) * Rnd() + 1)
             p.Y = ScreenHeight + h
-        ElseIf Direction.X <> 0 And Direction.Y <> 0 Then
-            ' The other diagonals, as the first: 1 enters from the side, 2 or 3 from the top or bottom.
-            Dir = 2 * Rnd() + 1
-            If Dir = 1 Then
-                p.X = If(Direction.X > 0, -w, ScreenWidth + w)
-                p.Y = CInt(ScreenHeight * Rnd() + 1)
-            Else
-                p.X = CInt(ScreenWidth * Rnd() + 1)
-                p.Y = If(Direction.Y > 0, -h, ScreenHeight + h)
-            End If
         End If
 
         Graphics(n).Pos = Camera.TranslateScaleVectorWorld(p, Graphics(n).Scaling)
