@@ -1,8 +1,9 @@
 ' Replacement for Physics2D.NET: the part of PhysicsEngine that hands the simulation on to
 ' Aether.Physics2D. Aether is only touched inside Update (and Clear), under the engine's lock.
 ' Each step copies the game's State into Aether where the game changed it, applies the logics and
-' forces, steps, and copies the results back. Units: 100 game units (pixels) = 1 Aether metre;
-' masses are kept, so forces are divided by 100 and torques and inertias by 10^4.
+' forces, steps, and copies the results back where the game did not write meanwhile. Units: 100
+' game units (pixels) = 1 Aether metre; masses are kept, so forces are divided by 100 and torques
+' and inertias by 10^4.
 Imports System.Collections.Generic
 Imports AdvanceMath
 Imports Physics2DDotNet.Joints
@@ -117,10 +118,14 @@ Namespace Physics2DDotNet
             For Each b As Body In m_Bodies
                 Dim s As SimBody = Nothing
                 If m_SimBodies.TryGetValue(b, s) Then
+                    ' The game thread may have written State while the step ran: that write is
+                    ' kept, and the next step takes it in, as it differs from s.
+                    Dim movedMeanwhile As Boolean = b.State.Position <> s.Position
+                    Dim pushedMeanwhile As Boolean = b.State.Velocity <> s.Velocity
                     s.Position = New ALVector2D(s.Body.Rotation, FromSim(s.Body.Position))
                     s.Velocity = New ALVector2D(s.Body.AngularVelocity, FromSim(s.Body.LinearVelocity))
-                    b.State.Position = s.Position
-                    b.State.Velocity = s.Velocity
+                    If Not movedMeanwhile Then b.State.Position = s.Position
+                    If Not pushedMeanwhile Then b.State.Velocity = s.Velocity
                 End If
                 b.ApplyPosition()
             Next
