@@ -34,8 +34,13 @@ Public Class GameTests
         Using game As New RunningGame()
             game.StartLevel(False, 1)
             Dim ground As Single = game.Player1.Pos.Y
+            ' The pace varies with the hops on the uneven floor (2 s reach x 590 to 800), so Right is
+            ' held until the player is past the crystal, for at most 4 s.
             game.SetKey(Keys.Right, True)
-            game.RunFor(2)
+            Dim walked As Double = HiResTimer.GetTime() + 4
+            While game.Player1.Pos.X <= 700 And HiResTimer.GetTime() < walked
+                game.RunFor(0.1)
+            End While
             game.SetKey(Keys.Right, False)
             Assert.True(game.Player1.Pos.X > 650)
             Assert.Equal(1, game.Player1.Crystals_Count)
