@@ -133,7 +133,7 @@ Public Class SoundManager
         End Set
     End Property
 
-    Public Function IsPLaying(ByVal item As Integer) As Boolean
+    Public Function IsPlaying(ByVal item As Integer) As Boolean
         Return Sounds(item).Sound.Playing
     End Function
     Public Function State(ByVal item As Integer) As Microsoft.DirectX.AudioVideoPlayback.StateFlags
