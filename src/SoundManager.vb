@@ -86,7 +86,7 @@ Public Class SoundManager
         End Try
     End Function
 
-#Region "Specific Sound Funtions"
+#Region "Specific Sound Functions"
     Default Public ReadOnly Property Path(ByVal index As Integer) As String
         Get
             Return Sounds(index).path
