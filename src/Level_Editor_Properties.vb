@@ -801,7 +801,7 @@ Partial Public Class Level_Editor
             End If
         End Set
     End Property
-    Public Property Water_LnearDragCoefficient(ByVal n As Integer) As Single
+    Public Property Water_LinearDragCoefficient(ByVal n As Integer) As Single
         Get
             If n > -1 And n <= nWater Then
                 Return Water(n).Logic.LinearDragCoefficient
