@@ -131,20 +131,20 @@ Partial Public Class Level_Editor
     Public Sub AddExtraCollisionIgnorer(ByVal b1 As Pick_Structure, ByVal b2 As Pick_Structure)
         Dim grp As Integer
         If b1.Type = Object_Category.PhysicsObject And b2.Type = Object_Category.Chain Then
-            grp = ExtraCollisionGroupStart + ExtraCollisiionGroupCount
+            grp = ExtraCollisionGroupStart + ExtraCollisionGroupCount
             AddCollisionGroup(b1, grp)
             AddCollisionIgnoredGroup(b2, grp)
-            ExtraCollisiionGroupCount += 1
+            ExtraCollisionGroupCount += 1
         ElseIf b2.Type = Object_Category.PhysicsObject And b1.Type = Object_Category.Chain Then
-            grp = ExtraCollisionGroupStart + ExtraCollisiionGroupCount
+            grp = ExtraCollisionGroupStart + ExtraCollisionGroupCount
             AddCollisionGroup(b2, grp)
             AddCollisionIgnoredGroup(b1, grp)
-            ExtraCollisiionGroupCount += 1
+            ExtraCollisionGroupCount += 1
         ElseIf (b1.Type = Object_Category.PhysicsObject Or b1.Type = Object_Category.Chain) And (b2.Type = Object_Category.PhysicsObject Or b2.Type = Object_Category.Chain) Then
-            grp = ExtraCollisionGroupStart + ExtraCollisiionGroupCount
+            grp = ExtraCollisionGroupStart + ExtraCollisionGroupCount
             AddCollisionGroup(b1, grp)
             AddCollisionIgnoredGroup(b2, grp)
-            ExtraCollisiionGroupCount += 1
+            ExtraCollisionGroupCount += 1
         End If
 
     End Sub

@@ -27,7 +27,7 @@ Partial Public Class Level_Editor
     Private nPartitions As Integer = -1
     Private CurrentPart As Integer = -1
 
-    Public ExtraCollisiionGroupCount As Integer = 0
+    Public ExtraCollisionGroupCount As Integer = 0
     Public bRenderJoints As Boolean = False
     Public bRenderStartFinish As Boolean = False
     Public bRenderVertexes As Boolean = False
