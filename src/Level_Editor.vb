@@ -259,7 +259,7 @@ Partial Public Class Level_Editor
 
         Water(trgWater).col = Color.FromArgb(128, Color.Black)
 
-        Water(trgWater).Logic = PEngine.AddWater(Water(trgWater).P1, Water(trgWater).P2, p.Density, p.linearDragCoeficient, p.rotationaldragCoeficient, p.waveDampeningCoeficient, p.waveFrequency, p.wavegenMin, p.wavegenMax, p.wavegenStep, nDiv)
+        Water(trgWater).Logic = PEngine.AddWater(Water(trgWater).P1, Water(trgWater).P2, p.Density, p.linearDragCoefficient, p.rotationalDragCoefficient, p.waveDampeningCoefficient, p.waveFrequency, p.wavegenMin, p.wavegenMax, p.wavegenStep, nDiv)
 
     End Sub
 

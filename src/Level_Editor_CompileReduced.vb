@@ -523,9 +523,9 @@ Partial Public Class Level_Editor
                 ReducedWater(Counter).p2 = Water(i).P2
                 ReducedWater(Counter).col = Water(i).col
                 ReducedWater(Counter).Density = Water(i).Logic.Density
-                ReducedWater(Counter).linearDragCoeficient = Water(i).Logic.LinearDragCoefficient
-                ReducedWater(Counter).rotationaldragCoeficient = Water(i).Logic.RotationalDragCoefficient
-                ReducedWater(Counter).waveDampeningCoeficient = Water(i).Logic.wave.DampingCoefficient
+                ReducedWater(Counter).linearDragCoefficient = Water(i).Logic.LinearDragCoefficient
+                ReducedWater(Counter).rotationalDragCoefficient = Water(i).Logic.RotationalDragCoefficient
+                ReducedWater(Counter).waveDampeningCoefficient = Water(i).Logic.wave.DampingCoefficient
                 ReducedWater(Counter).waveFrequency = Water(i).Logic.wave.Frequency
                 ReducedWater(Counter).waveNodeCount = Water(i).Logic.wave.NodeCount
                 ReducedWater(Counter).wavegenMin = Water(i).Logic.wave.WaveGeneratorMin

@@ -967,11 +967,11 @@ Partial Public Class Level_Editor
         Public p1 As Vector2D
         Public p2 As Vector2D
         Public FluidVelocity As Vector2D
-        Public linearDragCoeficient As Single
-        Public rotationaldragCoeficient As Single
+        Public linearDragCoefficient As Single
+        Public rotationalDragCoefficient As Single
         Public Density As Single
         Public waveNodeCount As Single
-        Public waveDampeningCoeficient As Single
+        Public waveDampeningCoefficient As Single
         Public waveFrequency As Single
         Public wavegenMax As Single
         Public wavegenMin As Single
