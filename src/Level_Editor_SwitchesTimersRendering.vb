@@ -236,8 +236,7 @@ Partial Public Class Level_Editor
     ''' reaches the caller's variable. The checks are independent Ifs, matched on ActionType.
     ''' </summary>
     Public Sub PerformAction(ByRef action As Action_Structure)
-        Dim numOne As Integer
-        Dim numTwo As Integer
+        Dim PickIndex As Integer
         '------------------------------------------- Delete Item -----------------------------------------------------------
         If action.ActionType = Action_Enum.ExpireItem Then
             Me.DeleteObject(action.Item)
@@ -251,21 +250,21 @@ Partial Public Class Level_Editor
         End If
         '------------------------------------------- Apply Force On Item ---------------------------------------------------
         If action.ActionType = Action_Enum.ApplyForce Then
-            numOne = Pick_GetPhysicsRef(action.Item)
+            PickIndex = Pick_GetPhysicsRef(action.Item)
             ' -1 means the item has no physics body.
-            If numOne <> -1 Then
+            If PickIndex <> -1 Then
                 ' The force is scaled by the elapsed time times 1000, so the push follows frame
                 ' length. For example, 0.016 elapsed gives Force × 16.
-                PEngine.AddForce(numOne, (action.Force * (CTime - LTime) * 1000))
+                PEngine.AddForce(PickIndex, (action.Force * (CTime - LTime) * 1000))
             End If
         End If
         '------------------------------------------- Apply Velocity On Item ---------------------------------------------------
         If action.ActionType = Action_Enum.ApplyVelocity Then
-            numTwo = Pick_GetPhysicsRef(action.Item)
-            If numTwo <> -1 Then
+            PickIndex = Pick_GetPhysicsRef(action.Item)
+            If PickIndex <> -1 Then
                 ' This replaces the velocity rather than adding to it. The Force field carries the
                 ' velocity.
-                PEngine.Velocity(numTwo) = action.Force
+                PEngine.Velocity(PickIndex) = action.Force
             End If
         End If
         '------------------------------------------- Start Motor -----------------------------------------------------------
