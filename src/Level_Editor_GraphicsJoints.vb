@@ -138,29 +138,22 @@ Partial Public Class Level_Editor
         ' Turns an editor pick into the engine's body index. Chains, loose physics objects and
         ' crystals each keep their own table, so CategoryRef means a different array for each
         ' type.
-        Dim flag, flag2 As Boolean
         If pick.Type = Object_Category.Chain Then
-            flag = ((pick.CategoryRef > -1) And (pick.CategoryRef <= Me.nChains))
-            If flag Then
+            If (pick.CategoryRef > -1) And (pick.CategoryRef <= Me.nChains) Then
                 ' For a chain, ItemRef picks one body inside that chain. Its bound is the chain's
                 ' nBodies, which is also an inclusive last index.
-                flag2 = ((pick.ItemRef > -1) And (pick.ItemRef <= Me.Chains(pick.CategoryRef).nBodies))
-                If flag2 Then
+                If (pick.ItemRef > -1) And (pick.ItemRef <= Me.Chains(pick.CategoryRef).nBodies) Then
                     Return Me.Chains(pick.CategoryRef).Bodies(pick.ItemRef)
                 End If
             End If
         Else
-            flag2 = (pick.Type = Object_Category.PhysicsObject)
-            If flag2 Then
-                flag = ((pick.CategoryRef > -1) And (pick.CategoryRef <= Me.nObjects))
-                If flag Then
+            If pick.Type = Object_Category.PhysicsObject Then
+                If (pick.CategoryRef > -1) And (pick.CategoryRef <= Me.nObjects) Then
                     Return Me.PhysicsObjects(pick.CategoryRef).PhysicsRef
                 End If
             Else
-                flag2 = (pick.Type = Object_Category.Crystal)
-                If flag2 Then
-                    flag = ((pick.CategoryRef > -1) And (pick.CategoryRef <= Me.nCrystals))
-                    If flag Then
+                If pick.Type = Object_Category.Crystal Then
+                    If (pick.CategoryRef > -1) And (pick.CategoryRef <= Me.nCrystals) Then
                         Return Me.Crystals(pick.CategoryRef).PhysicsRef
                     End If
                 End If
