@@ -680,26 +680,22 @@ Partial Public Class Level_Editor
                 Dim t2 As Vector2D = Vector2D.Add(.Bodies(1).State.Position.Linear, .vR2)
                 ' A hinge sits at the midpoint of its two world anchor points, each being a body
                 ' position plus its offset.
-                Dim t4 As Vector2D = Vector2D.Add(t2, t) * 0.5F
-                r = t4
+                r = Vector2D.Add(t2, t) * 0.5F
             End With
         ElseIf Me.Joints(n).Type = Joint_Enum.StiffHinge Then
             With CType(Me.Joints(n).J, StiffHingeJoint)
                 Dim t As Vector2D = Vector2D.Add(.Bodies(0).State.Position.Linear, .vR1)
                 Dim t2 As Vector2D = Vector2D.Add(.Bodies(1).State.Position.Linear, .vR2)
-                Dim t4 As Vector2D = Vector2D.Add(t2, t) * 0.5F
-                r = t4
+                r = Vector2D.Add(t2, t) * 0.5F
             End With
         ElseIf Me.Joints(n).Type = Joint_Enum.FixedHinge Then
             With CType(Me.Joints(n).J, FixedHingeJoint)
                 ' A fixed hinge's anchor is already in world space.
-                Dim t4 As Vector2D = .Anchor
-                r = t4
+                r = .Anchor
             End With
         ElseIf Me.Joints(n).Type = Joint_Enum.Angle Then
             With CType(Me.Joints(n).J, AngleJoint)
-                Dim t As Vector2D = .Bodies(0).State.Position.Linear
-                r = t
+                r = .Bodies(0).State.Position.Linear
             End With
         ElseIf Me.Joints(n).Type = Joint_Enum.FixedAngle Then
             With CType(Me.Joints(n).J, FixedAngleJoint)
