@@ -334,7 +334,6 @@ Partial Public Class Level_Editor
                 ' 260 to the right of the wave start gives 2.6, which becomes node 3.
                 SplashNode = XPos - .Logic.wave.Position.X
                 SplashNode /= NodeGap
-                SplashNode = CInt(SplashNode)
                 If SplashNode < 0 Then SplashNode = 0
                 If SplashNode > NumNodes - 1 Then SplashNode = NumNodes - 1
 
