@@ -243,7 +243,7 @@ Partial Public Class Level_Editor
     Public Sub ResetPartitionBodies(ByVal index As Integer)
 
         Dim i As Integer
-        Dim vec As Pick_Structure
+        Dim Pick As Pick_Structure
         Dim j As Integer
         If index < 0 Or index > nPartitions Then Throw New Exception("Index out of bounds")
         ' The engine is paused so that no step runs between the position, angle and velocity
@@ -251,19 +251,19 @@ Partial Public Class Level_Editor
         PEngine.Pause()
         For i = 0 To Partitions(index).nBodiesToReset
             PEngine.Pause()
-            vec = Partitions(index).BodiesToReset(i)
+            Pick = Partitions(index).BodiesToReset(i)
             ' Entries toggled off to none match neither branch and are skipped.
-            If vec.Type = Object_Category.PhysicsObject Then
-                PEngine.ApplyPosition(PhysicsObjects(vec.CategoryRef).PhysicsRef, ReducedObjects(vec.CategoryRef).P)
-                PEngine.Angle(PhysicsObjects(vec.CategoryRef).PhysicsRef) = ReducedObjects(vec.CategoryRef).a
-                PEngine.Velocity(PhysicsObjects(vec.CategoryRef).PhysicsRef) = ReducedObjects(vec.CategoryRef).Velocity
-                PEngine.ClearForces(PhysicsObjects(vec.CategoryRef).PhysicsRef)
-            ElseIf vec.Type = Object_Category.Chain Then
+            If Pick.Type = Object_Category.PhysicsObject Then
+                PEngine.ApplyPosition(PhysicsObjects(Pick.CategoryRef).PhysicsRef, ReducedObjects(Pick.CategoryRef).P)
+                PEngine.Angle(PhysicsObjects(Pick.CategoryRef).PhysicsRef) = ReducedObjects(Pick.CategoryRef).a
+                PEngine.Velocity(PhysicsObjects(Pick.CategoryRef).PhysicsRef) = ReducedObjects(Pick.CategoryRef).Velocity
+                PEngine.ClearForces(PhysicsObjects(Pick.CategoryRef).PhysicsRef)
+            ElseIf Pick.Type = Object_Category.Chain Then
                 ' Chain links get position, angle and cleared forces; velocity is not set here.
-                For j = 0 To Chains(vec.CategoryRef).nBodies
-                    PEngine.ApplyPosition(Chains(vec.CategoryRef).Bodies(j), ReducedChains(vec.CategoryRef).Bodies(j).P)
-                    PEngine.Angle(Chains(vec.CategoryRef).Bodies(j)) = ReducedChains(vec.CategoryRef).Bodies(j).a
-                    PEngine.ClearForces(Chains(vec.CategoryRef).Bodies(j))
+                For j = 0 To Chains(Pick.CategoryRef).nBodies
+                    PEngine.ApplyPosition(Chains(Pick.CategoryRef).Bodies(j), ReducedChains(Pick.CategoryRef).Bodies(j).P)
+                    PEngine.Angle(Chains(Pick.CategoryRef).Bodies(j)) = ReducedChains(Pick.CategoryRef).Bodies(j).a
+                    PEngine.ClearForces(Chains(Pick.CategoryRef).Bodies(j))
                 Next j
             End If
         Next i
@@ -344,7 +344,7 @@ Partial Public Class Level_Editor
         Dim p0 As Vector2D
         Dim Anchor As Vector2D
         Dim NewPick As Pick_Structure
-        Dim str As StraightPath
+        Dim Path As StraightPath
         ' Nothing is created when the span is shorter than one box; the only signal is the console
         ' line.
         If Length < BoxWidth Then
@@ -353,7 +353,7 @@ Partial Public Class Level_Editor
         End If
         nChains += 1
         ReDim Preserve Chains(nChains)
-        str = New StraightPath(Pos, Length, BoxWidth, BoxHeight, Spacing)
+        Path = New StraightPath(Pos, Length, BoxWidth, BoxHeight, Spacing)
         With Chains(nChains)
             .nBodies = -1
             .nJoints = -1
@@ -366,8 +366,8 @@ Partial Public Class Level_Editor
             .DistTol = DistTol
             .IsExpired = False
             ' p1 keeps the previous box centre, so each new box is hinged to the one before it.
-            Do Until str.Complete
-                str.AddObject(p0)
+            Do Until Path.Complete
+                Path.AddObject(p0)
                 .nBodies += 1
                 ReDim Preserve .Bodies(.nBodies)
                 .Bodies(.nBodies) = PEngine.AddBox(p0, BoxWidth, BoxHeight, BoxMass)

@@ -349,7 +349,7 @@ Partial Public Class Level_Editor
         Next
     End Sub
     Public Sub UpdateWater()
-        Dim LinkedList As New List(Of Vector2D)
+        Dim Verts As New List(Of Vector2D)
         Dim Vel As ALVector2D
         Dim Index As Integer
         Dim Pos As Vector2D
@@ -361,7 +361,7 @@ Partial Public Class Level_Editor
             If PhysicsObjects(n).Fixed = False Then
                 Pos = PEngine.GetPos(PhysicsObjects(n).PhysicsRef)
                 If IsOnScreen(Camera.TranslateVectorScreen(Pos), PhysicsObjects(n).Width, PhysicsObjects(n).Height) Then
-                    Index = IsObjectInWater(n, LinkedList)
+                    Index = IsObjectInWater(n, Verts)
                     If Index <> -1 Then
                         ' Splash and wave disturbance happen only on the frame an object enters
                         ' the water. Clearing the flag on exit lets the next entry splash again.
@@ -374,7 +374,7 @@ Partial Public Class Level_Editor
                             Pos.Y = Water(Index).P1.Y
                             Call ParticleSplash(Pos, Vel2)
                             VVel = Vel2.Y
-                            For Each p As Vector2D In LinkedList
+                            For Each p As Vector2D In Verts
                                 Vel2 = PEngine.GetVelocityAtWorldPoint(PhysicsObjects(n).PhysicsRef, p)
                                 ' The mass cancels, so each submerged vertex disturbs the surface
                                 ' at its X by its vertical velocity divided by 100; a point
