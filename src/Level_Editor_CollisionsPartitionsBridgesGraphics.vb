@@ -339,7 +339,6 @@ Partial Public Class Level_Editor
 #End Region
 #Region "Bridges"
     Public Sub AddBridge(ByVal Texture As Integer, ByVal Pos As Vector2D, ByVal BoxWidth As Single, ByVal BoxHeight As Single, ByVal BoxMass As Single, ByVal Spacing As Single, ByVal Length As Single, ByVal DistTol As Single, ByVal Softness As Single, ByVal Mat As Material.enumMaterial)
-        Dim p(3) As Vector2D
         Dim p1 As Vector2D
         Dim p0 As Vector2D
         Dim Anchor As Vector2D
@@ -409,7 +408,6 @@ Partial Public Class Level_Editor
         Dim Anchor1 As Vector2D
         Dim Anchor2 As Vector2D
 
-        Dim p(3) As Vector2D
         nChains += 1
         ReDim Preserve Chains(nChains)
         With Chains(nChains)

@@ -125,7 +125,6 @@ Partial Public Class Level_Editor
         Try
             If n.Type = Object_Category.PhysicsObject Then
                 Dim V() As Vector2D = PEngine.GetVertexes(PhysicsObjects(n.CategoryRef).PhysicsRef)
-                Dim IsBottomBlock As Boolean = False
                 Dim Bottomleft As Integer
                 Dim Bottomright As Integer
                 For i = 0 To V.Length - 1
