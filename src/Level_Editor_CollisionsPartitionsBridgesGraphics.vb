@@ -131,20 +131,20 @@ Partial Public Class Level_Editor
     Public Sub AddExtraCollisionIgnorer(ByVal b1 As Pick_Structure, ByVal b2 As Pick_Structure)
         Dim grp As Integer
         If b1.Type = Object_Category.PhysicsObject And b2.Type = Object_Category.Chain Then
-            grp = ExtraCollisionGroupStart + ExtraCollisiionGroupCount
+            grp = ExtraCollisionGroupStart + ExtraCollisionGroupCount
             AddCollisionGroup(b1, grp)
             AddCollisionIgnoredGroup(b2, grp)
-            ExtraCollisiionGroupCount += 1
+            ExtraCollisionGroupCount += 1
         ElseIf b2.Type = Object_Category.PhysicsObject And b1.Type = Object_Category.Chain Then
-            grp = ExtraCollisionGroupStart + ExtraCollisiionGroupCount
+            grp = ExtraCollisionGroupStart + ExtraCollisionGroupCount
             AddCollisionGroup(b2, grp)
             AddCollisionIgnoredGroup(b1, grp)
-            ExtraCollisiionGroupCount += 1
+            ExtraCollisionGroupCount += 1
         ElseIf (b1.Type = Object_Category.PhysicsObject Or b1.Type = Object_Category.Chain) And (b2.Type = Object_Category.PhysicsObject Or b2.Type = Object_Category.Chain) Then
-            grp = ExtraCollisionGroupStart + ExtraCollisiionGroupCount
+            grp = ExtraCollisionGroupStart + ExtraCollisionGroupCount
             AddCollisionGroup(b1, grp)
             AddCollisionIgnoredGroup(b2, grp)
-            ExtraCollisiionGroupCount += 1
+            ExtraCollisionGroupCount += 1
         End If
 
     End Sub
@@ -243,7 +243,7 @@ Partial Public Class Level_Editor
     Public Sub ResetPartitionBodies(ByVal index As Integer)
 
         Dim i As Integer
-        Dim vec As Pick_Structure
+        Dim Pick As Pick_Structure
         Dim j As Integer
         If index < 0 Or index > nPartitions Then Throw New Exception("Index out of bounds")
         ' The engine is paused so that no step runs between the position, angle and velocity
@@ -251,19 +251,19 @@ Partial Public Class Level_Editor
         PEngine.Pause()
         For i = 0 To Partitions(index).nBodiesToReset
             PEngine.Pause()
-            vec = Partitions(index).BodiesToReset(i)
+            Pick = Partitions(index).BodiesToReset(i)
             ' Entries toggled off to none match neither branch and are skipped.
-            If vec.Type = Object_Category.PhysicsObject Then
-                PEngine.ApplyPosition(PhysicsObjects(vec.CategoryRef).PhysicsRef, ReducedObjects(vec.CategoryRef).P)
-                PEngine.Angle(PhysicsObjects(vec.CategoryRef).PhysicsRef) = ReducedObjects(vec.CategoryRef).a
-                PEngine.Velocity(PhysicsObjects(vec.CategoryRef).PhysicsRef) = ReducedObjects(vec.CategoryRef).Velocity
-                PEngine.ClearForces(PhysicsObjects(vec.CategoryRef).PhysicsRef)
-            ElseIf vec.Type = Object_Category.Chain Then
+            If Pick.Type = Object_Category.PhysicsObject Then
+                PEngine.ApplyPosition(PhysicsObjects(Pick.CategoryRef).PhysicsRef, ReducedObjects(Pick.CategoryRef).P)
+                PEngine.Angle(PhysicsObjects(Pick.CategoryRef).PhysicsRef) = ReducedObjects(Pick.CategoryRef).a
+                PEngine.Velocity(PhysicsObjects(Pick.CategoryRef).PhysicsRef) = ReducedObjects(Pick.CategoryRef).Velocity
+                PEngine.ClearForces(PhysicsObjects(Pick.CategoryRef).PhysicsRef)
+            ElseIf Pick.Type = Object_Category.Chain Then
                 ' Chain links get position, angle and cleared forces; velocity is not set here.
-                For j = 0 To Chains(vec.CategoryRef).nBodies
-                    PEngine.ApplyPosition(Chains(vec.CategoryRef).Bodies(j), ReducedChains(vec.CategoryRef).Bodies(j).P)
-                    PEngine.Angle(Chains(vec.CategoryRef).Bodies(j)) = ReducedChains(vec.CategoryRef).Bodies(j).a
-                    PEngine.ClearForces(Chains(vec.CategoryRef).Bodies(j))
+                For j = 0 To Chains(Pick.CategoryRef).nBodies
+                    PEngine.ApplyPosition(Chains(Pick.CategoryRef).Bodies(j), ReducedChains(Pick.CategoryRef).Bodies(j).P)
+                    PEngine.Angle(Chains(Pick.CategoryRef).Bodies(j)) = ReducedChains(Pick.CategoryRef).Bodies(j).a
+                    PEngine.ClearForces(Chains(Pick.CategoryRef).Bodies(j))
                 Next j
             End If
         Next i
@@ -339,12 +339,11 @@ Partial Public Class Level_Editor
 #End Region
 #Region "Bridges"
     Public Sub AddBridge(ByVal Texture As Integer, ByVal Pos As Vector2D, ByVal BoxWidth As Single, ByVal BoxHeight As Single, ByVal BoxMass As Single, ByVal Spacing As Single, ByVal Length As Single, ByVal DistTol As Single, ByVal Softness As Single, ByVal Mat As Material.enumMaterial)
-        Dim p(3) As Vector2D
         Dim p1 As Vector2D
         Dim p0 As Vector2D
         Dim Anchor As Vector2D
         Dim NewPick As Pick_Structure
-        Dim str As StraightPath
+        Dim Path As StraightPath
         ' Nothing is created when the span is shorter than one box; the only signal is the console
         ' line.
         If Length < BoxWidth Then
@@ -353,7 +352,7 @@ Partial Public Class Level_Editor
         End If
         nChains += 1
         ReDim Preserve Chains(nChains)
-        str = New StraightPath(Pos, Length, BoxWidth, BoxHeight, Spacing)
+        Path = New StraightPath(Pos, Length, BoxWidth, BoxHeight, Spacing)
         With Chains(nChains)
             .nBodies = -1
             .nJoints = -1
@@ -366,8 +365,8 @@ Partial Public Class Level_Editor
             .DistTol = DistTol
             .IsExpired = False
             ' p1 keeps the previous box centre, so each new box is hinged to the one before it.
-            Do Until str.Complete
-                str.AddObject(p0)
+            Do Until Path.Complete
+                Path.AddObject(p0)
                 .nBodies += 1
                 ReDim Preserve .Bodies(.nBodies)
                 .Bodies(.nBodies) = PEngine.AddBox(p0, BoxWidth, BoxHeight, BoxMass)
@@ -409,7 +408,6 @@ Partial Public Class Level_Editor
         Dim Anchor1 As Vector2D
         Dim Anchor2 As Vector2D
 
-        Dim p(3) As Vector2D
         nChains += 1
         ReDim Preserve Chains(nChains)
         With Chains(nChains)
