@@ -25,7 +25,7 @@ Public Class GameEngine
 
     Private TMan As TextureManager
     Private Player1 As Player
-    Private PLayer2 As Player
+    Private Player2 As Player
     Private MyLevel As Level_Editor
     Private Camera As Camera
     Private PEngine As Physics
@@ -355,7 +355,7 @@ Public Class GameEngine
 
         Player1 = Nothing
         If b2PLayer Then
-            PLayer2 = Nothing
+            Player2 = Nothing
         End If
         Me.GUI = Nothing
         lcSlide = Nothing
@@ -455,9 +455,9 @@ Public Class GameEngine
         Player1.SetPos(MyLevel.Level_Start1)
 
         If b2PLayer Then
-            PLayer2.Reset()
-            PLayer2.ResetCrystals()
-            PLayer2.SetPos(MyLevel.Level_Start2)
+            Player2.Reset()
+            Player2.ResetCrystals()
+            Player2.SetPos(MyLevel.Level_Start2)
         End If
 
         'Reset Timer
@@ -607,13 +607,13 @@ Public Class GameEngine
                         If b2PLayer Then
                             'Update Players
                             Player1.Update()
-                            PLayer2.Update()
+                            Player2.Update()
 
                             'Update level
-                            MyLevel.Update2Player(Player1.Pos, PLayer2.Pos)
+                            MyLevel.Update2Player(Player1.Pos, Player2.Pos)
 
                             'Centre cam on both the players positions
-                            Camera.CentreOnPoint(GetMidPoint(Player1.Pos, PLayer2.Pos))
+                            Camera.CentreOnPoint(GetMidPoint(Player1.Pos, Player2.Pos))
                         Else
                             'Update Player
                             Player1.Update()
@@ -672,23 +672,23 @@ Public Class GameEngine
 
 
                                 If b2PLayer Then
-                                    If PLayer2 Is Nothing Then
-                                        PLayer2 = New Player(Grafix, TMan, PEngine, Camera, MyLevel, Sounds)
+                                    If Player2 Is Nothing Then
+                                        Player2 = New Player(Grafix, TMan, PEngine, Camera, MyLevel, Sounds)
                                         System.Console.WriteLine("--Player Initialised")
-                                        PLayer2.LoadPlayer("Player2.txt")
+                                        Player2.LoadPlayer("Player2.txt")
                                         System.Console.WriteLine("--Player Loaded")
-                                        PLayer2.FollowCam = True
-                                        AddHandler PLayer2.OnDeath, AddressOf PlayerDeath
+                                        Player2.FollowCam = True
+                                        AddHandler Player2.OnDeath, AddressOf PlayerDeath
                                     Else
-                                        PLayer2.Reset()
-                                        PLayer2.ResetCrystals()
+                                        Player2.Reset()
+                                        Player2.ResetCrystals()
                                         System.Console.WriteLine("--Player Reset")
                                     End If
-                                    PLayer2.SetPos(MyLevel.Level_Start2)
+                                    Player2.SetPos(MyLevel.Level_Start2)
 
                                     'Set Players to be other players
-                                    PLayer2.SetOtherPlayer(Player1)
-                                    Player1.SetOtherPlayer(PLayer2)
+                                    Player2.SetOtherPlayer(Player1)
+                                    Player1.SetOtherPlayer(Player2)
                                 End If
                             End If
 
@@ -708,13 +708,13 @@ Public Class GameEngine
                             If b2PLayer Then
                                 'Update Players
                                 Player1.Update()
-                                PLayer2.Update()
+                                Player2.Update()
 
                                 'Update level
-                                MyLevel.Update2Player(Player1.Pos, PLayer2.Pos)
+                                MyLevel.Update2Player(Player1.Pos, Player2.Pos)
 
                                 'Centre cam on both the players positions
-                                Camera.CentreOnPoint(GetMidPoint(Player1.Pos, PLayer2.Pos))
+                                Camera.CentreOnPoint(GetMidPoint(Player1.Pos, Player2.Pos))
                             Else
                                 'Update Player
                                 Player1.Update()
@@ -784,10 +784,10 @@ Public Class GameEngine
                         If b2PLayer Then
                             'Update Players
                             Player1.Update()
-                            PLayer2.Update()
+                            Player2.Update()
 
                             'Update level
-                            MyLevel.Update2Player(Player1.Pos, PLayer2.Pos)
+                            MyLevel.Update2Player(Player1.Pos, Player2.Pos)
 
                         Else
                             'Update Player
@@ -805,10 +805,10 @@ Public Class GameEngine
                         If b2PLayer Then
                             'Update Players
                             Player1.Update()
-                            PLayer2.Update()
+                            Player2.Update()
 
                             'Update level
-                            MyLevel.Update2Player(Player1.Pos, PLayer2.Pos)
+                            MyLevel.Update2Player(Player1.Pos, Player2.Pos)
 
                         Else
                             'Update Player
@@ -879,7 +879,7 @@ Public Class GameEngine
             ' b selects the level list, 0 for solo and 1 for coop, matching the index NewGame
             ' loaded from.
             b = 1
-            Crystals = Player1.Crystals_Count + PLayer2.Crystals_Count
+            Crystals = Player1.Crystals_Count + Player2.Crystals_Count
         Else
             b = 0
             Crystals = Player1.Crystals_Count
@@ -979,7 +979,7 @@ Public Class GameEngine
         'Render Player
         Player1.Render()
         If b2PLayer Then
-            PLayer2.Render()
+            Player2.Render()
         End If
 
         'Render Front Layer
@@ -999,9 +999,9 @@ Public Class GameEngine
         End If
 
         If ResetButton2Down And b2PLayer Then
-            If Not PLayer2.IsDead Then
+            If Not Player2.IsDead Then
                 CountdownSlide.Update()
-                Fontman.RenderfontCenteredRotatedScaled(CInt(ResetButton2SecondsCount), Camera.TranslateVectorScreen(PLayer2.Pos + CountdownSlide.Graphics_Pos(0)) + New Vector2D(-8, -48), CountdownSlide.Graphics_Angle(0), 100, CountdownSlide.Graphics_Scaling(0))
+                Fontman.RenderfontCenteredRotatedScaled(CInt(ResetButton2SecondsCount), Camera.TranslateVectorScreen(Player2.Pos + CountdownSlide.Graphics_Pos(0)) + New Vector2D(-8, -48), CountdownSlide.Graphics_Angle(0), 100, CountdownSlide.Graphics_Scaling(0))
             End If
         End If
 
@@ -1090,7 +1090,7 @@ Public Class GameEngine
         'Render Player
         Player1.Render()
         If b2PLayer Then
-            PLayer2.Render()
+            Player2.Render()
         End If
 
         'Render Front Layer
@@ -1152,7 +1152,7 @@ Public Class GameEngine
         'Render Player
         Player1.Render()
         If b2PLayer Then
-            PLayer2.Render()
+            Player2.Render()
         End If
 
         'Render Front Layer
@@ -1274,7 +1274,7 @@ Public Class GameEngine
 
         If b2PLayer Then
             ' In coop the crystal count shown is the sum for both players.
-            Fontman.Renderfont(String.Format("Crystals: {0}", (Player1.Crystals_Count + PLayer2.Crystals_Count)), New Vector2D(ScreenWidth - 300, 0), 64)
+            Fontman.Renderfont(String.Format("Crystals: {0}", (Player1.Crystals_Count + Player2.Crystals_Count)), New Vector2D(ScreenWidth - 300, 0), 64)
         Else
             Fontman.Renderfont(String.Format("Crystals: {0}", Player1.Crystals_Count), New Vector2D(ScreenWidth - 300, 0), 64)
 
@@ -1486,21 +1486,21 @@ Public Class GameEngine
         If b2PLayer Then
             'Player 2
             If m_keyboard.State(Key.A) Then
-                PLayer2.Keystate.Left = True
+                Player2.Keystate.Left = True
             End If
             If m_keyboard.State(Key.D) Then
-                PLayer2.Keystate.Right = True
+                Player2.Keystate.Right = True
             End If
             If m_keyboard.State(Key.W) Then
-                PLayer2.Keystate.Up = True
+                Player2.Keystate.Up = True
             End If
             If m_keyboard.State(Key.S) Then
-                PLayer2.Keystate.Down = True
+                Player2.Keystate.Down = True
             End If
 
 
             'Grab
-            Dim p As Vector2D = PLayer2.Pos
+            Dim p As Vector2D = Player2.Pos
 
             If m_keyboard.State(Key.U) Then
                 p.Y = p.Y - 500
@@ -1518,21 +1518,21 @@ Public Class GameEngine
 
             ' If no aim key is held, or the held keys cancel, the target equals the player's
             ' position and player 2 lets go.
-            If Not p = PLayer2.Pos Then
+            If Not p = Player2.Pos Then
                 'Check if player is trying to grad mouse
-                PLayer2.CheckHands(p)
+                Player2.CheckHands(p)
                 'Check if player is trying to grab
-                PLayer2.Grab(p)
+                Player2.Grab(p)
             Else
                 'Releasing grabbing
-                PLayer2.HandsUp()
+                Player2.HandsUp()
             End If
 
             ' Holding R kills player 2 after more than three seconds. Unlike player 1, this path
             ' waits on one three-second threshold. It never changes ResetButton2SecondsCount and
             ' never restarts CountdownSlide.
             If m_keyboard.State(Key.R) Then
-                If Not PLayer2.IsDead Then
+                If Not Player2.IsDead Then
                     If ResetButton2Down Then
 
                         'Update countdown timer
@@ -1541,7 +1541,7 @@ Public Class GameEngine
                         If ResetButton2Time > 3 Then
                             ResetButton2Time = 0.0F
                             ResetButton2Down = False
-                            PLayer2.Player_Die()
+                            Player2.Player_Die()
                         End If
                     Else
                         ResetButton2Time = 0.0F
@@ -1607,7 +1607,7 @@ Public Class GameEngine
 #Region "Game Events"
 
     ''' <summary>
-    ''' PlayerNumber 0 is Player1 and 1 is PLayer2. Physics is paused while the player is moved so
+    ''' PlayerNumber 0 is Player1 and 1 is Player2. Physics is paused while the player is moved so
     ''' no step runs between the reset and the new position.
     ''' </summary>
     Public Sub PlayerDeath(ByVal PlayerNumber As Integer)
@@ -1621,7 +1621,7 @@ Public Class GameEngine
             If PlayerNumber = 0 Then
                 PEngine.Pause()
                 ' In coop the camera is moved to the surviving player while player 1 respawns.
-                Camera.CentreOnPoint(PLayer2.Pos)
+                Camera.CentreOnPoint(Player2.Pos)
                 Player1.Reset()
                 ' A negative CurrentPartition means no checkpoint has been reached, so the player
                 ' goes back to the level start. Otherwise the player respawns at that partition's
@@ -1637,12 +1637,12 @@ Public Class GameEngine
 
             ElseIf PlayerNumber = 1 Then
                 PEngine.Pause()
-                PLayer2.Reset()
+                Player2.Reset()
                 If Not MyLevel.CurrentPartition < 0 Then
-                    PLayer2.SetPos(MyLevel.Partition_SpawnPoint(MyLevel.CurrentPartition))
+                    Player2.SetPos(MyLevel.Partition_SpawnPoint(MyLevel.CurrentPartition))
                     MyLevel.ResetPartitionBodies(MyLevel.CurrentPartition)
                 Else
-                    PLayer2.SetPos(MyLevel.Level_Start2)
+                    Player2.SetPos(MyLevel.Level_Start2)
                 End If
                 PEngine.Unpause()
 

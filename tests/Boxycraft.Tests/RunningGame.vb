@@ -86,7 +86,7 @@ Friend Class RunningGame
 
     Public ReadOnly Property Player2 As Player
         Get
-            Return Field(Of Player)("PLayer2")
+            Return Field(Of Player)("Player2")
         End Get
     End Property
 
