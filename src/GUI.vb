@@ -317,8 +317,8 @@ Public Class GUI
                         RaiseEvent OnRestartGame()
                     End If
                     If a = ButtonEnum.Back Then
-                        ' Back and LevelSelect lead to the coop or solo list, chosen by b2PLayer.
-                        If b2PLayer Then
+                        ' Back and LevelSelect lead to the coop or solo list, chosen by b2Player.
+                        If b2Player Then
                             ShowMenu(Menu_Enum.LevelSelectCoop)
                         Else
                             ShowMenu(Menu_Enum.LevelSelectSolo)
@@ -326,7 +326,7 @@ Public Class GUI
                     End If
 
                     If a = ButtonEnum.LevelSelect Then
-                        If b2PLayer Then
+                        If b2Player Then
                             ShowMenu(Menu_Enum.LevelSelectCoop)
                         Else
                             ShowMenu(Menu_Enum.LevelSelectSolo)

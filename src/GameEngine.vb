@@ -143,7 +143,7 @@ Public Class GameEngine
             'Set settings
             Windowed = False
             HideMouse = True
-            b2PLayer = False
+            b2Player = False
 
             'Set window properties to default
             If Windowed Then
@@ -354,7 +354,7 @@ Public Class GameEngine
         MyLevel = Nothing
 
         Player1 = Nothing
-        If b2PLayer Then
+        If b2Player Then
             Player2 = Nothing
         End If
         Me.GUI = Nothing
@@ -454,7 +454,7 @@ Public Class GameEngine
         Player1.ResetCrystals()
         Player1.SetPos(MyLevel.Level_Start1)
 
-        If b2PLayer Then
+        If b2Player Then
             Player2.Reset()
             Player2.ResetCrystals()
             Player2.SetPos(MyLevel.Level_Start2)
@@ -514,7 +514,7 @@ Public Class GameEngine
             bKeyPaused = False
             FadeStartTime = -1.0F
             FadeVal = 0.0F
-            If b2PLayer Then
+            If b2Player Then
                 LoadingScreenTex = LoadingScreenTex2
 
                 'load the level
@@ -604,7 +604,7 @@ Public Class GameEngine
 
                         ' Players update before the level, and the camera follows them. In coop
                         ' the camera centres midway between the two players.
-                        If b2PLayer Then
+                        If b2Player Then
                             'Update Players
                             Player1.Update()
                             Player2.Update()
@@ -671,7 +671,7 @@ Public Class GameEngine
                                 Player1.SetPos(MyLevel.Level_Start1)
 
 
-                                If b2PLayer Then
+                                If b2Player Then
                                     If Player2 Is Nothing Then
                                         Player2 = New Player(Grafix, TMan, PEngine, Camera, MyLevel, Sounds)
                                         System.Console.WriteLine("--Player Initialised")
@@ -705,7 +705,7 @@ Public Class GameEngine
                             End If
 
 
-                            If b2PLayer Then
+                            If b2Player Then
                                 'Update Players
                                 Player1.Update()
                                 Player2.Update()
@@ -781,7 +781,7 @@ Public Class GameEngine
 
                     If MyLevel.IsComplete Then
 
-                        If b2PLayer Then
+                        If b2Player Then
                             'Update Players
                             Player1.Update()
                             Player2.Update()
@@ -802,7 +802,7 @@ Public Class GameEngine
 
                     Else
 
-                        If b2PLayer Then
+                        If b2Player Then
                             'Update Players
                             Player1.Update()
                             Player2.Update()
@@ -875,7 +875,7 @@ Public Class GameEngine
         System.Console.WriteLine(String.Format("Level Complete!", CurrentLevel))
         Dim Crystals As Integer
         Dim b As Integer
-        If b2PLayer Then
+        If b2Player Then
             ' b selects the level list, 0 for solo and 1 for coop, matching the index NewGame
             ' loaded from.
             b = 1
@@ -906,7 +906,7 @@ Public Class GameEngine
         End If
 
 
-        If b2PLayer Then
+        If b2Player Then
             ' Only finishing the level just after the highest one cleared unlocks another.
             ' CurrentLevel is 1-based while the Levels array is 0-based, so after the increment
             ' the index names the next level. For example, with HighestLevelCoop at 2, finishing
@@ -978,7 +978,7 @@ Public Class GameEngine
 
         'Render Player
         Player1.Render()
-        If b2PLayer Then
+        If b2Player Then
             Player2.Render()
         End If
 
@@ -998,7 +998,7 @@ Public Class GameEngine
             End If
         End If
 
-        If ResetButton2Down And b2PLayer Then
+        If ResetButton2Down And b2Player Then
             If Not Player2.IsDead Then
                 CountdownSlide.Update()
                 Fontman.RenderfontCenteredRotatedScaled(CInt(ResetButton2SecondsCount), Camera.TranslateVectorScreen(Player2.Pos + CountdownSlide.Graphics_Pos(0)) + New Vector2D(-8, -48), CountdownSlide.Graphics_Angle(0), 100, CountdownSlide.Graphics_Scaling(0))
@@ -1089,7 +1089,7 @@ Public Class GameEngine
 
         'Render Player
         Player1.Render()
-        If b2PLayer Then
+        If b2Player Then
             Player2.Render()
         End If
 
@@ -1151,7 +1151,7 @@ Public Class GameEngine
 
         'Render Player
         Player1.Render()
-        If b2PLayer Then
+        If b2Player Then
             Player2.Render()
         End If
 
@@ -1272,7 +1272,7 @@ Public Class GameEngine
 
     Private Sub RenderFonts()
 
-        If b2PLayer Then
+        If b2Player Then
             ' In coop the crystal count shown is the sum for both players.
             Fontman.Renderfont(String.Format("Crystals: {0}", (Player1.Crystals_Count + Player2.Crystals_Count)), New Vector2D(ScreenWidth - 300, 0), 64)
         Else
@@ -1483,7 +1483,7 @@ Public Class GameEngine
             ResetButton1Down = False
         End If
 
-        If b2PLayer Then
+        If b2Player Then
             'Player 2
             If m_keyboard.State(Key.A) Then
                 Player2.Keystate.Left = True
@@ -1616,7 +1616,7 @@ Public Class GameEngine
 
         'Respawn if at checkpoint
 
-        If b2PLayer Then
+        If b2Player Then
 
             If PlayerNumber = 0 Then
                 PEngine.Pause()
@@ -1671,7 +1671,7 @@ Public Class GameEngine
         System.Console.WriteLine("GUI raised event : New Game")
 
         'Set whether the game is to be run with 2 players
-        b2PLayer = coop
+        b2Player = coop
 
         NewGame(Level)
 

@@ -6,7 +6,7 @@ Imports AdvanceMath
 ''' </summary>
 Module GlobalMod
     Public ScreenWidth, ScreenHeight As Integer
-    Public Windowed, HideMouse, b2PLayer As Boolean
+    Public Windowed, HideMouse, b2Player As Boolean
     Public ResourcePath As String
     Public Enum Shape_Enum
         Box = 0

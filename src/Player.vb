@@ -137,7 +137,7 @@ Partial Public Class Player
     End Sub
     Public Sub SetOtherPlayer(ByRef OP As Player)
         ' Only valid in two-player mode. Grab and UpdatePlayer use OtherPlayer only in that mode.
-        If Not GlobalMod.b2PLayer Then Throw New Exception("Cannot set other player when not in 2 player mode")
+        If Not GlobalMod.b2Player Then Throw New Exception("Cannot set other player when not in 2 player mode")
         OtherPlayer = OP
     End Sub
     Public Function LoadPlayer(ByVal path As String) As Boolean
@@ -935,7 +935,7 @@ Partial Public Class Player
                     ' A jump needs the player to be on the ground, with at least PLayerJumpDelay
                     ' seconds passed since landing.
                     If Not PlayerState = Player_Enum.Die And Not PlayerJumping And (CTime - tLanded) >= PLayerJumpDelay Then
-                        If GlobalMod.b2PLayer Then
+                        If GlobalMod.b2Player Then
                             ' In two-player mode, a jump is refused while standing on the other
                             ' player while that player is holding a player.
                             If Not (StandingPick.Contains(New Level_Editor.Pick_Structure(Level_Editor.Object_Category.Player, 0, 0)) And OtherPlayer.Holding And OtherPlayer.GrabbedBodyRef.Type = Level_Editor.Object_Category.Player) Then
@@ -1191,7 +1191,7 @@ Partial Public Class Player
                         Pos = HandPos1 + PlayerPos
                         Collided = Level.Pick_PhysicsObject(Pos, CollObject, 4)
                         If Not Collided Then
-                            If GlobalMod.b2PLayer Then
+                            If GlobalMod.b2Player Then
                                 ' The other player is found by a point test on its box. It is
                                 ' described with the same Player tag its bodies carry.
                                 If PEngine.PointIntersect(OtherPlayer.Box_PhysicsRef, Pos) Then
@@ -1206,7 +1206,7 @@ Partial Public Class Player
                         Pos = HandPos2 + PlayerPos
                         Collided = Level.Pick_PhysicsObject(Pos, CollObject, 4)
                         If Not Collided Then
-                            If GlobalMod.b2PLayer Then
+                            If GlobalMod.b2Player Then
                                 If PEngine.PointIntersect(OtherPlayer.Box_PhysicsRef, Pos) Then
                                     CollObject.Type = Level_Editor.Object_Category.Player
                                     CollObject.CategoryRef = 0
