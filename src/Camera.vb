@@ -11,7 +11,7 @@ Imports Microsoft.DirectX.Direct3D
 ''' </summary>
 Public Class Camera
 
-#Region "Declerations "
+#Region "Declarations"
     Public Pos As Vector2D
     Public LastTime As Single
 

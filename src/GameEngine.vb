@@ -120,7 +120,7 @@ Public Class GameEngine
 
     Private bInitialised As Boolean
     Private bStarted As Boolean
-#Region "Consstructor"
+#Region "Constructor"
 
     Public Sub New()
         MyBase.New()
