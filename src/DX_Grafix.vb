@@ -547,7 +547,7 @@ Public Class DX_Grafix
 
             If Result = Microsoft.DirectX.Direct3D.ResultCode.Success Then
 
-                ' In the code shown, this is the only place LostDevice is cleared. Reset returns
+                ' This is the only place LostDevice is cleared. Reset returns
                 ' render and sampler states to their defaults, so SetUpDevice has to run again
                 ' before drawing.
                 LostDevice = False
