@@ -15,7 +15,6 @@ Public Class TextureManager
     ''' </summary>
     Private nTextures As Integer = -1
     Private Textures() As Texture_Structure
-    Private i As Integer
 
     Public Function AddTextureEx(ByRef D3DDevice As Microsoft.DirectX.Direct3D.Device, ByVal tPath As String, _
                                  ByVal tWidth As Integer, ByVal tHeight As Integer, ByVal ColorKey As Integer) As Integer
