@@ -1,11 +1,12 @@
 ' Stand-in for Managed DirectX 1.1, namespace Microsoft.DirectX.Direct3D.
 ' No renderer is rebuilt: Device, RenderToSurface, Line and Font accept every call the game
 ' makes and draw nothing (they never throw, whatever the primitive count or texture), and the
-' device is never lost (CheckCooperativeLevel reports Success); Present keeps 60 Hz frames. Textures are real:
-' TextureLoader.FromFile decodes the image file with System.Drawing and keeps its native size and
-' its pixels as tight BGRA32 bytes, which LockRectangle hands back through a GraphicsStream.
-' Only the types, members and enum values the game uses are defined. A full-screen Device also
-' records its back-buffer centre, the point the DirectInput mouse re-centres the pointer to.
+' device is never lost (CheckCooperativeLevel reports Success); Present keeps 60 Hz frames.
+' Textures are real: TextureLoader.FromFile decodes the image file with System.Drawing and keeps
+' its native size and its pixels as tight BGRA32 bytes, which LockRectangle hands back through a
+' GraphicsStream. Only the types, members and enum values the game uses are defined. A
+' full-screen Device also records its back-buffer centre, the point the DirectInput mouse
+' re-centres the pointer to.
 Option Strict On
 
 Imports System.Drawing
