@@ -25,7 +25,7 @@ Public Class GameEngine
 
     Private TMan As TextureManager
     Private Player1 As Player
-    Private PLayer2 As Player
+    Private Player2 As Player
     Private MyLevel As Level_Editor
     Private Camera As Camera
     Private PEngine As Physics
@@ -120,7 +120,7 @@ Public Class GameEngine
 
     Private bInitialised As Boolean
     Private bStarted As Boolean
-#Region "Consstructor"
+#Region "Constructor"
 
     Public Sub New()
         MyBase.New()
@@ -143,7 +143,7 @@ Public Class GameEngine
             'Set settings
             Windowed = False
             HideMouse = True
-            b2PLayer = False
+            b2Player = False
 
             'Set window properties to default
             If Windowed Then
@@ -354,8 +354,8 @@ Public Class GameEngine
         MyLevel = Nothing
 
         Player1 = Nothing
-        If b2PLayer Then
-            PLayer2 = Nothing
+        If b2Player Then
+            Player2 = Nothing
         End If
         Me.GUI = Nothing
         lcSlide = Nothing
@@ -454,10 +454,10 @@ Public Class GameEngine
         Player1.ResetCrystals()
         Player1.SetPos(MyLevel.Level_Start1)
 
-        If b2PLayer Then
-            PLayer2.Reset()
-            PLayer2.ResetCrystals()
-            PLayer2.SetPos(MyLevel.Level_Start2)
+        If b2Player Then
+            Player2.Reset()
+            Player2.ResetCrystals()
+            Player2.SetPos(MyLevel.Level_Start2)
         End If
 
         'Reset Timer
@@ -514,7 +514,7 @@ Public Class GameEngine
             bKeyPaused = False
             FadeStartTime = -1.0F
             FadeVal = 0.0F
-            If b2PLayer Then
+            If b2Player Then
                 LoadingScreenTex = LoadingScreenTex2
 
                 'load the level
@@ -604,16 +604,16 @@ Public Class GameEngine
 
                         ' Players update before the level, and the camera follows them. In coop
                         ' the camera centres midway between the two players.
-                        If b2PLayer Then
+                        If b2Player Then
                             'Update Players
                             Player1.Update()
-                            PLayer2.Update()
+                            Player2.Update()
 
                             'Update level
-                            MyLevel.Update2Player(Player1.Pos, PLayer2.Pos)
+                            MyLevel.Update2Player(Player1.Pos, Player2.Pos)
 
                             'Centre cam on both the players positions
-                            Camera.CentreOnPoint(GetMidPoint(Player1.Pos, PLayer2.Pos))
+                            Camera.CentreOnPoint(GetMidPoint(Player1.Pos, Player2.Pos))
                         Else
                             'Update Player
                             Player1.Update()
@@ -671,24 +671,24 @@ Public Class GameEngine
                                 Player1.SetPos(MyLevel.Level_Start1)
 
 
-                                If b2PLayer Then
-                                    If PLayer2 Is Nothing Then
-                                        PLayer2 = New Player(Grafix, TMan, PEngine, Camera, MyLevel, Sounds)
+                                If b2Player Then
+                                    If Player2 Is Nothing Then
+                                        Player2 = New Player(Grafix, TMan, PEngine, Camera, MyLevel, Sounds)
                                         System.Console.WriteLine("--Player Initialised")
-                                        PLayer2.LoadPlayer("Player2.txt")
+                                        Player2.LoadPlayer("Player2.txt")
                                         System.Console.WriteLine("--Player Loaded")
-                                        PLayer2.FollowCam = True
-                                        AddHandler PLayer2.OnDeath, AddressOf PlayerDeath
+                                        Player2.FollowCam = True
+                                        AddHandler Player2.OnDeath, AddressOf PlayerDeath
                                     Else
-                                        PLayer2.Reset()
-                                        PLayer2.ResetCrystals()
+                                        Player2.Reset()
+                                        Player2.ResetCrystals()
                                         System.Console.WriteLine("--Player Reset")
                                     End If
-                                    PLayer2.SetPos(MyLevel.Level_Start2)
+                                    Player2.SetPos(MyLevel.Level_Start2)
 
                                     'Set Players to be other players
-                                    PLayer2.SetOtherPlayer(Player1)
-                                    Player1.SetOtherPlayer(PLayer2)
+                                    Player2.SetOtherPlayer(Player1)
+                                    Player1.SetOtherPlayer(Player2)
                                 End If
                             End If
 
@@ -705,16 +705,16 @@ Public Class GameEngine
                             End If
 
 
-                            If b2PLayer Then
+                            If b2Player Then
                                 'Update Players
                                 Player1.Update()
-                                PLayer2.Update()
+                                Player2.Update()
 
                                 'Update level
-                                MyLevel.Update2Player(Player1.Pos, PLayer2.Pos)
+                                MyLevel.Update2Player(Player1.Pos, Player2.Pos)
 
                                 'Centre cam on both the players positions
-                                Camera.CentreOnPoint(GetMidPoint(Player1.Pos, PLayer2.Pos))
+                                Camera.CentreOnPoint(GetMidPoint(Player1.Pos, Player2.Pos))
                             Else
                                 'Update Player
                                 Player1.Update()
@@ -781,13 +781,13 @@ Public Class GameEngine
 
                     If MyLevel.IsComplete Then
 
-                        If b2PLayer Then
+                        If b2Player Then
                             'Update Players
                             Player1.Update()
-                            PLayer2.Update()
+                            Player2.Update()
 
                             'Update level
-                            MyLevel.Update2Player(Player1.Pos, PLayer2.Pos)
+                            MyLevel.Update2Player(Player1.Pos, Player2.Pos)
 
                         Else
                             'Update Player
@@ -802,13 +802,13 @@ Public Class GameEngine
 
                     Else
 
-                        If b2PLayer Then
+                        If b2Player Then
                             'Update Players
                             Player1.Update()
-                            PLayer2.Update()
+                            Player2.Update()
 
                             'Update level
-                            MyLevel.Update2Player(Player1.Pos, PLayer2.Pos)
+                            MyLevel.Update2Player(Player1.Pos, Player2.Pos)
 
                         Else
                             'Update Player
@@ -875,11 +875,11 @@ Public Class GameEngine
         System.Console.WriteLine(String.Format("Level Complete!", CurrentLevel))
         Dim Crystals As Integer
         Dim b As Integer
-        If b2PLayer Then
+        If b2Player Then
             ' b selects the level list, 0 for solo and 1 for coop, matching the index NewGame
             ' loaded from.
             b = 1
-            Crystals = Player1.Crystals_Count + PLayer2.Crystals_Count
+            Crystals = Player1.Crystals_Count + Player2.Crystals_Count
         Else
             b = 0
             Crystals = Player1.Crystals_Count
@@ -906,7 +906,7 @@ Public Class GameEngine
         End If
 
 
-        If b2PLayer Then
+        If b2Player Then
             ' Only finishing the level just after the highest one cleared unlocks another.
             ' CurrentLevel is 1-based while the Levels array is 0-based, so after the increment
             ' the index names the next level. For example, with HighestLevelCoop at 2, finishing
@@ -978,8 +978,8 @@ Public Class GameEngine
 
         'Render Player
         Player1.Render()
-        If b2PLayer Then
-            PLayer2.Render()
+        If b2Player Then
+            Player2.Render()
         End If
 
         'Render Front Layer
@@ -998,10 +998,10 @@ Public Class GameEngine
             End If
         End If
 
-        If ResetButton2Down And b2PLayer Then
-            If Not PLayer2.IsDead Then
+        If ResetButton2Down And b2Player Then
+            If Not Player2.IsDead Then
                 CountdownSlide.Update()
-                Fontman.RenderfontCenteredRotatedScaled(CInt(ResetButton2SecondsCount), Camera.TranslateVectorScreen(PLayer2.Pos + CountdownSlide.Graphics_Pos(0)) + New Vector2D(-8, -48), CountdownSlide.Graphics_Angle(0), 100, CountdownSlide.Graphics_Scaling(0))
+                Fontman.RenderfontCenteredRotatedScaled(CInt(ResetButton2SecondsCount), Camera.TranslateVectorScreen(Player2.Pos + CountdownSlide.Graphics_Pos(0)) + New Vector2D(-8, -48), CountdownSlide.Graphics_Angle(0), 100, CountdownSlide.Graphics_Scaling(0))
             End If
         End If
 
@@ -1089,8 +1089,8 @@ Public Class GameEngine
 
         'Render Player
         Player1.Render()
-        If b2PLayer Then
-            PLayer2.Render()
+        If b2Player Then
+            Player2.Render()
         End If
 
         'Render Front Layer
@@ -1151,8 +1151,8 @@ Public Class GameEngine
 
         'Render Player
         Player1.Render()
-        If b2PLayer Then
-            PLayer2.Render()
+        If b2Player Then
+            Player2.Render()
         End If
 
         'Render Front Layer
@@ -1272,9 +1272,9 @@ Public Class GameEngine
 
     Private Sub RenderFonts()
 
-        If b2PLayer Then
+        If b2Player Then
             ' In coop the crystal count shown is the sum for both players.
-            Fontman.Renderfont(String.Format("Crystals: {0}", (Player1.Crystals_Count + PLayer2.Crystals_Count)), New Vector2D(ScreenWidth - 300, 0), 64)
+            Fontman.Renderfont(String.Format("Crystals: {0}", (Player1.Crystals_Count + Player2.Crystals_Count)), New Vector2D(ScreenWidth - 300, 0), 64)
         Else
             Fontman.Renderfont(String.Format("Crystals: {0}", Player1.Crystals_Count), New Vector2D(ScreenWidth - 300, 0), 64)
 
@@ -1483,24 +1483,24 @@ Public Class GameEngine
             ResetButton1Down = False
         End If
 
-        If b2PLayer Then
+        If b2Player Then
             'Player 2
             If m_keyboard.State(Key.A) Then
-                PLayer2.Keystate.Left = True
+                Player2.Keystate.Left = True
             End If
             If m_keyboard.State(Key.D) Then
-                PLayer2.Keystate.Right = True
+                Player2.Keystate.Right = True
             End If
             If m_keyboard.State(Key.W) Then
-                PLayer2.Keystate.Up = True
+                Player2.Keystate.Up = True
             End If
             If m_keyboard.State(Key.S) Then
-                PLayer2.Keystate.Down = True
+                Player2.Keystate.Down = True
             End If
 
 
             'Grab
-            Dim p As Vector2D = PLayer2.Pos
+            Dim p As Vector2D = Player2.Pos
 
             If m_keyboard.State(Key.U) Then
                 p.Y = p.Y - 500
@@ -1518,21 +1518,21 @@ Public Class GameEngine
 
             ' If no aim key is held, or the held keys cancel, the target equals the player's
             ' position and player 2 lets go.
-            If Not p = PLayer2.Pos Then
+            If Not p = Player2.Pos Then
                 'Check if player is trying to grad mouse
-                PLayer2.CheckHands(p)
+                Player2.CheckHands(p)
                 'Check if player is trying to grab
-                PLayer2.Grab(p)
+                Player2.Grab(p)
             Else
                 'Releasing grabbing
-                PLayer2.HandsUp()
+                Player2.HandsUp()
             End If
 
             ' Holding R kills player 2 after more than three seconds. Unlike player 1, this path
             ' waits on one three-second threshold. It never changes ResetButton2SecondsCount and
             ' never restarts CountdownSlide.
             If m_keyboard.State(Key.R) Then
-                If Not PLayer2.IsDead Then
+                If Not Player2.IsDead Then
                     If ResetButton2Down Then
 
                         'Update countdown timer
@@ -1541,7 +1541,7 @@ Public Class GameEngine
                         If ResetButton2Time > 3 Then
                             ResetButton2Time = 0.0F
                             ResetButton2Down = False
-                            PLayer2.Player_Die()
+                            Player2.Player_Die()
                         End If
                     Else
                         ResetButton2Time = 0.0F
@@ -1607,7 +1607,7 @@ Public Class GameEngine
 #Region "Game Events"
 
     ''' <summary>
-    ''' PlayerNumber 0 is Player1 and 1 is PLayer2. Physics is paused while the player is moved so
+    ''' PlayerNumber 0 is Player1 and 1 is Player2. Physics is paused while the player is moved so
     ''' no step runs between the reset and the new position.
     ''' </summary>
     Public Sub PlayerDeath(ByVal PlayerNumber As Integer)
@@ -1616,12 +1616,12 @@ Public Class GameEngine
 
         'Respawn if at checkpoint
 
-        If b2PLayer Then
+        If b2Player Then
 
             If PlayerNumber = 0 Then
                 PEngine.Pause()
                 ' In coop the camera is moved to the surviving player while player 1 respawns.
-                Camera.CentreOnPoint(PLayer2.Pos)
+                Camera.CentreOnPoint(Player2.Pos)
                 Player1.Reset()
                 ' A negative CurrentPartition means no checkpoint has been reached, so the player
                 ' goes back to the level start. Otherwise the player respawns at that partition's
@@ -1637,12 +1637,12 @@ Public Class GameEngine
 
             ElseIf PlayerNumber = 1 Then
                 PEngine.Pause()
-                PLayer2.Reset()
+                Player2.Reset()
                 If Not MyLevel.CurrentPartition < 0 Then
-                    PLayer2.SetPos(MyLevel.Partition_SpawnPoint(MyLevel.CurrentPartition))
+                    Player2.SetPos(MyLevel.Partition_SpawnPoint(MyLevel.CurrentPartition))
                     MyLevel.ResetPartitionBodies(MyLevel.CurrentPartition)
                 Else
-                    PLayer2.SetPos(MyLevel.Level_Start2)
+                    Player2.SetPos(MyLevel.Level_Start2)
                 End If
                 PEngine.Unpause()
 
@@ -1671,7 +1671,7 @@ Public Class GameEngine
         System.Console.WriteLine("GUI raised event : New Game")
 
         'Set whether the game is to be run with 2 players
-        b2PLayer = coop
+        b2Player = coop
 
         NewGame(Level)
 
