@@ -81,7 +81,7 @@ Public Class GraphicsMenu
         ShowEffects = False
     End Sub
 
-    Public Sub SetBackgroundTextuure(ByVal path As String)
+    Public Sub SetBackgroundTexture(ByVal path As String)
         BackgroundTex = TMan.AddTexture(Grafix.Device, path)
     End Sub
 

@@ -171,7 +171,7 @@ Public Class LevelMenu
             Return Camera
         End Get
     End Property
-    Public Sub SetBackgroundTextuure(ByVal path As String)
+    Public Sub SetBackgroundTexture(ByVal path As String)
         BackgroundTex = TMan.AddTexture(Grafix.Device, path)
     End Sub
     ''' <summary>

@@ -50,7 +50,7 @@ Public Class MessageBoxMenu
         ShowEffects = False
     End Sub
     'public methods
-    Public Sub SetBackgroundTextuure(ByVal path As String)
+    Public Sub SetBackgroundTexture(ByVal path As String)
         BackgroundTex = TMan.AddTexture(Grafix.Device, path)
     End Sub
     Public Function AddButton(ByVal p As Vector2D, ByVal Tex As Integer) As Integer

@@ -153,7 +153,7 @@ Public Class SlideShow
     '=====================================================================================
     '================================= Background ========================================
     '=====================================================================================
-    Public Sub SetBackgroundTextuure(ByVal path As String)
+    Public Sub SetBackgroundTexture(ByVal path As String)
         ' Render draws this before all graphics.
         BackgroundTex = TMan.AddTexture(Grafix.Device, path)
     End Sub
