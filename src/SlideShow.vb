@@ -824,7 +824,7 @@ Public Class SlideShow
     End Property
 
     '==== Reversed ============================================================================
-    Public Sub Reverseimes()
+    Public Sub ReverseTimes()
         Dim fram1 As Frame_Structure
         Dim fram2 As Frame_Structure
         Dim fram3 As Frame_Structure

@@ -143,7 +143,7 @@ Public Class MenuFileTests
         slide.Frames(1) = slide.Frames(0)
         slide.nFrames = 1
         show.Frame_Time(show.AddReducedFrame(slide), 0) = 5
-        show.Reverseimes()
+        show.ReverseTimes()
         Assert.Equal(5.0F, show.Frame_Time(0, 0))
         Assert.Equal(3.0F, show.Frame_Time(copy, 0))
         Assert.Equal(2.0F, show.Frame_Time(2, 0))
