@@ -213,7 +213,7 @@ Public Class SlideShow
         Graphics(nGraphics).nFrames = P.nFrames
         ReDim Graphics(nGraphics).Frames(P.nFrames)
         For i = 0 To P.nFrames
-            Graphics(nGraphics).Frames(i) = TMan.AddTexture(Grafix.Device, CStr(P.Frames(i)))
+            Graphics(nGraphics).Frames(i) = TMan.AddTexture(Grafix.Device, P.Frames(i))
         Next i
         Graphics(nGraphics).Speed = P.Speed
         Graphics(nGraphics).Type = P.Type
