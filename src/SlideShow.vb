@@ -231,8 +231,6 @@ Public Class SlideShow
         Graphics(nGraphics).Angle = P.Angle
         Graphics(nGraphics).Level = P.Level
         Graphics(nGraphics).IsExpired = False
-
-        Graphics(nGraphics).IsExpired = False
         Return nGraphics
 
     End Function
