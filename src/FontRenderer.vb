@@ -343,37 +343,37 @@ Public Class FontRenderer
         Dim groupe() As String = sText.Split(words)
         Dim Group_Max As Integer = groupe.Length - 1
         Dim Scaling As Single = size / Charset.RenderedSize
-        Dim brake As Integer = -1
+        Dim lineEnd As Integer = -1
         Dim s As String
         Dim w_Max As Integer
         Dim w As Integer
         Dim h As Integer
         Dim currentgroupe As Integer = 0
-        ' Greedy wrap: brake is the index of the last group placed so far. Each pass fills one
+        ' Greedy wrap: lineEnd is the index of the last group placed so far. Each pass fills one
         ' line.
-        While brake < Group_Max
+        While lineEnd < Group_Max
             w_Max = 0
-            For i = brake + 1 To Group_Max
+            For i = lineEnd + 1 To Group_Max
                 GetStringDimensions(groupe(i), size, w_Max, h)
                 ' Only word widths are summed. The spaces inserted between words are not counted
                 ' against Width. A line's first word is placed even when it alone is wider than
                 ' Width, so each pass moves on.
                 If w + w_Max < Width Or i = currentgroupe Then
                     w += w_Max
-                    brake += 1
+                    lineEnd += 1
                 Else : Exit For
                 End If
             Next i
             LineCount += 1
             ReDim Preserve Lines(LineCount)
-            ' Keeps brake inside the groupe array before the line is built.
-            If brake > Group_Max Then brake = Group_Max
-            For i = currentgroupe To brake
+            ' Keeps lineEnd inside the groupe array before the line is built.
+            If lineEnd > Group_Max Then lineEnd = Group_Max
+            For i = currentgroupe To lineEnd
                 If i <> 0 And i <> currentgroupe Then Lines(LineCount) &= " "
                 Lines(LineCount) &= groupe(i)
             Next i
             ' The next line starts right after the last word placed.
-            currentgroupe = brake + 1
+            currentgroupe = lineEnd + 1
             w = 0
         End While
         Dim currentline As Integer = -1
