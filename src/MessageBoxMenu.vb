@@ -83,8 +83,8 @@ Public Class MessageBoxMenu
 
         nButtons += 1
         ReDim Preserve Buttons(nButtons)
-        Buttons(nButtons).Pos.X = p.pos.X * Wratio
-        Buttons(nButtons).Pos.Y = p.pos.Y * Hratio
+        Buttons(nButtons).Pos.X = p.Pos.X * Wratio
+        Buttons(nButtons).Pos.Y = p.Pos.Y * Hratio
         ' The saved form keeps a path, so the texture is loaded again and gets a fresh
         ' TextureManager index.
         Buttons(nButtons).Texture = TMan.AddTexture(Grafix.Device, p.Texture)
@@ -280,7 +280,7 @@ Public Class MessageBoxMenu
     Public Function PickButton(ByVal pos As Vector2D) As Integer
         ' Returns the first live button in index order whose rectangle contains pos.
         For i As Integer = 0 To nButtons
-            Dim p As Vector2D = Buttons(i).pos
+            Dim p As Vector2D = Buttons(i).Pos
             If Buttons(i).IsExpired = False And IsInRect(pos, p, Buttons(i).Width, Buttons(i).Height) Then
                 Return i
             End If
