@@ -153,7 +153,7 @@ Public Class SlideShow
     '=====================================================================================
     '================================= Background ========================================
     '=====================================================================================
-    Public Sub SetBackgroundTextuure(ByVal path As String)
+    Public Sub SetBackgroundTexture(ByVal path As String)
         ' Render draws this before all graphics.
         BackgroundTex = TMan.AddTexture(Grafix.Device, path)
     End Sub
@@ -213,7 +213,7 @@ Public Class SlideShow
         Graphics(nGraphics).nFrames = P.nFrames
         ReDim Graphics(nGraphics).Frames(P.nFrames)
         For i = 0 To P.nFrames
-            Graphics(nGraphics).Frames(i) = TMan.AddTexture(Grafix.Device, CStr(P.Frames(i)))
+            Graphics(nGraphics).Frames(i) = TMan.AddTexture(Grafix.Device, P.Frames(i))
         Next i
         Graphics(nGraphics).Speed = P.Speed
         Graphics(nGraphics).Type = P.Type
@@ -230,8 +230,6 @@ Public Class SlideShow
         Graphics(nGraphics).Visible = P.Visible
         Graphics(nGraphics).Angle = P.Angle
         Graphics(nGraphics).Level = P.Level
-        Graphics(nGraphics).IsExpired = False
-
         Graphics(nGraphics).IsExpired = False
         Return nGraphics
 
@@ -824,7 +822,7 @@ Public Class SlideShow
     End Property
 
     '==== Reversed ============================================================================
-    Public Sub Reverseimes()
+    Public Sub ReverseTimes()
         Dim fram1 As Frame_Structure
         Dim fram2 As Frame_Structure
         Dim fram3 As Frame_Structure
