@@ -337,7 +337,7 @@ Public Class Physics : Implements IDisposable
         Dim iSamples As Integer = (4 * h * w) - 1
         Dim ByteArray(iSamples) As Byte
 
-        Dim sArray As String = s.Read(ByteArray, 0, ByteArray.Length)
+        s.Read(ByteArray, 0, ByteArray.Length)
         ' The stream is closed and the texture unlocked as soon as the bytes are copied. Nothing
         ' below reads the surface again.
         s.Close()
@@ -383,7 +383,7 @@ Public Class Physics : Implements IDisposable
         Dim iSamples As Integer = (4 * h * w) - 1
         Dim ByteArray(iSamples) As Byte
 
-        Dim sArray As String = s.Read(ByteArray, 0, ByteArray.Length)
+        s.Read(ByteArray, 0, ByteArray.Length)
         s.Close()
         T.UnlockRectangle(0)
 
