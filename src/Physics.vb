@@ -1071,11 +1071,11 @@ Public Class Physics : Implements IDisposable
 #End Region
 
 #Region " Pop "
-    Public Sub Physics_Timestep(ByVal timeStep1 As Single, ByVal timeStep2 As Single)
+    Public Sub Physics_Timestep(ByVal dt As Single, ByVal trueDt As Single)
         ' An exception in one step is logged and swallowed so the timer keeps stepping. iFrameRate
         ' is only updated after a step that succeeds.
         Try
-            PEngine.Update(timeStep1, timeStep2)
+            PEngine.Update(dt, trueDt)
             iFrameRate = cFR.CalculateFrameRate()
         Catch ex As Exception
             Console.WriteLine("*******************")
