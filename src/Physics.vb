@@ -613,13 +613,12 @@ Public Class Physics : Implements IDisposable
         ' The body must already have an AdvGroupIgnorer; bodies built by the Add functions here
         ' don't get one unless one is set. Empty group lists give zero-length arrays.
         Dim Ig As Physics2DDotNet.Ignorers.AdvGroupIgnorer = Bodies(b).CollisionIgnorer
-        Dim c As New Integer
 
         ReDim Grps(Ig.Groups.Count - 1)
         ReDim IgnoredGrps(Ig.IgnoredGroups.Count - 1)
 
-        Ig.Groups.CopyTo(Grps, c)
-        Ig.IgnoredGroups.CopyTo(IgnoredGrps, c)
+        Ig.Groups.CopyTo(Grps, 0)
+        Ig.IgnoredGroups.CopyTo(IgnoredGrps, 0)
     End Sub
     Public Sub AddCollisionGroup(ByVal b As Integer, ByVal Grp As Integer)
         Dim Ig As New Physics2DDotNet.Ignorers.AdvGroupIgnorer
@@ -691,15 +690,13 @@ Public Class Physics : Implements IDisposable
 
     Public Function CreateRay(ByVal b As Integer) As Integer
         Dim Pos As AdvanceMath.Vector2D
-        Dim rlin As New AdvanceMath.Vector2D
         Dim RayB As Physics2DDotNet.Body
         Dim RayA As AdvanceMath.Geometry2D.Ray
         Dim RayS As Physics2DDotNet.Shapes.RaySegment
         Dim RaySS As Physics2DDotNet.Shapes.RaySegmentsShape
 
         Pos = Bodies(b).State.Position.Linear
-        rlin = Pos
-        RayA = New AdvanceMath.Geometry2D.Ray(rlin, New AdvanceMath.Vector2D(1, 0))
+        RayA = New AdvanceMath.Geometry2D.Ray(Pos, New AdvanceMath.Vector2D(1, 0))
         RayS = New Physics2DDotNet.Shapes.RaySegment(RayA, 0)
         RaySS = New Physics2DDotNet.Shapes.RaySegmentsShape(New Physics2DDotNet.Shapes.RaySegment() {RayS})
         RayB = New Physics2DDotNet.Body(New Physics2DDotNet.PhysicsState, RaySS, 0, New Physics2DDotNet.Coefficients(1, 1, 1), New Physics2DDotNet.Lifespan)
