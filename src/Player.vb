@@ -24,7 +24,7 @@ Partial Public Class Player
     Dim JumpSoundWasPlaying As Boolean
     Dim CrystalSoundWasPlaying As Boolean
 
-    Dim PLayern As Integer
+    Dim PlayerNumber As Integer
 
     Dim BoxWidth, BoxHeight As Integer                                                                          'Boxwidth and boxheight for the player-box
     Dim BallR As Single                                                                                         'Ball Radius
@@ -152,7 +152,7 @@ Partial Public Class Player
             ' File layout: player number, then body, head, eye and death textures, then the last
             ' walk frame index, then a format string with {0} for the frame number. Number lines
             ' go through implicit conversion, so a non-number throws.
-            PLayern = strline
+            PlayerNumber = strline
 
             'Load Pictures
             strline = sr.ReadLine()
@@ -272,13 +272,13 @@ Partial Public Class Player
         PEngine.Body_Coefficients(Boxref, 0, 0.4, 0.4)
 
         ' Only player numbers 0 and 1 are given a collision group for the box, ball and rays.
-        If PLayern = 0 Then
+        If PlayerNumber = 0 Then
             PEngine.SetAdvCollisionIgnorer(Boxref, CollisionInfo.GetIgnorer(CollisionInfo.CollisionGroup_Enum.Player1))
             PEngine.SetAdvCollisionIgnorer(Ballref, CollisionInfo.GetIgnorer(CollisionInfo.CollisionGroup_Enum.Player1))
             For i As Integer = 0 To nRays
                 PEngine.SetAdvCollisionIgnorer(Ray(i), CollisionInfo.GetIgnorer(CollisionInfo.CollisionGroup_Enum.Player1))
             Next
-        ElseIf PLayern = 1 Then
+        ElseIf PlayerNumber = 1 Then
             PEngine.SetAdvCollisionIgnorer(Boxref, CollisionInfo.GetIgnorer(CollisionInfo.CollisionGroup_Enum.Player2))
             PEngine.SetAdvCollisionIgnorer(Ballref, CollisionInfo.GetIgnorer(CollisionInfo.CollisionGroup_Enum.Player2))
             For i As Integer = 0 To nRays
@@ -502,7 +502,7 @@ Partial Public Class Player
                 ' DeathScale grows by 0.2 * (5 - 0.2) = 0.96 per second. It reaches 1 about 1.04 s
                 ' after death, when OnDeath is raised with this player's number.
                 DeathScale += ((CTime - LTime) * DeathScaleSpeed * (DeathScaleMax - DeathScaleMin))
-                If DeathScale > 1 Then DeathScale = 1 : RaiseEvent OnDeath(PLayern)
+                If DeathScale > 1 Then DeathScale = 1 : RaiseEvent OnDeath(PlayerNumber)
             End If
         Else
             ' This runs once per pause, because Sounds_PauseAll sets SoundsPaused.
