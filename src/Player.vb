@@ -34,7 +34,7 @@ Partial Public Class Player
     Dim PlayerYOffset As Single                                                                                 'PlayerYOffset represents the difference between playerheight and boxheight, it is used to let the box be placed upwards so that the bottom of the box(PB1(BboxBody) coincides with the bottom of the user-defined Playerheight)
     Dim PlayerPos As Vector2D
     Dim BallPos As Vector2D
-    Dim PLayerA As Single, PlayerSpeed As Single
+    Dim PlayerAngle As Single, PlayerSpeed As Single
     Dim PlayerintAngle As Integer, IntAngleSpeed As Integer
     Dim GroundAngle As Integer, MinGroundAngle As Integer
 
@@ -189,7 +189,7 @@ Partial Public Class Player
             SetupEyes()
 
             PlayerState = Player_Enum.Standing
-            PLayerA = 0
+            PlayerAngle = 0
             Grabbing = False : Holding = False
             ' Marks the jump animation as finished, so hands, eyes and head start in their rest
             ' pose.
@@ -339,7 +339,7 @@ Partial Public Class Player
     Public Sub Reset()
         CreateBodies()
         PlayerState = Player_Enum.Standing
-        PLayerA = 0
+        PlayerAngle = 0
         Grabbing = False : Holding = False
         JumpStartTime = JumpAnimationTime
         ' MouseDelayTime is 0.1 here, so MouseLTime becomes -0.2. The last mouse move then counts
@@ -843,7 +843,7 @@ Partial Public Class Player
     Public Sub UpdatePlayer()
         Dim i As Integer
         If Not PlayerState = Player_Enum.Die Then
-            PEngine.GetState(Boxref, PlayerPos, PLayerA)
+            PEngine.GetState(Boxref, PlayerPos, PlayerAngle)
             BallPos = PEngine.GetPos(Ballref)
             PlayerSpeed = GetDistance(Vector2D.Zero, PEngine.Velocity(Boxref).Linear)
             ' PlayerSpeed is capped at 300, the same scale UpdateHands divides by for the arm
@@ -1159,8 +1159,8 @@ Partial Public Class Player
             HandAngle2 = GlobalMod.GetAngleDegrees(anchor, target)
             ' Subtracting the player's rotation turns the world aim into body space. RenderHands
             ' adds the rotation back.
-            HandAngle1 = GlobalMod.NormaliseAngleDegrees(HandAngle1 - GlobalMod.RadiansToDegrees(PLayerA))
-            HandAngle2 = GlobalMod.NormaliseAngleDegrees(HandAngle2 - GlobalMod.RadiansToDegrees(PLayerA))
+            HandAngle1 = GlobalMod.NormaliseAngleDegrees(HandAngle1 - GlobalMod.RadiansToDegrees(PlayerAngle))
+            HandAngle2 = GlobalMod.NormaliseAngleDegrees(HandAngle2 - GlobalMod.RadiansToDegrees(PlayerAngle))
         End If
         anchor = PlayerPos
         EyeAngle = GetAngleDegrees(anchor, target)
@@ -1275,7 +1275,7 @@ Partial Public Class Player
             Dim pA As Integer, v2d As Vector2D
             Dim imgRef As Integer
 
-            pA = GlobalMod.NormaliseAngleDegrees(RadiansToDegrees(PLayerA))
+            pA = GlobalMod.NormaliseAngleDegrees(RadiansToDegrees(PlayerAngle))
             ' The sprite is offset along the player's own down axis: (0, 9) at angle 0 and (-9, 0)
             ' at 90 degrees.
             v2d.X = -PlayerYOffset * GlobalMod.SinTables(pA)
@@ -1352,7 +1352,7 @@ Partial Public Class Player
         Dim pA As Single, v2da, v2db As Vector2D
         Dim v2d As Vector2D = PlayerPos
         Dim x, y As Single
-        pA = GlobalMod.NormaliseAngleDegrees(RadiansToDegrees(PLayerA))
+        pA = GlobalMod.NormaliseAngleDegrees(RadiansToDegrees(PlayerAngle))
         'Rotate the shoulder and the hand by the player's angle
         x = HandAnchor1.X : y = HandAnchor1.Y
         ' Standard 2D rotation by the player angle, which turns body-space shoulder and hand
@@ -1374,7 +1374,7 @@ Partial Public Class Player
     End Sub
 
     Private Sub RenderEyes()
-        Dim pA As Single = GlobalMod.NormaliseAngleDegrees(GlobalMod.RadiansToDegrees(PLayerA))
+        Dim pA As Single = GlobalMod.NormaliseAngleDegrees(GlobalMod.RadiansToDegrees(PlayerAngle))
         Dim v2la, v2lb, v2da As Vector2D
         Dim x, y As Single
         x = HeadPos.X : y = HeadPos.Y
@@ -1393,7 +1393,7 @@ Partial Public Class Player
 
     End Sub
     Private Sub RenderHead()
-        Dim pA As Integer = GlobalMod.NormaliseAngleDegrees(GlobalMod.RadiansToDegrees(PLayerA))
+        Dim pA As Integer = GlobalMod.NormaliseAngleDegrees(GlobalMod.RadiansToDegrees(PlayerAngle))
         Dim v2d As Vector2D
         Dim x As Single = HeadPos.X
         Dim y As Single = HeadPos.Y
