@@ -1233,9 +1233,9 @@ Partial Public Class Player
                             PEngine.ApplyPosition(HandRef, GlobalMod.GetMidPoint(Pos, PEngine.GetPos(Boxref)))
                             PEngine.Angle(HandRef) = GlobalMod.GetAngleRadians(Pos, PEngine.GetPos(Boxref))
                             HandJoint1 = PEngine.AddHingeJoint(Boxref, HandRef, New Vector2D(0, -(BoxHeight * 0.5)), New Vector2D((HandLength * 0.5), 0), Single.PositiveInfinity, 0.01)
-                            Dim fff As AdvanceMath.Matrix2x3
-                            PEngine.GetMatrix_ToBody(Level.Pick_GetPhysicsRef(CollObject), fff)
-                            HandJoint2 = PEngine.AddHingeJoint(HandRef, Level.Pick_GetPhysicsRef(CollObject), New Vector2D(-(HandLength * 0.5), 0), fff * Pos, Single.PositiveInfinity, 0.1)
+                            Dim ToBody As AdvanceMath.Matrix2x3
+                            PEngine.GetMatrix_ToBody(Level.Pick_GetPhysicsRef(CollObject), ToBody)
+                            HandJoint2 = PEngine.AddHingeJoint(HandRef, Level.Pick_GetPhysicsRef(CollObject), New Vector2D(-(HandLength * 0.5), 0), ToBody * Pos, Single.PositiveInfinity, 0.1)
                             PEngine.AddJoint(HandJoint1)
                             PEngine.AddJoint(HandJoint2)
                             Holding = True
@@ -1245,9 +1245,9 @@ Partial Public Class Player
                         PEngine.ApplyPosition(HandRef, GlobalMod.GetMidPoint(Pos, PEngine.GetPos(Boxref)))
                         PEngine.Angle(HandRef) = GlobalMod.GetAngleRadians(Pos, PEngine.GetPos(Boxref))
                         HandJoint1 = PEngine.AddHingeJoint(Boxref, HandRef, New Vector2D(0, -(BoxHeight * 0.5)), New Vector2D((HandLength * 0.5), 0), Single.PositiveInfinity, 0.01)
-                        Dim fff As AdvanceMath.Matrix2x3
-                        PEngine.GetMatrix_ToBody(OtherPlayer.Box_PhysicsRef, fff)
-                        HandJoint2 = PEngine.AddHingeJoint(HandRef, OtherPlayer.Box_PhysicsRef, New Vector2D(-(HandLength * 0.5), 0), fff * Pos, Single.PositiveInfinity, 0.1)
+                        Dim ToBody As AdvanceMath.Matrix2x3
+                        PEngine.GetMatrix_ToBody(OtherPlayer.Box_PhysicsRef, ToBody)
+                        HandJoint2 = PEngine.AddHingeJoint(HandRef, OtherPlayer.Box_PhysicsRef, New Vector2D(-(HandLength * 0.5), 0), ToBody * Pos, Single.PositiveInfinity, 0.1)
                         PEngine.AddJoint(HandJoint1)
                         PEngine.AddJoint(HandJoint2)
                         Holding = True
