@@ -234,9 +234,7 @@ Partial Public Class Player
 
         ' Bodies start far off at -1000, -1000. SetPos moves them into the level.
         PBoxState.X = -1000 : PBoxState.Y = -1000
-        Dim BBoxState As Vector2D
-        BBoxState = PBoxState
-        Boxref = PEngine.AddBox(BBoxState, BoxWidth, BoxHeight, 20)
+        Boxref = PEngine.AddBox(PBoxState, BoxWidth, BoxHeight, 20)
 
         ' The ball centre is placed so its bottom lands PlayerHeight below the box top. With
         ' BoxHeight 22, PlayerHeight 40 and BallR 15 the offset is 11 + 18 - 15 = 14. The box top
