@@ -802,7 +802,7 @@ Partial Public Class Player
 
             ' Integer division by the ray count. Surface angles of 30, 30 and 0 average to 60 \ 3
             ' = 20. A ray with a negative distance adds nothing but still counts in the divisor.
-            AngleT = AngleT \ CInt(nRays + 1)
+            AngleT = AngleT \ (nRays + 1)
 
             GroundAngle = AngleT
             ' On a slope steeper than MinGroundAngle either way, the ball gets zero coefficients
