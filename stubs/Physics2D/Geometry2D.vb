@@ -60,12 +60,6 @@ Namespace AdvanceMath.Geometry2D
         Public Sub New(ByVal vertexes() As Vector2D)
             m_Vertexes = vertexes
         End Sub
-
-        Friend ReadOnly Property Vertexes() As Vector2D()
-            Get
-                Return m_Vertexes
-            End Get
-        End Property
     End Class
 #End Region
 
