@@ -24,7 +24,7 @@ Partial Public Class Player
     Dim JumpSoundWasPlaying As Boolean
     Dim CrystalSoundWasPlaying As Boolean
 
-    Dim PLayern As Integer
+    Dim PlayerNumber As Integer
 
     Dim BoxWidth, BoxHeight As Integer                                                                          'Boxwidth and boxheight for the player-box
     Dim BallR As Single                                                                                         'Ball Radius
@@ -34,7 +34,7 @@ Partial Public Class Player
     Dim PlayerYOffset As Single                                                                                 'PlayerYOffset represents the difference between playerheight and boxheight, it is used to let the box be placed upwards so that the bottom of the box(PB1(BboxBody) coincides with the bottom of the user-defined Playerheight)
     Dim PlayerPos As Vector2D
     Dim BallPos As Vector2D
-    Dim PLayerA As Single, PlayerSpeed As Single
+    Dim PlayerAngle As Single, PlayerSpeed As Single
     Dim PlayerintAngle As Integer, IntAngleSpeed As Integer
     Dim GroundAngle As Integer, MinGroundAngle As Integer
 
@@ -152,7 +152,7 @@ Partial Public Class Player
             ' File layout: player number, then body, head, eye and death textures, then the last
             ' walk frame index, then a format string with {0} for the frame number. Number lines
             ' go through implicit conversion, so a non-number throws.
-            PLayern = strline
+            PlayerNumber = strline
 
             'Load Pictures
             strline = sr.ReadLine()
@@ -189,7 +189,7 @@ Partial Public Class Player
             SetupEyes()
 
             PlayerState = Player_Enum.Standing
-            PLayerA = 0
+            PlayerAngle = 0
             Grabbing = False : Holding = False
             ' Marks the jump animation as finished, so hands, eyes and head start in their rest
             ' pose.
@@ -234,9 +234,7 @@ Partial Public Class Player
 
         ' Bodies start far off at -1000, -1000. SetPos moves them into the level.
         PBoxState.X = -1000 : PBoxState.Y = -1000
-        Dim BBoxState As Vector2D
-        BBoxState = PBoxState
-        Boxref = PEngine.AddBox(BBoxState, BoxWidth, BoxHeight, 20)
+        Boxref = PEngine.AddBox(PBoxState, BoxWidth, BoxHeight, 20)
 
         ' The ball centre is placed so its bottom lands PlayerHeight below the box top. With
         ' BoxHeight 22, PlayerHeight 40 and BallR 15 the offset is 11 + 18 - 15 = 14. The box top
@@ -272,13 +270,13 @@ Partial Public Class Player
         PEngine.Body_Coefficients(Boxref, 0, 0.4, 0.4)
 
         ' Only player numbers 0 and 1 are given a collision group for the box, ball and rays.
-        If PLayern = 0 Then
+        If PlayerNumber = 0 Then
             PEngine.SetAdvCollisionIgnorer(Boxref, CollisionInfo.GetIgnorer(CollisionInfo.CollisionGroup_Enum.Player1))
             PEngine.SetAdvCollisionIgnorer(Ballref, CollisionInfo.GetIgnorer(CollisionInfo.CollisionGroup_Enum.Player1))
             For i As Integer = 0 To nRays
                 PEngine.SetAdvCollisionIgnorer(Ray(i), CollisionInfo.GetIgnorer(CollisionInfo.CollisionGroup_Enum.Player1))
             Next
-        ElseIf PLayern = 1 Then
+        ElseIf PlayerNumber = 1 Then
             PEngine.SetAdvCollisionIgnorer(Boxref, CollisionInfo.GetIgnorer(CollisionInfo.CollisionGroup_Enum.Player2))
             PEngine.SetAdvCollisionIgnorer(Ballref, CollisionInfo.GetIgnorer(CollisionInfo.CollisionGroup_Enum.Player2))
             For i As Integer = 0 To nRays
@@ -339,7 +337,7 @@ Partial Public Class Player
     Public Sub Reset()
         CreateBodies()
         PlayerState = Player_Enum.Standing
-        PLayerA = 0
+        PlayerAngle = 0
         Grabbing = False : Holding = False
         JumpStartTime = JumpAnimationTime
         ' MouseDelayTime is 0.1 here, so MouseLTime becomes -0.2. The last mouse move then counts
@@ -502,7 +500,7 @@ Partial Public Class Player
                 ' DeathScale grows by 0.2 * (5 - 0.2) = 0.96 per second. It reaches 1 about 1.04 s
                 ' after death, when OnDeath is raised with this player's number.
                 DeathScale += ((CTime - LTime) * DeathScaleSpeed * (DeathScaleMax - DeathScaleMin))
-                If DeathScale > 1 Then DeathScale = 1 : RaiseEvent OnDeath(PLayern)
+                If DeathScale > 1 Then DeathScale = 1 : RaiseEvent OnDeath(PlayerNumber)
             End If
         Else
             ' This runs once per pause, because Sounds_PauseAll sets SoundsPaused.
@@ -804,7 +802,7 @@ Partial Public Class Player
 
             ' Integer division by the ray count. Surface angles of 30, 30 and 0 average to 60 \ 3
             ' = 20. A ray with a negative distance adds nothing but still counts in the divisor.
-            AngleT = AngleT \ CInt(nRays + 1)
+            AngleT = AngleT \ (nRays + 1)
 
             GroundAngle = AngleT
             ' On a slope steeper than MinGroundAngle either way, the ball gets zero coefficients
@@ -843,7 +841,7 @@ Partial Public Class Player
     Public Sub UpdatePlayer()
         Dim i As Integer
         If Not PlayerState = Player_Enum.Die Then
-            PEngine.GetState(Boxref, PlayerPos, PLayerA)
+            PEngine.GetState(Boxref, PlayerPos, PlayerAngle)
             BallPos = PEngine.GetPos(Ballref)
             PlayerSpeed = GetDistance(Vector2D.Zero, PEngine.Velocity(Boxref).Linear)
             ' PlayerSpeed is capped at 300, the same scale UpdateHands divides by for the arm
@@ -1159,8 +1157,8 @@ Partial Public Class Player
             HandAngle2 = GlobalMod.GetAngleDegrees(anchor, target)
             ' Subtracting the player's rotation turns the world aim into body space. RenderHands
             ' adds the rotation back.
-            HandAngle1 = GlobalMod.NormaliseAngleDegrees(HandAngle1 - GlobalMod.RadiansToDegrees(PLayerA))
-            HandAngle2 = GlobalMod.NormaliseAngleDegrees(HandAngle2 - GlobalMod.RadiansToDegrees(PLayerA))
+            HandAngle1 = GlobalMod.NormaliseAngleDegrees(HandAngle1 - GlobalMod.RadiansToDegrees(PlayerAngle))
+            HandAngle2 = GlobalMod.NormaliseAngleDegrees(HandAngle2 - GlobalMod.RadiansToDegrees(PlayerAngle))
         End If
         anchor = PlayerPos
         EyeAngle = GetAngleDegrees(anchor, target)
@@ -1233,9 +1231,9 @@ Partial Public Class Player
                             PEngine.ApplyPosition(HandRef, GlobalMod.GetMidPoint(Pos, PEngine.GetPos(Boxref)))
                             PEngine.Angle(HandRef) = GlobalMod.GetAngleRadians(Pos, PEngine.GetPos(Boxref))
                             HandJoint1 = PEngine.AddHingeJoint(Boxref, HandRef, New Vector2D(0, -(BoxHeight * 0.5)), New Vector2D((HandLength * 0.5), 0), Single.PositiveInfinity, 0.01)
-                            Dim fff As AdvanceMath.Matrix2x3
-                            PEngine.GetMatrix_ToBody(Level.Pick_GetPhysicsRef(CollObject), fff)
-                            HandJoint2 = PEngine.AddHingeJoint(HandRef, Level.Pick_GetPhysicsRef(CollObject), New Vector2D(-(HandLength * 0.5), 0), fff * Pos, Single.PositiveInfinity, 0.1)
+                            Dim ToBody As AdvanceMath.Matrix2x3
+                            PEngine.GetMatrix_ToBody(Level.Pick_GetPhysicsRef(CollObject), ToBody)
+                            HandJoint2 = PEngine.AddHingeJoint(HandRef, Level.Pick_GetPhysicsRef(CollObject), New Vector2D(-(HandLength * 0.5), 0), ToBody * Pos, Single.PositiveInfinity, 0.1)
                             PEngine.AddJoint(HandJoint1)
                             PEngine.AddJoint(HandJoint2)
                             Holding = True
@@ -1245,9 +1243,9 @@ Partial Public Class Player
                         PEngine.ApplyPosition(HandRef, GlobalMod.GetMidPoint(Pos, PEngine.GetPos(Boxref)))
                         PEngine.Angle(HandRef) = GlobalMod.GetAngleRadians(Pos, PEngine.GetPos(Boxref))
                         HandJoint1 = PEngine.AddHingeJoint(Boxref, HandRef, New Vector2D(0, -(BoxHeight * 0.5)), New Vector2D((HandLength * 0.5), 0), Single.PositiveInfinity, 0.01)
-                        Dim fff As AdvanceMath.Matrix2x3
-                        PEngine.GetMatrix_ToBody(OtherPlayer.Box_PhysicsRef, fff)
-                        HandJoint2 = PEngine.AddHingeJoint(HandRef, OtherPlayer.Box_PhysicsRef, New Vector2D(-(HandLength * 0.5), 0), fff * Pos, Single.PositiveInfinity, 0.1)
+                        Dim ToBody As AdvanceMath.Matrix2x3
+                        PEngine.GetMatrix_ToBody(OtherPlayer.Box_PhysicsRef, ToBody)
+                        HandJoint2 = PEngine.AddHingeJoint(HandRef, OtherPlayer.Box_PhysicsRef, New Vector2D(-(HandLength * 0.5), 0), ToBody * Pos, Single.PositiveInfinity, 0.1)
                         PEngine.AddJoint(HandJoint1)
                         PEngine.AddJoint(HandJoint2)
                         Holding = True
@@ -1275,7 +1273,7 @@ Partial Public Class Player
             Dim pA As Integer, v2d As Vector2D
             Dim imgRef As Integer
 
-            pA = GlobalMod.NormaliseAngleDegrees(RadiansToDegrees(PLayerA))
+            pA = GlobalMod.NormaliseAngleDegrees(RadiansToDegrees(PlayerAngle))
             ' The sprite is offset along the player's own down axis: (0, 9) at angle 0 and (-9, 0)
             ' at 90 degrees.
             v2d.X = -PlayerYOffset * GlobalMod.SinTables(pA)
@@ -1352,7 +1350,7 @@ Partial Public Class Player
         Dim pA As Single, v2da, v2db As Vector2D
         Dim v2d As Vector2D = PlayerPos
         Dim x, y As Single
-        pA = GlobalMod.NormaliseAngleDegrees(RadiansToDegrees(PLayerA))
+        pA = GlobalMod.NormaliseAngleDegrees(RadiansToDegrees(PlayerAngle))
         'Rotate the shoulder and the hand by the player's angle
         x = HandAnchor1.X : y = HandAnchor1.Y
         ' Standard 2D rotation by the player angle, which turns body-space shoulder and hand
@@ -1374,7 +1372,7 @@ Partial Public Class Player
     End Sub
 
     Private Sub RenderEyes()
-        Dim pA As Single = GlobalMod.NormaliseAngleDegrees(GlobalMod.RadiansToDegrees(PLayerA))
+        Dim pA As Single = GlobalMod.NormaliseAngleDegrees(GlobalMod.RadiansToDegrees(PlayerAngle))
         Dim v2la, v2lb, v2da As Vector2D
         Dim x, y As Single
         x = HeadPos.X : y = HeadPos.Y
@@ -1393,7 +1391,7 @@ Partial Public Class Player
 
     End Sub
     Private Sub RenderHead()
-        Dim pA As Integer = GlobalMod.NormaliseAngleDegrees(GlobalMod.RadiansToDegrees(PLayerA))
+        Dim pA As Integer = GlobalMod.NormaliseAngleDegrees(GlobalMod.RadiansToDegrees(PlayerAngle))
         Dim v2d As Vector2D
         Dim x As Single = HeadPos.X
         Dim y As Single = HeadPos.Y
