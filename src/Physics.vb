@@ -143,9 +143,9 @@ Public Class Physics : Implements IDisposable
         Dim v As AdvanceMath.Vector2D = New AdvanceMath.Vector2D(0, 0)
         ' The grid spacing is the diagonal / 10: a 300x40 floor gives sqrt(90000 + 1600) / 10 =
         ' 30.3.
-        Dim mgs As Single = (GetDistance(v, New AdvanceMath.Vector2D(length, height))) / 10
+        Dim gridSpacing As Single = (GetDistance(v, New AdvanceMath.Vector2D(length, height))) / 10
         Dim ver() As AdvanceMath.Vector2D = Physics2DDotNet.Shapes.VertexHelper.Subdivide(Physics2DDotNet.Shapes.VertexHelper.CreateRectangle(length, height), SubDivideSize)
-        Dim shape As New Physics2DDotNet.Shapes.PolygonShape(ver, mgs)
+        Dim shape As New Physics2DDotNet.Shapes.PolygonShape(ver, gridSpacing)
         shape.Tag = New AdvanceMath.Geometry2D.BoundingPolygon(ver)
 
         Dim Coeffecients As New Physics2DDotNet.Coefficients(0.5F, 0.4, 0.4)
