@@ -188,16 +188,16 @@ Public Class SoundFMOD
 
     Public ReadOnly Property IsPlaying(ByVal iSound As Integer) As Boolean
         Get
-            Dim isplay, paused As Integer
+            Dim playing, paused As Integer
             ' Any FMOD error, such as a channel that never started, gives False instead of
             ' throwing. A paused sound counts as not playing.
-            result = FMOD_Channel_IsPlaying(Sounds(iSound).Channel, isplay)
+            result = FMOD_Channel_IsPlaying(Sounds(iSound).Channel, playing)
             If (result <> FMOD_RESULT.FMOD_OK) Then
                 Return False
             End If
             paused = CInt(IsPaused(iSound))
 
-            If CBool(isplay) And (Not CBool(paused)) Then
+            If CBool(playing) And (Not CBool(paused)) Then
                 Return True
             End If
             Return False
